@@ -8,7 +8,7 @@ Public Class PortalFilenameWizardPage
     Inherits Cybetec.PortalFilenameWizardPage
     Implements IWizardPageUI
 
-    Protected WithEvents ServerFileListCtrl As Cybetec.ServerFileList
+    Protected WithEvents ServerFileListCtrl As Cybetec.Site.ServerFileList
 
     ' Implement PortalResourceWizardPage
     ' --------------------------------------------------

@@ -122,7 +122,7 @@ Public Class PortalGridViewLayoutWizardOptionsPage
             Dim uiControlType As Type = Type.GetType("Cybetec.Site.PortalGridViewLayoutWizardLayoutPage")
             For Each pge As PortalWizard.WizardPage In m_wizardPage.Wizard.WizardPages
                 If pge.UIControl.GetType.IsSubclassOf(uiControlType) Then
-                    format = pge.UIControl.GetSelectedFormat()
+                    format = CType(pge.UIControl, PortalGridViewLayoutWizardLayoutPage).GetSelectedFormat()
                 End If
             Next
 

@@ -104,7 +104,7 @@ Public Class PortalGridViewLayoutWizardStylePage
         ' re-added on each request or their posted values are lost.
         CreateField(Me.PHPaneStyle, "PaneStyle", PortalStyleThemeComponent.Pane)
 
-        CreateField(Me.PHPaneBorderStyle, "PaneBorderStyle", PortalStyleThemeComponent.PaneBorder)
+        CreateField(Me.PHPaneBorderStyle, "PaneBorderStyle", PortalStyleThemeComponent.Border)
 
         ' The three surround styles use the Pane component, the same as PaneStyle.
         CreateField(Me.PHFieldSurroundStyle, "FieldSurroundStyle", PortalStyleThemeComponent.Pane)

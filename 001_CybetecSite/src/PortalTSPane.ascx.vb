@@ -14,7 +14,7 @@ Imports System.IO
 ''' Remote desktop pane. The server, credentials, start program and display come from item values,
 ''' and each is evaluated as portal script on every read.
 ''' </summary>
-Public Class PortalTSPane
+Partial Public Class PortalTSPane
     Inherits System.Web.UI.UserControl
     Implements IPortalItemControl, IPortalAdminableControl, IPostBackDataHandler
 

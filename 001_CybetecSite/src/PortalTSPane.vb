@@ -1,7 +1,5 @@
-''' <summary>
-''' This global-namespace class shares its name with Cybetec.Site.PortalTSPane but none of its
-''' members.
-''' </summary>
-Public Class PortalTSPane
+' An empty part of the remote desktop pane Cybetec.Site.PortalTSPane (PortalTSPane.ascx.vb): the
+' root namespace puts both in Cybetec.Site, so they are one class.
+Partial Public Class PortalTSPane
 
 End Class

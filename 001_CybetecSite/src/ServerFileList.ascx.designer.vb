@@ -163,7 +163,7 @@ Partial Public Class ServerFileList
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents Scroller As Global.Cybetec.Site.PortalScrollableCtrl
+    Protected WithEvents Scroller As Global.Cybetec.PortalScrollableCtrl
 
     '''<summary>
     '''FileDataGrid control.

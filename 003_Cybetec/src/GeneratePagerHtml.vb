@@ -9,6 +9,10 @@ Public Class DimensionedPointF
 		PointF = p
 	End Sub
 
+	Sub New(Optional ByVal x As Single = 0, Optional ByVal y As Single = 0)
+		PointF = New System.Drawing.PointF(x, y)
+	End Sub
+
 	Enum Axis
 		X = 0
 		Y = 1

@@ -16,6 +16,11 @@ Public Interface ICommandPane
     Sub OnCommand(e As CommandEventArgs)
 
     ''' <summary>
+    ''' Raised by OnCommand, so containers can follow the commands of their panes.
+    ''' </summary>
+    Event Command As CommandEventHandler
+
+    ''' <summary>
     ''' Represents a command which is send to POI aware objects by a ui object as response for a user interaction
     ''' </summary>
     ''' <remarks></remarks>

@@ -54,5 +54,22 @@ Public Interface IDataPane
 
     Sub OnChange(sender As Object, e As EventArgs)
 
+    Event Change As ChangeEventHandler
+
+#End Region
+
+#Region "Data Properties"
+    Property DataField() As String
+    Property Value() As Object
+    ReadOnly Property ValueExists() As Boolean
+    Property MinValue() As Object
+    Property MaxValue() As Object
+    Property DataType() As String
+
+    Property Hide() As ItemStates
+    Property ItemState() As ItemStates
+    Property DataWriteable() As Boolean
+    Property DataReadable() As Boolean
+    Property Enabled() As Boolean
 #End Region
 End Interface

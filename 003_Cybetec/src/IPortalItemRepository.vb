@@ -28,6 +28,10 @@ Public Interface IPortalItemRepository
 
 	Property DefaultCulture() As CultureInfo
 
+	''' <summary>
+	''' The item of that name, as GetItem; setting it attaches the item under that name.
+	''' </summary>
+	Default Property ItemByName(ByVal Name As String) As IPortalItem
 	ReadOnly Property ItemByID(ByVal ID As Integer) As IPortalItem
 	ReadOnly Property Item(ByVal Index As Integer) As IPortalItem
 

@@ -2,7 +2,13 @@
 ''' Interface implemented by objects that change the state of the execution of the portal.
 ''' </summary>
 Public Interface IPortalSelectable
+    Inherits Cybetec.ExpressionEvaluator.IValue
 
+    ''' <summary>
+    ''' One member of the value, Nothing for the default one; the same as Value(memberName). A
+    ''' default property needs a required parameter, so Value itself cannot be the default.
+    ''' </summary>
+    Default ReadOnly Property Member(ByVal memberName As String) As Object
 
     Event SelectorChanged(ByVal sender As Object, ByVal sca As SelectorChangedEventArgs)
     Event SelectorChanging(ByVal sender As Object, ByVal sca As SelectorChangedEventArgs)

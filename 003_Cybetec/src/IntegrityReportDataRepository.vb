@@ -55,7 +55,7 @@ Public Class IntegrityReportDataRepository
 				End If
 				Return False
 			End If
-			check = site.CheckIntegrity()
+			check = site.CheckIntegrity(FixProblems)
 		Catch err As Exception
 			If errorHandler Is Nothing = False Then
 				errorHandler(Me, New PortalItemErrorEventArgs(err.Message, paneItem))

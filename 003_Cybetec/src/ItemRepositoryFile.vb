@@ -276,7 +276,7 @@ Public MustInherit Class PortalItemRepositoryFile
         End While
     End Sub
 
-    Public Property ItemByName(ByVal Name As String) As IPortalItem
+    Public Property ItemByName(ByVal Name As String) As IPortalItem Implements IPortalItemRepository.ItemByName
         Get
             Return GetItem(Name)
         End Get

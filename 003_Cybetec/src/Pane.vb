@@ -75,7 +75,7 @@ Public Class PortalDomainAuthConfigPane
     ''' Editors come in this order: the Windows identity flag, the starting identity, the lookup
     ''' fields, then the sign-in action's fields.
     ''' </summary>
-    Default Public ReadOnly Property AdminControls(ByVal context As Cybetec.PortalData.DataContext) As System.Collections.ArrayList Implements Cybetec.IPortalAdminableControl.Controls
+    Default Public ReadOnly Property AdminControls(ByVal context As Cybetec.PortalData.DataContext) As System.Collections.ArrayList Implements Cybetec.IPortalAdminableControl.GetAdminFieldList
         Get
             Dim result As New ArrayList
             result.add(New PortalFieldBoolean(context.Item, "IdentityUseWindows", GeneralStartingUseWindows))
@@ -146,7 +146,7 @@ Public Class PortalDomainSelectorConfigPane
         End Set
     End Property
 
-    Default Public ReadOnly Property AdminControls(ByVal context As Cybetec.PortalData.DataContext) As System.Collections.ArrayList Implements Cybetec.IPortalAdminableControl.Controls
+    Default Public ReadOnly Property AdminControls(ByVal context As Cybetec.PortalData.DataContext) As System.Collections.ArrayList Implements Cybetec.IPortalAdminableControl.GetAdminFieldList
 
         Get
             Dim result As New ArrayList
@@ -193,7 +193,7 @@ Public Class PortalDomainUserRoleConfigPane
         End Set
     End Property
 
-    Default Public ReadOnly Property AdminControls(ByVal context As Cybetec.PortalData.DataContext) As System.Collections.ArrayList Implements Cybetec.IPortalAdminableControl.Controls
+    Default Public ReadOnly Property AdminControls(ByVal context As Cybetec.PortalData.DataContext) As System.Collections.ArrayList Implements Cybetec.IPortalAdminableControl.GetAdminFieldList
         Get
             Dim result As New ArrayList
 
@@ -236,7 +236,7 @@ Public Class PortalDomainSitePane
         End Set
     End Property
 
-    Default Public ReadOnly Property AdminControls(ByVal context As Cybetec.PortalData.DataContext) As System.Collections.ArrayList Implements Cybetec.IPortalAdminableControl.Controls
+    Default Public ReadOnly Property AdminControls(ByVal context As Cybetec.PortalData.DataContext) As System.Collections.ArrayList Implements Cybetec.IPortalAdminableControl.GetAdminFieldList
         Get
             Dim result As New ArrayList
 

@@ -68,7 +68,7 @@ Public Class Portal
 
     <WebMethod(Description:="Get the list of Sites for a Site Domain")> _
     Public Function Sites(ByVal SiteDomain As String) As String()
-        Dim Domain As PortalSites.DomainInfo = PortalSites.Domains.Item(SiteDomain)
+        Dim Domain As PortalSites.DomainInfo = PortalSites.Domains(SiteDomain)
         If Domain IsNot Nothing Then
             Return Domain.Sites.ToStringArray
         End If
@@ -85,7 +85,7 @@ Public Class Portal
                             , ByVal CopySiteRemoteUsername As String _
                             , ByVal CopySiteRemotePassword As String _
                             ) As Boolean
-        Dim Domain As PortalSites.DomainInfo = PortalSites.Domains.Item(SiteDomain)
+        Dim Domain As PortalSites.DomainInfo = PortalSites.Domains(SiteDomain)
         If Domain IsNot Nothing Then
             Dim SourceSite As PortalSites.SiteInfo = Nothing
             Dim SourceItemData As System.Xml.XmlNode = Nothing
@@ -117,15 +117,15 @@ Public Class Portal
                     If DomainCopyFrom Is Nothing Then
                         Throw New Exception(String.Format("Site could not be copied. Source domain '{0}' does not exist.", CopySiteDomain))
                     End If
-                    SourceSite = DomainCopyFrom.Sites.Item(CopySiteName)
+                    SourceSite = DomainCopyFrom.Sites(CopySiteName)
                     If CopySiteItemName = "" Then
                         CopySiteItemName = CopySiteName
                     End If
                     If SourceSite Is Nothing Then
                         Throw New Exception(String.Format("Site could not be copied. Source site '{0}' does not exist.", CopySiteName))
                     End If
-                    Dim SourceItemRepository As IPortalItemRepository = SourceSite.Items(Nothing, False)
-                    SourceItem = SourceItemRepository.Item(CopySiteItemName)
+                    Dim SourceItemRepository As IPortalItemRepository = SourceSite.PortalItems(Nothing, False)
+                    SourceItem = SourceItemRepository(CopySiteItemName)
                 ElseIf CopySiteItemName <> "" Then
                     Dim MemoryRepository As New PortalItemRepositoryMemory()
                     MemoryRepository.RelatedRepositories.Add(PortalSites.StandardItems)
@@ -143,7 +143,7 @@ Public Class Portal
                     End If
                     If SourceItem IsNot Nothing Then
                         Dim CopyItem As IPortalItem
-                        Dim RepositorySite As IPortalItemRepository = Site.Items(Nothing, False)
+                        Dim RepositorySite As IPortalItemRepository = Site.PortalItems(Nothing, False)
                         CopyItem = PortalItemHelper.ImportCopyWithChildren(RepositorySite, SourceItem, False, Inheritance.ConnectAll)
                         If RepositorySite.Collection IsNot Nothing Then
                             RepositorySite.Collection.AttachChild(CopyItem)
@@ -152,7 +152,7 @@ Public Class Portal
                         PortalItemHelper.SaveRecursive(CopyItem)
                     ElseIf SourceItemData IsNot Nothing Then
                         Dim CopyItem As IPortalItem
-                        Dim RepositorySite As IPortalItemRepository = Site.Items(Nothing, False)
+                        Dim RepositorySite As IPortalItemRepository = Site.PortalItems(Nothing, False)
                         CopyItem = PortalItemHelper.ImportFromXML(RepositorySite, Nothing, CType(SourceItemData, System.Xml.XmlElement), True, Inheritance.ConnectAll)
                         If RepositorySite.Collection IsNot Nothing Then
                             RepositorySite.Collection.AttachChild(CopyItem)
@@ -173,7 +173,7 @@ Public Class Portal
                     Domain.Sites.Remove(Site)
                     Throw New Exception(String.Format("Could not save domain '{0}' to create site '{1}'.", Domain.Name, SiteName))
                 End If
-                RepositorySite = Site.Items(Nothing, False)
+                RepositorySite = Site.PortalItems(Nothing, False)
                 If RepositorySite Is Nothing Then
                     Throw New Exception(String.Format("Could not get items for site '{0}.{1}'.", Domain.Name, SiteName))
                 End If
@@ -199,9 +199,9 @@ Public Class Portal
 
     <WebMethod(Description:="Remove a Site from a Domain"), PortalAction.Invokable(Title:="Remove a Site")> _
     Public Function RemoveSite(ByVal SiteDomain As String, ByVal SiteName As String) As Boolean
-        Dim Domain As PortalSites.DomainInfo = PortalSites.Domains.Item(SiteDomain)
+        Dim Domain As PortalSites.DomainInfo = PortalSites.Domains(SiteDomain)
         If Domain Is Nothing Then
-            Dim Site As PortalSites.SiteInfo = PortalSites.Sites.Item(SiteName)
+            Dim Site As PortalSites.SiteInfo = PortalSites.Sites(SiteName)
             If Site IsNot Nothing Then
                 Domain = Site.Domain
                 SiteName = Site.Name
@@ -226,12 +226,12 @@ Public Class Portal
                                     , ByVal Description As String _
                                     , ByVal status As String _
                                     ) As Boolean
-        Dim Domain As PortalSites.DomainInfo = PortalSites.Domains.Item(SiteDomain)
+        Dim Domain As PortalSites.DomainInfo = PortalSites.Domains(SiteDomain)
         Dim Site As PortalSites.SiteInfo
         If Domain Is Nothing Then
-            Site = PortalSites.Sites.Item(SiteName)
+            Site = PortalSites.Sites(SiteName)
         Else
-            Site = Domain.Sites.Item(SiteName)
+            Site = Domain.Sites(SiteName)
         End If
         If Site IsNot Nothing Then
             Site.Description = Description
@@ -249,12 +249,12 @@ Public Class Portal
 
     <WebMethod(Description:="Correct all known site issues"), PortalAction.Invokable(Title:="Repair site configuration")> _
     Public Function FixSite(ByVal SiteDomain As String, ByVal SiteName As String) As Boolean
-        Dim Domain As PortalSites.DomainInfo = PortalSites.Domains.Item(SiteDomain)
+        Dim Domain As PortalSites.DomainInfo = PortalSites.Domains(SiteDomain)
         Dim Site As PortalSites.SiteInfo
         If Domain Is Nothing Then
-            Site = PortalSites.Sites.Item(SiteName)
+            Site = PortalSites.Sites(SiteName)
         Else
-            Site = Domain.Sites.Item(SiteName)
+            Site = Domain.Sites(SiteName)
         End If
         If Site IsNot Nothing Then
             Site.CheckIntegrity(True)
@@ -266,11 +266,11 @@ Public Class Portal
 
     <WebMethod(Description:="Get Portal Item Data")> _
     Public Function GetPortalItemData(ByVal SiteDomain As String, ByVal SiteName As String, ByVal ItemName As String, ByVal IncludeChildren As Boolean, ByVal InheritedSettings As Boolean) As System.Xml.XmlNode
-        Dim Domain As PortalSites.DomainInfo = PortalSites.Domains.Item(SiteDomain)
+        Dim Domain As PortalSites.DomainInfo = PortalSites.Domains(SiteDomain)
         If Domain IsNot Nothing Then
-            Dim PortalSite As PortalSites.SiteInfo = Domain.Sites.Item(SiteName)
+            Dim PortalSite As PortalSites.SiteInfo = Domain.Sites(SiteName)
             If PortalSite IsNot Nothing Then
-                Dim SiteRepository As IPortalItemRepository = PortalSite.Items(Nothing, False)
+                Dim SiteRepository As IPortalItemRepository = PortalSite.PortalItems(Nothing, False)
                 If ItemName = "" Then
                     ItemName = SiteName
                 End If
@@ -288,11 +288,11 @@ Public Class Portal
     <WebMethod(Description:="Get Portal Item Children")> _
     Public Function GetPortalItemChildren(ByVal SiteDomain As String, ByVal SiteName As String, ByVal ItemName As String) As String()
         Dim Doc As New System.Xml.XmlDocument()
-        Dim Domain As PortalSites.DomainInfo = PortalSites.Domains.Item(SiteDomain)
+        Dim Domain As PortalSites.DomainInfo = PortalSites.Domains(SiteDomain)
         If Domain IsNot Nothing Then
-            Dim PortalSite As PortalSites.SiteInfo = Domain.Sites.Item(SiteName)
+            Dim PortalSite As PortalSites.SiteInfo = Domain.Sites(SiteName)
             If PortalSite IsNot Nothing Then
-                Dim SiteRepository As IPortalItemRepository = PortalSite.Items(Nothing, False)
+                Dim SiteRepository As IPortalItemRepository = PortalSite.PortalItems(Nothing, False)
                 If ItemName = "" Then
                     ItemName = SiteName
                 End If
@@ -313,11 +313,11 @@ Public Class Portal
                                     , ByVal SiteName As String _
                                     , ByVal ItemRootName As String _
                                     , ByVal Item As System.Xml.XmlNode) As Boolean
-        Dim Domain As PortalSites.DomainInfo = PortalSites.Domains.Item(SiteDomain)
+        Dim Domain As PortalSites.DomainInfo = PortalSites.Domains(SiteDomain)
         If Domain IsNot Nothing Then
-            Dim PortalSite As PortalSites.SiteInfo = Domain.Sites.Item(SiteName)
+            Dim PortalSite As PortalSites.SiteInfo = Domain.Sites(SiteName)
             If PortalSite IsNot Nothing Then
-                Dim SiteRepository As IPortalItemRepository = PortalSite.Items(Nothing, False)
+                Dim SiteRepository As IPortalItemRepository = PortalSite.PortalItems(Nothing, False)
                 If SiteRepository IsNot Nothing Then
                     Dim Newitem As IPortalItem = PortalItemHelper.ImportFromXML(SiteRepository, SiteRepository, CType(Item, System.Xml.XmlElement), True, Inheritance.ConnectAll)
                     If Newitem IsNot Nothing Then
@@ -338,16 +338,16 @@ Public Class Portal
     End Function
 
     Private Function FindSite(ByVal SiteDomain As String, ByVal SiteName As String) As PortalSites.SiteInfo
-        Dim Domain As PortalSites.DomainInfo = PortalSites.Domains.Item(SiteDomain)
+        Dim Domain As PortalSites.DomainInfo = PortalSites.Domains(SiteDomain)
         Dim Site As PortalSites.SiteInfo
         If Domain Is Nothing Then
-            Site = PortalSites.Sites.Item(SiteName)
+            Site = PortalSites.Sites(SiteName)
             If Site IsNot Nothing Then
                 Domain = Site.Domain
                 SiteName = Site.Name
             End If
         Else
-            Site = Domain.Sites.Item(SiteName)
+            Site = Domain.Sites(SiteName)
         End If
         Return Site
     End Function

@@ -23,7 +23,7 @@ Public Class PortalActionPane
     Protected m_isEnabled As Boolean = True
     ''' <summary>
     ''' Shared, so one PortalAction instance serves every pane of this type. Per-pane values go
-    ''' through the DataContext passed on each call (Value, PerformAction, PreventAsyncLink,
+    ''' through the DataContext passed on each call (ActionType, PerformAction, PreventAsyncLink,
     ''' GetAdminFieldList), not through fields of the action.
     ''' </summary>
     Protected Shared m_action As New PortalAction("Action", FieldGroups.ActionClick)
@@ -47,7 +47,7 @@ Public Class PortalActionPane
     ''' <summary>
     ''' Gets a list of editable design-time properties.
     ''' </summary>
-    ReadOnly Property GetAdminFieldList(ByVal context As PortalData.DataContext) As System.Collections.ArrayList
+    ReadOnly Property GetAdminFieldList(ByVal context As PortalData.DataContext) As System.Collections.ArrayList Implements IPortalAdminableControl.GetAdminFieldList
         Get
 
             Dim fields As System.Collections.ArrayList = New System.Collections.ArrayList
@@ -149,7 +149,7 @@ Public Class PortalActionPane
     ''' <summary>
     ''' The item that is to be used.
     ''' </summary>
-    Public Property DataField() As String
+    Public Property DataField() As String Implements IDataPane.DataField
         Get
             Return PaneContext.Item.Value("DataField", "")
         End Get
@@ -163,17 +163,17 @@ Public Class PortalActionPane
     ''' Backed by the shared action, keyed by PaneContext. A Nothing PaneContext is passed
     ''' straight through.
     ''' </summary>
-    Public Property DataType() As String
+    Public Property DataType() As String Implements IDataPane.DataType
         Get
-            Return m_action.Value(PaneContext)
+            Return m_action(PaneContext)
         End Get
         Set(ByVal Value As String)
-            m_action.Value(PaneContext) = Value
+            m_action(PaneContext) = Value
         End Set
     End Property
 
 
-    Public Property Value() As Object
+    Public Property Value() As Object Implements IDataPane.Value
         Get
         End Get
         Set(ByVal Value As Object)
@@ -181,21 +181,13 @@ Public Class PortalActionPane
     End Property
 
 
-    ReadOnly Property ValueExists() As Boolean
+    ReadOnly Property ValueExists() As Boolean Implements IDataPane.ValueExists
         Get
         End Get
     End Property
 
 
-    Public Property MinValue() As Object
-        Get
-        End Get
-        Set(ByVal Value As Object)
-        End Set
-    End Property
-
-
-    Public Property MaxValue() As Object
+    Public Property MinValue() As Object Implements IDataPane.MinValue
         Get
         End Get
         Set(ByVal Value As Object)
@@ -203,7 +195,15 @@ Public Class PortalActionPane
     End Property
 
 
-    Public Property Hide() As IDataPane.ItemStates
+    Public Property MaxValue() As Object Implements IDataPane.MaxValue
+        Get
+        End Get
+        Set(ByVal Value As Object)
+        End Set
+    End Property
+
+
+    Public Property Hide() As IDataPane.ItemStates Implements IDataPane.Hide
         Get
             Return IDataPaneHelper.Hide(PaneContext.Item)
         End Get
@@ -213,7 +213,7 @@ Public Class PortalActionPane
     End Property
 
 
-    Public Property ItemState() As IDataPane.ItemStates
+    Public Property ItemState() As IDataPane.ItemStates Implements IDataPane.ItemState
         Get
             Return m_itemState
         End Get
@@ -223,7 +223,7 @@ Public Class PortalActionPane
     End Property
 
 
-    Public Property DataWriteable() As Boolean
+    Public Property DataWriteable() As Boolean Implements IDataPane.DataWriteable
         Get
             Return m_dataWriteable
         End Get
@@ -233,7 +233,7 @@ Public Class PortalActionPane
     End Property
 
 
-    Public Property DataReadable() As Boolean
+    Public Property DataReadable() As Boolean Implements IDataPane.DataReadable
         Get
             Return m_dataReadable
         End Get
@@ -243,7 +243,7 @@ Public Class PortalActionPane
     End Property
 
 
-    Public Property Enabled() As Boolean
+    Public Property Enabled() As Boolean Implements IDataPane.Enabled
         Get
             Return m_isEnabled
         End Get
@@ -252,7 +252,7 @@ Public Class PortalActionPane
         End Set
     End Property
 
-    Public Event Command As ICommandPane.CommandEventHandler
+    Public Event Command As ICommandPane.CommandEventHandler Implements ICommandPane.Command
 
     ''' <summary>
     ''' Listeners on Command run before the data item receives the command. A missing context
@@ -270,7 +270,7 @@ Public Class PortalActionPane
         End If
     End Sub
 
-    Public Event Change As IDataPane.ChangeEventHandler
+    Public Event Change As IDataPane.ChangeEventHandler Implements IDataPane.Change
     Public Overridable Sub OnChange(ByVal sender As Object, ByVal e As System.EventArgs) Implements IDataPane.OnChange
         Dim Context As PortalData.DataContext = Me.PaneContext
 

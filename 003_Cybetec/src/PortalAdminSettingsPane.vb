@@ -81,7 +81,7 @@ Friend Class PortalAdminSettingsPane
     ''' These are the fields for this pane's own settings: the tab pane's fields, the two selector
     ''' names, and the Hide flags that GetAdminFieldList and CreateChildControls read.
     ''' </summary>
-    Private ReadOnly Property AdminFieldsFor(ByVal context As DataContext) As System.Collections.ArrayList
+    Private ReadOnly Property AdminFieldsFor(ByVal context As DataContext) As System.Collections.ArrayList Implements IPortalAdminableControl.GetAdminFieldList
         Get
             Dim fields As New ArrayList
 
@@ -291,7 +291,7 @@ Friend Class PortalAdminSettingsPane
         ''' With checkOnly set, nothing happens. Otherwise clicking a tab switches the pane to that
         ''' group.
         ''' </summary>
-        Public Overrides Sub PerformAction(ByVal context As DataContext, ByVal collection As DataCollection, Optional ByVal checkOnly As Boolean = False, Optional ByRef preventAsync As Boolean = False)
+        Public Overrides Sub PerformAction(ByVal context As DataContext, Optional ByVal collection As DataCollection = Nothing, Optional ByVal checkOnly As Boolean = False, Optional ByRef preventAsync As Boolean = False)
             If Not checkOnly Then
                 SettingsPane.ChangeSelectedGroup(Name)
             End If

@@ -209,7 +209,7 @@ Public Class PortalAdminSitePane
         LoadPageFrame()
     End Sub
 
-    Public ReadOnly Property GetSubItemAdminFieldList(ByVal item As Cybetec.IPortalItem, ByVal context As Cybetec.PortalData.DataContext) As System.Collections.ArrayList
+    Public ReadOnly Property GetSubItemAdminFieldList(ByVal item As Cybetec.IPortalItem, ByVal context As Cybetec.PortalData.DataContext) As System.Collections.ArrayList Implements IPortalAdminableContainer.GetSubItemAdminFieldList
         Get
             Dim col As New ArrayList
             ' Only an adminable admin item gets the collapse button; otherwise the list is empty.

@@ -53,7 +53,7 @@ Public Class PortalAtlasPane
     ''' </summary>
     Public ReadOnly Property GetAdminFieldList( _
          ByVal context As PortalData.DataContext _
-         ) As ArrayList
+         ) As ArrayList Implements IPortalAdminableControl.GetAdminFieldList
         Get
             ' Admin code can ask for fields before Load, so the children are built on demand
             ' here.
@@ -78,7 +78,7 @@ Public Class PortalAtlasPane
     Public ReadOnly Property GetSubItemAdminFieldList( _
             ByVal item As IPortalItem, _
             ByVal context As PortalData.DataContext _
-            ) As ArrayList
+            ) As ArrayList Implements IPortalAdminableContainer.GetSubItemAdminFieldList
         Get
             EnsureChildControls()
             If Not m_layoutPane Is Nothing Then
@@ -121,7 +121,7 @@ Public Class PortalAtlasPane
     End Sub
 #End Region
 
-    Public Property ShowMode() As ISubLayoutPane.ShowModeTypes
+    Public Property ShowMode() As ISubLayoutPane.ShowModeTypes Implements ISubLayoutPane.ShowMode
         Get
             Return m_showMode
         End Get

@@ -50,7 +50,7 @@ Friend Class PortalChart
     Public Shared DataValuesColorValues As New FieldDescriptor(FieldGroups.DataValues, "Color Values", 40)
     Public Shared DataValuesLabelsValues As New FieldDescriptor(FieldGroups.DataValues, "Label Values", 50)
 
-    Public ReadOnly Property GetAdminFieldList(ByVal context As DataContext) As ArrayList
+    Public ReadOnly Property GetAdminFieldList(ByVal context As DataContext) As ArrayList Implements IPortalAdminableControl.GetAdminFieldList
         Get
             Dim fields As New ArrayList
 

@@ -138,6 +138,10 @@ Public Class PortalData
         Function UserInRoles(ByVal roles As String) As Boolean
             Return PortalUser.IsInRoles(roles, Item, 0)
         End Function
+        ' for expressions, such as the password hash "{=MD5String(Salt+Password)}"
+        Function MD5String(ByVal value As String) As String
+            Return PortalHelper.MD5String(value)
+        End Function
         Public Property ParentContext() As PortalData.DataContext
             Get
                 Return m_parentContext
@@ -270,7 +274,7 @@ Public Class PortalData
         End Property
 
         Public Function RelatedItem(ByVal itemname As String) As IPortalItem
-            Return RelatedRepository.Item(itemname)
+            Return RelatedRepository(itemname)
         End Function
 
         ''' <summary>
@@ -300,7 +304,7 @@ Public Class PortalData
             Dim parts() As String = ItemName.Split(New Char() {"."c})
 
             If parts.Length >= 3 Then
-                domain = PortalSites.Sites.Domains.Item(parts(parts.Length - 3))
+                domain = PortalSites.Sites.Domains(parts(parts.Length - 3))
             ElseIf Not Item Is Nothing AndAlso Not Item.Repository Is Nothing Then
                 If Not Item.Repository.SiteInfo Is Nothing Then
                     domain = Item.Repository.SiteInfo.Domain
@@ -316,18 +320,18 @@ Public Class PortalData
                 If domain Is Nothing Then Return Nothing
                 siteInfo = domain.Sites(parts(parts.Length - 2))
                 If siteInfo Is Nothing Then Return Nothing
-                rep = siteInfo.Repository
+                rep = siteInfo.PortalItems(Nothing)
             Else
                 rep = Item.Repository.RelatedRepositories("Self")
             End If
 
             If rep Is Nothing Then Return Nothing
 
-            Return rep.Item(parts(parts.Length - 1))
+            Return rep(parts(parts.Length - 1))
         End Function
 
         Public Function GetQualifiedSiteName(ByVal SiteName As String) As String
-            Dim info As PortalSites.SiteInfo = PortalSites.Sites.Item(SiteName)
+            Dim info As PortalSites.SiteInfo = PortalSites.Sites(SiteName)
 
             ' Try for an existing name as given.
             If Not info Is Nothing Then Return info.QualifiedName
@@ -1430,7 +1434,7 @@ Public Class PortalData
         ''' from (for "#shared"), the provider's own fields, and then a build status. If the build
         ''' reported errors, they are shown instead of "Empty" or "Success".
         ''' </summary>
-        Public Shared Function GetAdminFieldList(ByVal item As IPortalItem, ByVal context As DataContext, ByVal getOnly As Boolean) As System.Collections.IList
+        Public Shared Function GetAdminFieldList(ByVal item As IPortalItem, ByVal context As DataContext, Optional ByVal getOnly As Boolean = False) As System.Collections.IList
             Dim fieldList As New System.Collections.ArrayList()
             fieldList.Add(GetDataProvidersChoice(item, context, "DataProvider", DataSourceSourceProvider, False))
 

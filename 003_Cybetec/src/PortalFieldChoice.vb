@@ -40,6 +40,8 @@ Public Class PortalFieldChoice
             m_comboBoxCtrl.EnableViewStateStorageOfItems = False
             m_comboBoxCtrl.ID = ControlID
             m_comboBoxCtrl.SharedValuesKey = SharedValuesKey
+            ' The shared list, which PortalValues_js.aspx?id=<key> sends to the browser.
+            If SharedValuesKey <> "" Then System.Web.HttpRuntime.Cache("ListData_" & SharedValuesKey) = New PortalFieldChoicePane.CachedData(m_comboBoxCtrl.Items)
             m_comboBoxCtrl.ToolTip = Hint
 
             If Not Enabled Then

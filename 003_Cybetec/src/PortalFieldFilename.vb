@@ -35,6 +35,25 @@ Public Class PortalFieldFilename
         ''' combined by name, not by range.
         ''' </summary>
         ShowThumbnail = &H10
+        ShowAreaName = ShowArea
+        ShowFolderName = ShowPath
+        ShowExtension = &H10000
+
+        ' how the field is laid out and what it accepts
+        OptionalField = &H20000
+        InputOnLeft = &H40000
+        Scriptable = &H80000
+        Scripted = &H100000
+        Selectors = &H200000
+        TargetName = &H400000
+        URL = &H800000
+        CommaSeparated = &H1000000
+        CustomSeparated2 = &H2000000
+        LinkInline = &H4000000
+        using_pickername = &H8000000
+        link_file = &H10000000
+        allow_paste = &H20000000
+        allow_upload = &H40000000
 
         DefaultOptions = AllowDirectEdit Or AllowWizardEdit Or SaveAsResourceURL Or ShowIcon Or ShowFilename
     End Enum

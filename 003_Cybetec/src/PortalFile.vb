@@ -375,7 +375,7 @@ Public Class PortalFile
                     iErrorNumber = "102"
                 Catch ex As IO.IOException
                     iErrorNumber = "101"
-                Catch ex As Security.SecurityException
+                Catch ex As System.Security.SecurityException
                     iErrorNumber = "103"
                 Catch ex As Exception
                     iErrorNumber = "110"
@@ -416,7 +416,7 @@ Public Class PortalFile
                         sErrorNumber = "102"
                     Catch ex As IO.IOException
                         sErrorNumber = "101"
-                    Catch ex As Security.SecurityException
+                    Catch ex As System.Security.SecurityException
                         sErrorNumber = "103"
                     Catch ex As Exception
                         sErrorNumber = "110"

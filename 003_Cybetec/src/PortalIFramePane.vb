@@ -27,7 +27,7 @@ Class PortalIFramePane
     ''' The setting names added here must match those read by the IFrame* properties below. If they
     ''' differ, edits in admin never reach the frame.
     ''' </summary>
-    Public ReadOnly Property GetAdminFieldList(ByVal context As CybeTec.PortalData.DataContext) As System.Collections.ArrayList
+    Public ReadOnly Property GetAdminFieldList(ByVal context As CybeTec.PortalData.DataContext) As System.Collections.ArrayList Implements IPortalAdminableControl.GetAdminFieldList
         Get
             Dim fields As New System.Collections.ArrayList
             PortalData.DataCollection.CreateScriptableChoice(fields, context.Item, "IFrameUrl", HTMLWindowGeneralURL, context, False, Nothing, False)
@@ -52,7 +52,7 @@ Class PortalIFramePane
     End Function
 
 
-    Public Property DataField() As String
+    Public Property DataField() As String Implements IDataPane.DataField
         Get
             Return PaneContext.Item.Value("DataField", "")
         End Get
@@ -61,7 +61,7 @@ Class PortalIFramePane
         End Set
     End Property
 
-    Public Property Value() As Object
+    Public Property Value() As Object Implements IDataPane.Value
         Get
 
         End Get
@@ -72,21 +72,21 @@ Class PortalIFramePane
     ''' <summary>
     ''' Always False, whatever DataField holds.
     ''' </summary>
-    Public ReadOnly Property ValueExists() As Boolean
+    Public ReadOnly Property ValueExists() As Boolean Implements IDataPane.ValueExists
         Get
             Return False
         End Get
     End Property
 
 
-    Public Property MinValue() As Object
+    Public Property MinValue() As Object Implements IDataPane.MinValue
         Get
 
         End Get
         Set(ByVal Value As Object)
         End Set
     End Property
-    Public Property MaxValue() As Object
+    Public Property MaxValue() As Object Implements IDataPane.MaxValue
         Get
 
         End Get
@@ -95,7 +95,7 @@ Class PortalIFramePane
     End Property
 
 
-    Public Property Hide() As IDataPane.ItemStates
+    Public Property Hide() As IDataPane.ItemStates Implements IDataPane.Hide
         Get
             Return IDataPaneHelper.Hide(PaneContext.Item)
         End Get
@@ -105,7 +105,7 @@ Class PortalIFramePane
     End Property
 
 
-    Public Property ItemState() As IDataPane.ItemStates
+    Public Property ItemState() As IDataPane.ItemStates Implements IDataPane.ItemState
         Get
             Return m_itemState
         End Get
@@ -114,7 +114,7 @@ Class PortalIFramePane
         End Set
     End Property
 
-    Public Property DataWriteable() As Boolean
+    Public Property DataWriteable() As Boolean Implements IDataPane.DataWriteable
         Get
             Return m_dataWriteable
         End Get
@@ -123,7 +123,7 @@ Class PortalIFramePane
         End Set
     End Property
 
-    Public Property DataReadable() As Boolean
+    Public Property DataReadable() As Boolean Implements IDataPane.DataReadable
         Get
             Return m_dataReadable
         End Get
@@ -134,7 +134,7 @@ Class PortalIFramePane
 
 
     Dim m_enabled As Object = True
-    Public Property Enabled() As Boolean
+    Public Property Enabled() As Boolean Implements IDataPane.Enabled
         Get
             ' A DataItem whose ItemID is -4 always reports disabled, whatever was assigned to
             ' Enabled.
@@ -151,7 +151,7 @@ Class PortalIFramePane
     End Sub
 
 
-    Public Event Command As ICommandPane.CommandEventHandler
+    Public Event Command As ICommandPane.CommandEventHandler Implements ICommandPane.Command
     ''' <summary>
     ''' Nothing happens without a context. Listeners on Command hear it first, then it is forwarded
     ''' to the DataItem if that item implements IPortalCommandItem.
@@ -165,7 +165,7 @@ Class PortalIFramePane
         End If
     End Sub
 
-    Public Event Change As IDataPane.ChangeEventHandler
+    Public Event Change As IDataPane.ChangeEventHandler Implements IDataPane.Change
     ''' <summary>
     ''' Raises Change with EventArgs.Empty rather than the incoming e. It is skipped when there is
     ''' no context.
@@ -176,7 +176,7 @@ Class PortalIFramePane
         RaiseEvent Change(Me, EventArgs.Empty)
     End Sub
 
-    Public Property DataType() As String
+    Public Property DataType() As String Implements IDataPane.DataType
         Get
             ' Always "text". The setter ignores what is assigned.
             Return "text"

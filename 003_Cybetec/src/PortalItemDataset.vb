@@ -223,14 +223,14 @@ Public Class PortalItemDataset
 		End Set
 	End Property
 
-	Public Overrides Property ItemRoles(ByVal which As ItemRoleType) As String
+	Public Overrides Property ItemRoles(ByVal which As Integer) As String
 		Get
 			Select Case which
-				Case ItemRoleType.View
+				Case IPortalItem.Roles.ROLE_ACCESS
 					Return m_itemSettings.GetStringSetting("PI_View")
-				Case ItemRoleType.Admin
+				Case IPortalItem.Roles.ROLE_ADMIN
 					Return m_itemSettings.GetStringSetting("PI_Admin")
-				Case ItemRoleType.Edit
+				Case IPortalItem.Roles.ROLE_EDIT
 					Return m_itemSettings.GetStringSetting("PI_Edit")
 				Case Else
 					Return ""
@@ -238,11 +238,11 @@ Public Class PortalItemDataset
 		End Get
 		Set(ByVal Value As String)
 			Select Case which
-				Case ItemRoleType.View
+				Case IPortalItem.Roles.ROLE_ACCESS
 					m_itemSettings.SetSetting("PI_View", Value)
-				Case ItemRoleType.Admin
+				Case IPortalItem.Roles.ROLE_ADMIN
 					m_itemSettings.SetSetting("PI_Admin", Value)
-				Case ItemRoleType.Edit
+				Case IPortalItem.Roles.ROLE_EDIT
 					m_itemSettings.SetSetting("PI_Edit", Value)
 			End Select
 		End Set

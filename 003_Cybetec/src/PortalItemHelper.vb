@@ -49,7 +49,7 @@ Public Class PortalItemHelper
         End If
 
         If itemPane IsNot Nothing AndAlso TypeOf (itemPane) Is System.Web.UI.Control Then
-            itemPane.ID = PortalHelper.PaneID("p", context.Item, Nothing)
+            itemPane.ID = PortalHelper.PaneID("p", context.Item)
             If parentCtrl IsNot Nothing AndAlso TypeOf (parentCtrl) Is System.Web.UI.Control Then
                 parentCtrl.Controls.Add(itemPane)
             End If
@@ -133,7 +133,7 @@ Public Class PortalItemHelper
         Return list
     End Function
 
-    Public Shared Function ImportCopyWithChildren(ByVal destItem As IPortalItem, ByVal itemlist As IList, ByVal save As Boolean, ByVal connect As Inheritance) As IList
+    Public Shared Function ImportCopyWithChildren(ByVal destItem As IPortalItem, ByVal itemlist As IList, ByVal save As Boolean, Optional ByVal connect As Inheritance = Inheritance.ConnectAll) As IList
 
         Dim list = ImportCopyWithChildrenRecursive(destItem, itemlist, save)
         ' Inheritance is connected once, after the whole copy exists. ConnectMissing then finds
@@ -463,7 +463,7 @@ Public Class PortalItemHelper
 
     End Function
 
-    Public Shared Function ConnectInheritance(ByVal item As IPortalItem, ByVal connect As Inheritance) As Boolean
+    Public Shared Function ConnectInheritance(ByVal item As IPortalItem, Optional ByVal connect As Inheritance = Inheritance.ConnectAll) As Boolean
         'ITEMS ARE THREATED AS TREE INSTEAD OF TYPEDEF IN THE CASE OF INHERITANCE
 
         If connect <> Inheritance.NoConnect AndAlso item.InheritsFrom Is Nothing AndAlso item.InheritsFromName <> "" Then

@@ -388,7 +388,7 @@ Public MustInherit Class PortalItemRepositoryBase
     End Sub
 
     '- get item by name
-    Public Property ItemByName(ByVal Name As String) As IPortalItem
+    Public Property ItemByName(ByVal Name As String) As IPortalItem Implements IPortalItemRepository.ItemByName
         Get
             Return GetItem(Name)
         End Get

@@ -572,7 +572,7 @@ Public MustInherit Class PortalItemRepositoryDataset
     ''' Setting renames the value and attaches it without removing an existing item of the same
     ''' name. GetItem then returns whichever comes first in the list.
     ''' </summary>
-    Public Property ItemByName(ByVal Name As String) As IPortalItem
+    Public Property ItemByName(ByVal Name As String) As IPortalItem Implements IPortalItemRepository.ItemByName
         Set(ByVal Value As IPortalItem)
             Value.ItemName = Name
             Call Me.AttachItem(Value)

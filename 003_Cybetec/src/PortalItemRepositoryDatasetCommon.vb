@@ -95,7 +95,7 @@ Partial Public MustInherit Class PortalItemRepositoryDatasetCommon
             End If
 
             Try
-                Dim cs As String = Me.Supported(Me.ProviderName, item, context, "")
+                Dim cs As String = Me.ConnectionString(Me.ProviderName, item, context, "")
                 Dim connection As DbConnection = Me.ProviderFactory.CreateConnection
                 If cs <> "" Then
                     connection.ConnectionString = cs
@@ -237,7 +237,7 @@ Partial Public MustInherit Class PortalItemRepositoryDatasetCommon
     Public Sub AddCMDFields(ByVal fieldlist As IList, ByVal item As IPortalItem, ByVal context As PortalData.DataContext, ByVal settingPrefix As String, ByVal fieldsubgroup As FieldSubGroup, ByVal fieldIndexStart As Integer) Implements IPortalItemRepositoryCMDProvider.AddCMDFields
         Me.AddConnectionFieldList(fieldlist, Me.ProviderName, item, context, "", fieldsubgroup, fieldIndexStart)
         Try
-            Dim cs As String = Me.Supported(Me.ProviderName, item, context, "")
+            Dim cs As String = Me.ConnectionString(Me.ProviderName, item, context, "")
             Dim connection As DbConnection = Me.ProviderFactory.CreateConnection
             connection.ConnectionString = cs
             connection.Open()
@@ -251,7 +251,7 @@ Partial Public MustInherit Class PortalItemRepositoryDatasetCommon
         End Try
     End Sub
     Public Sub ExecuteCMD(ByVal item As IPortalItem, ByVal context As PortalData.DataContext, ByVal settingPrefix As String) Implements IPortalItemRepositoryCMDProvider.ExecuteCMD
-        Dim cs As String = Me.Supported(Me.ProviderName, item, context, "")
+        Dim cs As String = Me.ConnectionString(Me.ProviderName, item, context, "")
         Dim connection As DbConnection = Me.ProviderFactory.CreateConnection
         connection.ConnectionString = cs
         connection.Open()
@@ -394,7 +394,7 @@ Partial Public MustInherit Class PortalItemRepositoryDatasetCommon
     End Function
     ' Fill code
     Protected Overrides Function BuildDataCollection(ByVal paneItem As IPortalItem, ByVal context As PortalData.DataContext, ByVal options As Cybetec.IPortalItemRepository.BuildOptions, ByRef filter As String) As Boolean
-        Dim cs As String = Me.Supported(Me.ProviderName, paneItem, context, "")
+        Dim cs As String = Me.ConnectionString(Me.ProviderName, paneItem, context, "")
         If cs <> "" Then
             Try
                 Dim connection As DbConnection = Me.ProviderFactory.CreateConnection
@@ -452,7 +452,7 @@ Partial Public MustInherit Class PortalItemRepositoryDatasetCommon
     ' Save Code
     Protected Overrides Function SaveDataCollection(ByVal paneItem As IPortalItem, ByVal savedItem As IPortalItem, ByVal context As PortalData.DataContext) As Boolean
         Dim options As New Cybetec.IPortalItemRepository.BuildOptions(RepositoryBuildFlags.AllItems)
-        Dim cs As String = Me.Supported(Me.ProviderName, paneItem, context, "")
+        Dim cs As String = Me.ConnectionString(Me.ProviderName, paneItem, context, "")
         If cs <> "" Then
             Dim connection As DbConnection = Nothing
             Dim delCommand, upCommand, inCommand As DbCommand

@@ -17,7 +17,7 @@ Public Class PortalItemRepositoryDatasetSQLExpress
         ' The DataFile setting is a resource URL, so it is turned into a path for this context
         ' before being attached.
         Dim rurl As New PortalFile.ResourceUrl(context.Site.SiteInfo, dataFile, Nothing)
-        dataFile = rurl.ToString(context)
+        dataFile = rurl.LocalPath(context)
 
         Dim username As String = paneItem.Value(settingPrefix & "DataUserName")
         Dim password As String = paneItem.Value(settingPrefix & "DataPassword")

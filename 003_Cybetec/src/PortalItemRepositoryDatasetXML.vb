@@ -111,8 +111,8 @@ Public Class PortalItemRepositoryDatasetXML
           Else
             fileValue = PortalScript.PortalScriptedValue.EvalToString(fileValue, context, Nothing, Nothing, Nothing)
           End If
-          Dim rudlFile As New PortalFile.ResourceUrl(context.Site.SiteInfo, fileValue, Nothing)
-          fileValue = rudlFile.ToString(context)
+          Dim rudlFile As New PortalFile.ResourceUrl(context.Site.SiteInfo, CStr(fileValue), Nothing)
+          fileValue = rudlFile.LocalPath(context)
         End If
         fileValue = PortalFile.ResolveFilename(fileValue, Me.CreateIfMissing(paneItem))
       End If

@@ -19,6 +19,14 @@ Public Class PortalItemRepositoryMemory
 		m_settingsList.AddRange(commonSettings)
 	End Sub
 
+	''' <summary>
+	''' The common settings given one by one, e.g. New PortalItemRepositoryMemory("UserName", "Password").
+	''' </summary>
+	Public Sub New(ByVal commonSetting As String, ByVal ParamArray moreCommonSettings() As String)
+		m_settingsList.Add(commonSetting)
+		m_settingsList.AddRange(moreCommonSettings)
+	End Sub
+
 	Public Sub New(ByVal SiteInfo As PortalSites.SiteInfo)
 		MyBase.New(SiteInfo)
 	End Sub

@@ -8,7 +8,7 @@ Imports PortalData
 ''' </summary>
 Public Class PortalItemRepositoryReflection
     Inherits PortalItemRepositoryBase
-    Implements IPortalItemRepositoryCMDProvider
+    Implements IPortalItemRepositoryCMDProvider, IDataRepositoryProvider
 
     Public Sub New()
         MyBase.New()
@@ -70,7 +70,7 @@ Public Class PortalItemRepositoryReflection
         Return method.ReflectedType.Name & "." & method.Name
     End Function
 
-    Public Sub AddCMDFields(ByVal fieldlist As System.Collections.IList, ByVal item As IPortalItem, ByVal context As PortalData.DataContext, ByVal settingPrefix As String, ByVal fieldsubgroup As PortalData.FieldSubGroup, ByVal fieldIndex As Integer) Implements IPortalItemRepositoryCMDProvider.AddCMDFields
+    Public Sub AddCMDFields(ByVal fieldlist As System.Collections.IList, ByVal item As IPortalItem, ByVal context As PortalData.DataContext, ByVal settingPrefix As String, ByVal fieldsubgroup As FieldSubGroup, ByVal fieldIndex As Integer) Implements IPortalItemRepositoryCMDProvider.AddCMDFields
         Me.AddMethodFieldList(fieldlist, context, fieldsubgroup, settingPrefix, fieldIndex)
     End Sub
 
@@ -692,7 +692,7 @@ Public Class PortalItemRepositoryReflection
     ''' The insert or update method runs before the base save. Its return value is discarded, and an
     ''' exception from it skips the base save.
     ''' </summary>
-    Public Overrides Function SaveItem(ByVal _item As PortalData.IPortalItem) As IPortalItemRepository.SaveResults
+    Public Overrides Function SaveItem(ByVal _item As IPortalItem) As IPortalItemRepository.SaveResults
         Dim handle As PortalData.DataContext = New DataContext(Me.Context, Me.Context.Item, _item, Me.Context.Pane)
         If (_item.IsNew) Then
             Me.Invoke(handle, "DataInsert")
@@ -707,7 +707,7 @@ Public Class PortalItemRepositoryReflection
     ''' <summary>
     ''' The delete method runs before the base detach; an exception from it skips the detach.
     ''' </summary>
-    Public Overrides Sub DetachItem(ByVal _item As PortalData.IPortalItem)
+    Public Overrides Sub DetachItem(ByVal _item As IPortalItem)
         Me.Invoke(Context, "DataDelete")
         MyBase.DetachItem(_item)
     End Sub

@@ -57,7 +57,7 @@ Public Class PortalDomainSubItemRepository
         ' An empty name, an unknown domain or a domain without an item all return True with
         ' nothing built. Only a missing sub item reports False.
         If domainName <> "" Then
-            Dim domain As PortalSites.DomainInfo = PortalSites.Sites.Domains.item(domainName)
+            Dim domain As PortalSites.DomainInfo = PortalSites.Sites.Domains(domainName)
 
             If domain IsNot Nothing Then
                 Dim domainItem As IPortalItem = domain.DomainItem

@@ -271,7 +271,7 @@ RaiseDeleted:
         End Get
     End Property
 
-    Public Property ItemByName(ByVal Name As String) As IPortalItem
+    Public Property ItemByName(ByVal Name As String) As IPortalItem Implements IPortalItemRepository.ItemByName
         Get
             Return GetItem(Name)
         End Get
@@ -412,9 +412,9 @@ RaiseDeleted:
                 "ItemParentID=" & ParentDBID & "," & _
                 "ItemInherits=" & IIf(InheritsFromItemName <> "", "'" & Replace(InheritsFromItemName, "'", "''") & "'", "null") & "," & _
                 "ItemClassASPFilename='" & Replace(_item_.m_itemPaneClass, "'", "''") & "'," & _
-                "ItemRolesAccess='" & Replace(_item_.Roles(PortalRoleType.Access), "'", "''") & "', " & _
-                "ItemRolesEdit='" & Replace(_item_.Roles(PortalRoleType.Edit), "'", "''") & "', " & _
-                "ItemRolesAdmin='" & Replace(_item_.Roles(PortalRoleType.Admin), "'", "''") & "', " & _
+                "ItemRolesAccess='" & Replace(_item_.ItemRoles(IPortalItem.Roles.ROLE_ACCESS), "'", "''") & "', " & _
+                "ItemRolesEdit='" & Replace(_item_.ItemRoles(IPortalItem.Roles.ROLE_EDIT), "'", "''") & "', " & _
+                "ItemRolesAdmin='" & Replace(_item_.ItemRoles(IPortalItem.Roles.ROLE_ADMIN), "'", "''") & "', " & _
                 "ItemOrder=" & _item_.m_itemIndex & ", " & _
                 "ItemSettingsBLOB=@Settings " & _
                 "WHERE ItemID=" & _item_.m_dbID
@@ -520,9 +520,9 @@ RaiseDeleted:
 
         If Not reader("ItemSettingsBLOB") Is DBNull.Value Then CType(item.ItemSettings, PortalXMLItemSettings).LoadXML(CStr(reader("ItemSettingsBLOB")))
 
-        item.Roles(PortalRoleType.Access) = CType(reader("ItemRolesAccess").ToString, String)
-        item.Roles(PortalRoleType.Edit) = CType(reader("ItemRolesEdit").ToString, String)
-        item.Roles(PortalRoleType.Admin) = CType(reader("ItemRolesAdmin").ToString, String)
+        item.ItemRoles(IPortalItem.Roles.ROLE_ACCESS) = CType(reader("ItemRolesAccess").ToString, String)
+        item.ItemRoles(IPortalItem.Roles.ROLE_EDIT) = CType(reader("ItemRolesEdit").ToString, String)
+        item.ItemRoles(IPortalItem.Roles.ROLE_ADMIN) = CType(reader("ItemRolesAdmin").ToString, String)
 
         item.m_itemIndex = CInt(reader.Item("ItemOrder"))
     End Sub

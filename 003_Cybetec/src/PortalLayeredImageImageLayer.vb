@@ -140,7 +140,7 @@ Public Class PortalLayeredImageImageLayer
                     ' branch below handles it.
                     If Url <> "" AndAlso PortalFile.ResourceUrl.IsResourceUrl(Url) Then
                         Dim ResourceUrlObj As New PortalFile.ResourceUrl(RenderContext.DataContext.Site.siteInfo, Url, Nothing)
-                        Filename = ResourceUrlObj.Resolve(RenderContext.DataContext)
+                        Filename = ResourceUrlObj.LocalPath(RenderContext.DataContext)
                         Url = ""
                     End If
 
@@ -162,7 +162,7 @@ Public Class PortalLayeredImageImageLayer
                     Else
                         If PortalFile.ResourceUrl.IsResourceUrl(Filename) Then
                             Dim ResourceUrlObj As New PortalFile.ResourceUrl(RenderContext.DataContext.Site.siteInfo, Filename, Nothing)
-                            FileUrl = ResourceUrlObj.Resolve(RenderContext.DataContext)
+                            FileUrl = ResourceUrlObj.LocalPath(RenderContext.DataContext)
                         Else
                             FileUrl = Filename
                         End If

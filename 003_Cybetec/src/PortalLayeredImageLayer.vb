@@ -31,7 +31,7 @@ Public Class PortalLayeredImageLayer
     Public Overridable Sub RenderLayer(ByVal rc As PortalLayeredImagePane.RenderContext) Implements IPortalLayeredImageLayer.RenderLayer
     End Sub
 
-    Public Overridable ReadOnly Property GetAdminFieldList(ByVal context As PortalData.DataContext) As System.Collections.ArrayList
+    Public Overridable ReadOnly Property GetAdminFieldList(ByVal context As PortalData.DataContext) As System.Collections.ArrayList Implements IPortalAdminableControl.GetAdminFieldList
         Get
             Dim result As New ArrayList
 
@@ -53,7 +53,7 @@ Public Class PortalLayeredImageLayer
         Return False
     End Function
 
-    Public Property ShowMode() As ISubLayoutPane.ShowModeTypes
+    Public Property ShowMode() As ISubLayoutPane.ShowModeTypes Implements ISubLayoutPane.ShowMode
         Get
             Return m_showMode
         End Get

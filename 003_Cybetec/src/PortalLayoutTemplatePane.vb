@@ -39,7 +39,7 @@ Public Class PortalLayoutTemplatePane
         End Set
     End Property
 
-    Public Property ContainedItem() As IPortalItem Implements IPortalItemControl.ContainedItem
+    Public Property ContainedItem() As IPortalItem
         Get
             Return m_containedItem
         End Get
@@ -51,7 +51,7 @@ Public Class PortalLayoutTemplatePane
     ''' <summary>
     ''' Handed to the sub pane only when child controls are built; may be Nothing.
     ''' </summary>
-    Public Property ContainedCollection() As IList Implements IPortalItemControl.ContainedCollection
+    Public Property ContainedCollection() As IList
         Get
             Return m_containedCollection
         End Get
@@ -60,7 +60,7 @@ Public Class PortalLayoutTemplatePane
         End Set
     End Property
 
-    Public Property ShowMode() As ISubLayoutPane.ShowModeTypes
+    Public Property ShowMode() As ISubLayoutPane.ShowModeTypes Implements ISubLayoutPane.ShowMode
         Get
             Return m_showMode
         End Get
@@ -92,7 +92,7 @@ Public Class PortalLayoutTemplatePane
         RaiseEvent Command(sender, e)
     End Sub
 
-    Public ReadOnly Property GetAdminFieldList(ByVal context As DataContext) As ArrayList
+    Public ReadOnly Property GetAdminFieldList(ByVal context As DataContext) As ArrayList Implements IPortalAdminableControl.GetAdminFieldList
         Get
             Dim ret As New ArrayList
             If Me.PaneContext.Item.IsAdminable Then
@@ -103,7 +103,7 @@ Public Class PortalLayoutTemplatePane
     End Property
 
 
-    Public ReadOnly Property GetSubItemAdminFieldList(ByVal item As IPortalItem, ByVal context As DataContext) As ArrayList
+    Public ReadOnly Property GetSubItemAdminFieldList(ByVal item As IPortalItem, ByVal context As DataContext) As ArrayList Implements IPortalAdminableContainer.GetSubItemAdminFieldList
         Get
             Dim ret As New ArrayList
             If Me.PaneContext.Item.IsAdminable Then

@@ -533,7 +533,7 @@ Public Class PortalMenu
       End Set
     End Property
 
-    Public Overridable ReadOnly Property GetAdminFieldList(ByVal context As PortalData.DataContext) As System.Collections.ArrayList
+    Public Overridable ReadOnly Property GetAdminFieldList(ByVal context As PortalData.DataContext) As System.Collections.ArrayList Implements IPortalAdminableControl.GetAdminFieldList
       Get
         Dim fieldlist As New ArrayList
 

@@ -33,7 +33,7 @@ Public MustInherit Class PortalMenuPane
         End Set
     End Property
 
-    Public Overridable ReadOnly Property GetAdminFieldList(ByVal context As PortalData.DataContext) As ArrayList
+    Public Overridable ReadOnly Property GetAdminFieldList(ByVal context As PortalData.DataContext) As ArrayList Implements IPortalAdminableControl.GetAdminFieldList
         Get
             ' Menu fields use PaneContext.Item, while the clipboard buttons use context.Item.
             ' Paste is offered only when the $AdminCopyNames selector holds a value; Copy Contents
@@ -91,7 +91,7 @@ Public MustInherit Class PortalMenuPane
         PortalItemHelper.PasteFromClipboard(PaneContext, Nothing)
     End Sub
 
-    Public Overridable ReadOnly Property GetSubItemAdminFieldList(ByVal item As IPortalItem, ByVal context As PortalData.DataContext) As System.Collections.ArrayList
+    Public Overridable ReadOnly Property GetSubItemAdminFieldList(ByVal item As IPortalItem, ByVal context As PortalData.DataContext) As System.Collections.ArrayList Implements IPortalAdminableContainer.GetSubItemAdminFieldList
         Get
             Dim fields As New ArrayList
 
@@ -240,7 +240,7 @@ SkipRenderMenu:
 
     Private m_showmode As ISubLayoutPane.ShowModeTypes
 
-    Public Property ShowMode() As ISubLayoutPane.ShowModeTypes
+    Public Property ShowMode() As ISubLayoutPane.ShowModeTypes Implements ISubLayoutPane.ShowMode
         Get
             Return m_showmode
         End Get

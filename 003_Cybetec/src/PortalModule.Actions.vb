@@ -321,7 +321,7 @@ Public Class PortalAction
                 If (Not context.Site Is Nothing) AndAlso (Not context.Site.SiteInfo Is Nothing) Then
                     actionsitefield.addItem(0, "(Current Site)", "")
                     actionsitefield.addItem(1, "---- Sites -------------------", "_00")
-                    For Each chksite As PortalSites.SiteInfo In context.Site.SiteInfo.Domain.Sites()
+                    For Each chksite As PortalSites.SiteInfo In context.Site.SiteInfo.Domain.Sites
                         If (Not chksite.Internal) AndAlso (Not chksite.Name = "Domain") Then
                             actionsitefield.addItem(n, chksite.QualifiedName, chksite.QualifiedName)
                             n = n + 1
@@ -354,7 +354,7 @@ Public Class PortalAction
                     failuresitefield.addItem(0, "(Current Site)", "")
                     failuresitefield.addItem(1, "---- Sites -------------------", "_00")
 
-                    For Each chksite As PortalSites.SiteInfo In context.Site.SiteInfo.Domain.Sites()
+                    For Each chksite As PortalSites.SiteInfo In context.Site.SiteInfo.Domain.Sites
                         If (Not chksite.Internal) AndAlso (Not chksite.Name = "Domain") Then
                             failuresitefield.addItem(n, chksite.QualifiedName, chksite.QualifiedName)
                             n = n + 1
@@ -450,7 +450,7 @@ Public Class PortalAction
             If (TypeOf mfilename Is String) AndAlso (Not mfilename = "") Then
                 If (PortalFile.ResourceUrl.IsResourceUrl(mfilename)) Then
                     Dim resourceurl As New PortalFile.ResourceUrl(context.Site.SiteInfo, mfilename)
-                    mfilename = resourceurl.Value(context)
+                    mfilename = resourceurl.LocalPath(context)
                 End If
                 attachment = New System.Net.Mail.Attachment(mfilename, mtype)
                 If (Not attachment.Name Is Nothing) Then
@@ -483,7 +483,7 @@ Public Class PortalAction
     ''' inline links, login, logout and exports always set it. Other actions set it only when
     ''' their success or failure site differs from the current site.
     ''' </summary>
-    Public Overridable Sub PerformAction(ByVal context As DataContext, ByVal collection As DataCollection, Optional ByVal checkOnly As Boolean = False, Optional ByRef preventAsync As Boolean = False)
+    Public Overridable Sub PerformAction(ByVal context As DataContext, Optional ByVal collection As DataCollection = Nothing, Optional ByVal checkOnly As Boolean = False, Optional ByRef preventAsync As Boolean = False)
         If (context Is Nothing) OrElse (context.Item Is Nothing) Then
             Return
         End If

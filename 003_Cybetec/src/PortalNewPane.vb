@@ -35,7 +35,7 @@ Public Class PortalNewPane
   End Property
   Private m_popupMode As PopupModeTypes = PopupModeTypes.POPUP_DETAILS
 
-  Public Property ShowMode() As ISubLayoutPane.ShowModeTypes
+  Public Property ShowMode() As ISubLayoutPane.ShowModeTypes Implements ISubLayoutPane.ShowMode
     Get
       Return m_showMode
     End Get
@@ -45,7 +45,7 @@ Public Class PortalNewPane
   End Property
   Private m_showMode As ISubLayoutPane.ShowModeTypes = ISubLayoutPane.ShowModeTypes.SHOW_NORMAL
 
-  Public Overridable Property PaneContext() As PortalData.DataContext
+  Public Overridable Property PaneContext() As PortalData.DataContext Implements IPortalItemControl.PaneContext
     Get
       Return m_context
     End Get
@@ -58,7 +58,7 @@ Public Class PortalNewPane
   '================================'
   ' IPortalAdminableControl Bits...'
   '--------------------------------'
-  Public ReadOnly Property GetAdminFieldList(ByVal context As PortalData.DataContext) As System.Collections.ArrayList
+  Public ReadOnly Property GetAdminFieldList(ByVal context As PortalData.DataContext) As System.Collections.ArrayList Implements IPortalAdminableControl.GetAdminFieldList
     Get
       Dim ar As New ArrayList
       Return ar

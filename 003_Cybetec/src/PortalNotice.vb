@@ -2,7 +2,7 @@ Imports Cybetec.PortalData
 Imports System.Web.UI
 
 Public Class PortalNotice
-  Public Sub New(ByVal name As String, Optional ByVal params As NameValue() = Nothing)
+  Public Sub New(ByVal name As String, ByVal ParamArray params As NameValue())
     Me.Name = name
     Me.Params = params
   End Sub

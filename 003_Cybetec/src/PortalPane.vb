@@ -493,9 +493,9 @@ Public Class PortalPane
             Dim ms As New MemoryStream(encryptedBytes)
             Dim reader As New Compression.DeflateStream(ms, Compression.CompressionMode.Decompress)
 
-            Dim rsa As New Security.Cryptography.RSACryptoServiceProvider
+            Dim rsa As New System.Security.Cryptography.RSACryptoServiceProvider
             rsa.ImportCspBlob(m_publicKey)
-            Dim sha As New Security.Cryptography.SHA1CryptoServiceProvider
+            Dim sha As New System.Security.Cryptography.SHA1CryptoServiceProvider
 
             ' After inflating, the ticket reads as a two-byte little-endian length, the
             ' license bytes, a second two-byte little-endian length, then the signature. For
@@ -505,7 +505,7 @@ Public Class PortalPane
             Dim licenseBytes As Byte() = New Byte(licenseLen - 1) {}
             reader.Read(licenseBytes, 0, licenseLen)
 
-            Dim deformatter As New Security.Cryptography.RSAPKCS1SignatureDeformatter(rsa)
+            Dim deformatter As New System.Security.Cryptography.RSAPKCS1SignatureDeformatter(rsa)
             deformatter.SetHashAlgorithm(DecodeString.Decode(New Byte() {197, 222, 215, 167}))
 
             Dim signatureLen As Integer = reader.ReadByte() + reader.ReadByte() * 256
@@ -804,7 +804,7 @@ Public Class PortalPane
             AddHandler CType(m_activationItem, IPortalCommandItem).Command, AddressOf OnItemCommand
             m_activationItem.ItemSource = Nothing 'not connected to any data source
             Collection.AttachChild(m_activationItem)
-            Collection.Item(1) = "admin;superadmin"
+            Collection.ItemRoles(1) = "admin;superadmin"
 
             Return True
 
@@ -907,7 +907,7 @@ Public Class PortalPane
     Public Sub New()
     End Sub
 
-    Public Sub New(ByVal parentControl As Object, ByVal context As PortalData.DataContext, ByVal paneShowMode As ISubLayoutPane.ShowModeTypes, Optional ByVal paneOptions As PortalFieldTypes = PortalFieldTypes.All)
+    Public Sub New(ByVal parentControl As Object, ByVal context As PortalData.DataContext, Optional ByVal paneShowMode As ISubLayoutPane.ShowModeTypes = ISubLayoutPane.ShowModeTypes.SHOW_NORMAL, Optional ByVal paneOptions As PortalFieldTypes = PortalFieldTypes.All)
         ShowMode = paneShowMode
         Options = paneOptions
 
@@ -1052,7 +1052,7 @@ Public Class PortalPane
     Public Sub OnStyleChange(ByVal sender As Object, ByVal e As EventArgs)
     End Sub
 
-    Public ReadOnly Property GetAdminFieldList(ByVal context As PortalData.DataContext) As System.Collections.ArrayList
+    Public ReadOnly Property GetAdminFieldList(ByVal context As PortalData.DataContext) As System.Collections.ArrayList Implements IPortalAdminableControl.GetAdminFieldList
         Get
             ' The list is built once and cached. Later calls return it unchanged even when
             ' they pass a different context.

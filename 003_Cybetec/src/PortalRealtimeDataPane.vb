@@ -8,6 +8,7 @@ Public Class PortalRealtimeDataPane
     Implements IPortalAdminableControl
     Implements IPortalAdminableControlWithButtons
     Implements IDataPane
+    Implements ISubLayoutPane
   Private m_context As PortalData.DataContext = Nothing
   Private m_showMode As ISubLayoutPane.ShowModeTypes = ISubLayoutPane.ShowModeTypes.SHOW_NORMAL
 
@@ -64,7 +65,7 @@ Public Class PortalRealtimeDataPane
     MyBase.LoadViewState(objects(0))
   End Sub
 
-  Public Property ShowMode() As ISubLayoutPane.ShowModeTypes Implements IPortalControl.ShowMode
+  Public Property ShowMode() As ISubLayoutPane.ShowModeTypes Implements ISubLayoutPane.ShowMode
     Get
       Return m_showMode
     End Get

@@ -271,7 +271,7 @@ Public Class PortalSelectableItem
     ''' row. Orientation "left" or "right" turns every separator into a row break, so items
     ''' stack vertically.
     ''' </summary>
-    Public Shared Sub RenderItems(ByVal items As ICollection, ByVal stylename As String, ByVal writer As HtmlTextWriter, ByVal menuname As String, ByVal orientation As String, ByVal includeHandles As Boolean)
+    Public Shared Sub RenderItems(ByVal items As ICollection, ByVal stylename As String, ByVal writer As HtmlTextWriter, ByVal menuname As String, ByVal orientation As String, Optional ByVal includeHandles As Boolean = True)
         ' An empty style name falls back to "tab_std".
         If stylename = "" Then stylename = "tab_std"
         Dim vertical As Boolean = False

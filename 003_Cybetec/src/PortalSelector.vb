@@ -163,6 +163,12 @@ Public Class PortalSelector
         End Set
     End Property
 
+    Default Public ReadOnly Property Member(ByVal memberName As String) As Object Implements IPortalSelectable.Member
+        Get
+            Return Value(memberName)
+        End Get
+    End Property
+
     Public Event SelectorChanged(ByVal sender As Object, ByVal sca As IPortalSelectable.SelectorChangedEventArgs) Implements IPortalSelectable.SelectorChanged
     Public Event SelectorChanging(ByVal sender As Object, ByVal sca As IPortalSelectable.SelectorChangedEventArgs) Implements IPortalSelectable.SelectorChanging
     Public Event SelectorInitialized(ByVal sender As Object, ByVal sca As IPortalSelectable.SelectorChangedEventArgs) Implements IPortalSelectable.SelectorInitialized

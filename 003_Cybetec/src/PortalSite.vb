@@ -16,7 +16,7 @@ Public Class PortalSite
     Inherits PortalSiteBase
     Implements IPortalSite, IPortalSessionContext, IPortalItemControl
 
-    Private Shared reservedUrlParams As String() = {"page", "site", "format", "__SELECTORS"}
+    Private Shared reservedUrlParams As String() = {"page", "site", "format", "__selectors"}
 
     Public Const FCKFilePath As String = "$FCKeditorConnector"
     Public Const EntryPage As String = "PortalSite.aspx"
@@ -27,7 +27,7 @@ Public Class PortalSite
 
     ' Site Item - recently renamed from Page
     Protected m_siteItem As IPortalItem
-    Public Property SiteItem() As IPortalItem Implements IPortalSite.SiteItem, IPortalItemControl.Item
+    Public Property SiteItem() As IPortalItem Implements IPortalSite.SiteItem
         Get
             Return m_siteItem
         End Get
@@ -270,7 +270,7 @@ Public Class PortalSite
         Get
             If (m_items Is Nothing AndAlso Not (SiteInfo Is Nothing)) Then
                 Dim siteState As PortalSites.SiteState = New PortalSites.SiteState(Me)
-                m_items = SiteInfo.Item(siteState, False)
+                m_items = SiteInfo.PortalItems(siteState, False)
             End If
             Return m_items
         End Get
@@ -762,7 +762,7 @@ Public Class PortalSite
         Dim selcult As String = m_cultureSelector.Value
         Try
             If (selcult <> "") Then
-                selectedCulture = New Globalization.CultureInfo(selcult)
+                selectedCulture = New System.Globalization.CultureInfo(selcult)
             End If
             If (selectedCulture.Name <> selcult) Then
                 Selectors("Culture").Value = selectedCulture.Name

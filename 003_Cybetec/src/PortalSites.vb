@@ -466,7 +466,7 @@ Public Class PortalSites
         Public Sub SetSiteTemplate(ByVal templateResUrl As String)
             If (PortalFile.ResourceUrl.IsResourceUrl(templateResUrl)) Then
                 Dim templateResource As New Cybetec.PortalFile.ResourceUrl(Nothing, templateResUrl)
-                Dim templateFilename As String = templateResource.LocalPath()
+                Dim templateFilename As String = templateResource.LocalPath(Nothing)
                 If (System.IO.File.Exists(templateFilename)) Then
                     Dim items As IPortalItemRepository = Me.PortalItems(New SiteState(), False)
                     ' If the items or the site item cannot be found, the method returns without
@@ -526,7 +526,7 @@ Public Class PortalSites
             ' for it.
             If (PortalFile.ResourceUrl.IsResourceUrl(templateResUrl)) Then
                 Dim templateResource As New Cybetec.PortalFile.ResourceUrl(Nothing, templateResUrl)
-                Dim templateFilename As String = templateResource.LocalPath()
+                Dim templateFilename As String = templateResource.LocalPath(Nothing)
                 Dim items As IPortalItemRepository = Me.PortalItems(New SiteState(), False)
                 If (Not items Is Nothing) Then
                     Dim siteItem As IPortalItem = items(Me.Name)

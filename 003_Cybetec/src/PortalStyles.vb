@@ -617,7 +617,7 @@ Public Class PortalStyles
 				Dim map As PortalStyleTheme.StyleMapEntry = itemTheme.StyleMap(itemTheme, panetype, paneflavour)
 				If map IsNot Nothing Then
 					' Check for existing value for component in this theme
-					Dim values As PortalStyleTheme.StyleMapEntry.StyleRef = map.Component(component)
+					Dim values As PortalStyleTheme.StyleMapEntry.StyleRef = map.StyleName(component)
 					If values IsNot Nothing AndAlso values.ClassName <> "" Then
 						If values.ParameterValues IsNot Nothing Then av = values.ParameterValues
 						foundStyle = Me.Style(values.ClassName)

@@ -181,7 +181,7 @@ Public Class PortalTrace
         End If
     End Function
 
-    Public Function Trace(ByVal type As TraceType, ByVal title As String, ByVal name As String, ByVal value As Object, Optional ByVal details() As Object = Nothing) As TraceItem
+    Public Function Trace(ByVal type As TraceType, ByVal title As String, ByVal name As String, ByVal value As Object, ByVal ParamArray details() As Object) As TraceItem
         If Not m_tracing Then Return m_dummyTraceItem
         SyncLock m_list.SyncRoot
             ' Single entries take the current level but are not pushed, so they never need a

@@ -75,14 +75,20 @@ Public Interface IPortalItem
     ''' </summary>
     Default Property Value(ByVal settingName As String, defValue As String) As String
     Default Property Value(ByVal settingName As String) As String
+    ''' <summary>
+    ''' item(0), item(1) and item(2) are the access, edit and admin role lists (Roles), the same
+    ''' as ItemRoles.
+    ''' </summary>
+    Default Property Value(ByVal which As Integer) As String
+    Property ItemRoles(ByVal which As Integer) As String
 
     Function CreateChildItem(Name As String) As IPortalItem
     ''' <summary>
     ''' There is no As clause, so the return type is Object and callers must cast the result.
     ''' </summary>
     Function LoadControl(ByVal parentContext As PortalData.DataContext, _
-                         ByVal p As Page, _
-                         ByVal parentCtrl As Control, _
+                         Optional ByVal p As Page = Nothing, _
+                         Optional ByVal parentCtrl As Control = Nothing, _
                          Optional ByVal dataItem As IPortalItem = Nothing)
 
     Sub AttachChild(ByVal Item As IPortalItem)
@@ -94,6 +100,7 @@ Public Interface IPortalItem
     ''' </summary>
     ReadOnly Property Children(Optional itemstates As PortalItemState = PortalItemState.Active) As IList
     ReadOnly Property HasChildren As Boolean
+    ReadOnly Property ItemChildren(ByVal scope As eItemFilterScope) As PortalItemCollection
 
     Sub Save()
     Sub Delete()
@@ -143,25 +150,35 @@ Public Interface IPortalItemSettings
     ''' The Boolean result tells whether a setting was found. The value itself comes back
     ''' through the ByRef argument.
     ''' </summary>
-    Function FindSetting(Name As String, ByRef Value As Object, Optional Inherited As Boolean = True, Optional culture As Globalization.CultureInfo = Nothing) As Boolean
+    Function FindSetting(Name As String, ByRef Value As Object, Optional Inherited As Boolean = True, Optional culture As System.Globalization.CultureInfo = Nothing) As Boolean
     Function GetIntSetting(Name As String, DefValue As Integer) As Integer
     Function GetNumericSetting(Name As String, DefValue As Double) As Double
-    Function GetBooleanSetting(Name As String, DefValue As Boolean) As Integer
-    Function GetStringSetting(Name As String, DefValue As String) As String
+    Function GetBooleanSetting(Name As String, Optional DefValue As Boolean = False) As Integer
+    Function GetStringSetting(Name As String, Optional DefValue As String = "") As String
     ''' <summary>
     ''' Overload resolution picks the Integer and Boolean forms before the Object form, and only
     ''' the Object form accepts a culture.
     ''' </summary>
     Function SetSetting(ByVal Name As String, ByVal Value As Integer) As Boolean
     Function SetSetting(ByVal Name As String, ByVal Value As Boolean) As Boolean
-    Function SetSetting(ByVal Name As String, ByVal Value As Object, Optional culture As Globalization.CultureInfo = Nothing) As Boolean
+    Function SetSetting(ByVal Name As String, ByVal Value As Object, Optional culture As System.Globalization.CultureInfo = Nothing) As Boolean
     ''' <summary>
     ''' Both arguments are ByRef, so an implementation may rewrite the name and the value it
     ''' checks.
     ''' </summary>
     Function CheckSetting(ByRef name As String, ByRef value As Object) As Boolean
-    Sub RemoveSetting(Name As String, Optional culture As Globalization.CultureInfo = Nothing)
+    Sub RemoveSetting(Name As String, Optional culture As System.Globalization.CultureInfo = Nothing)
     Sub Clear()
+    ''' <summary>
+    ''' The names of the settings, with those of the inherited item when Inherited is set. Items
+    ''' is the same list; this is the default member, as VB needs a required parameter for one.
+    ''' </summary>
+    Default ReadOnly Property SettingNames(ByVal Inherited As Boolean) As ICollection
+    ReadOnly Property Items(Optional ByVal Inherited As Boolean = True) As ICollection
+    ''' <summary>
+    ''' The names of the item's own settings.
+    ''' </summary>
+    Function Settings() As ICollection
 
 End Interface
 
@@ -171,7 +188,7 @@ Public Interface IPortalItemRepositoryCMDProvider
 End Interface
 
 ''' <summary>
-''' Action flags use bits 0 to 6 and display flags use bits 12 to 14. Combine them with Or and
+''' Action flags use bits 0 to 10 and display flags use bits 12 to 19. Combine them with Or and
 ''' test them with And.
 ''' </summary>
 Public Enum FileListOptions As Integer
@@ -182,13 +199,25 @@ Public Enum FileListOptions As Integer
     AllowDeleteFile = 1 << 4
     AllowPasteFile = 1 << 5
     AllowSearch = 1 << 6
+    AllowRenameFile = 1 << 7
+    AllowCreateFolder = 1 << 8
+    AllowNewFolder = AllowCreateFolder
+    AllowMakeShared = 1 << 9
+    AllowMakeCommonMedia = 1 << 10
 
     ShowAreas = 1 << 12
     ShowPath = 1 << 13
     ShowFileList = 1 << 14
+    ShowFilename = 1 << 15
+
+    ' Display modifiers, not part of All.
+    HideRoot = 1 << 16
+    HideMenu = 1 << 17
+    FullPath = 1 << 18
+    FullUrl = 1 << 19
 
     ''' <summary>
-    ''' Starting from 0 lets every flag line begin with Or. All equals 127 + 28672 = 28799, and
+    ''' Starting from 0 lets every flag line begin with Or. All equals 2047 + 61440 = 63487, and
     ''' a new flag must also be added here to be included.
     ''' </summary>
     All = 0 _
@@ -199,9 +228,14 @@ Public Enum FileListOptions As Integer
          Or AllowDeleteFile _
          Or AllowPasteFile _
          Or AllowSearch _
+         Or AllowRenameFile _
+         Or AllowCreateFolder _
+         Or AllowMakeShared _
+         Or AllowMakeCommonMedia _
          Or ShowFileList _
          Or ShowPath _
-         Or ShowAreas
+         Or ShowAreas _
+         Or ShowFilename
 End Enum
 
 Public Interface IPortalItemRepositoryTyped
@@ -228,6 +262,12 @@ End Interface
 
 Public Interface IPortalAdminableControl
 
+    ''' <summary>
+    ''' The pane's admin fields. Default, as PortalPane reads it with
+    ''' CType(pane, IPortalAdminableControl)(context).
+    ''' </summary>
+    Default ReadOnly Property GetAdminFieldList(context As PortalData.DataContext) As ArrayList
+
 #Region "Methods"
 
     Function AdminChanged() As Boolean
@@ -237,6 +277,12 @@ Public Interface IPortalAdminableControl
 End Interface
 
 Public Interface IPortalAdminableContainer
+
+    ''' <summary>
+    ''' The admin fields the container adds for one contained item. Default, as PortalPane reads
+    ''' it with CType(container, IPortalAdminableContainer)(item, context).
+    ''' </summary>
+    Default ReadOnly Property GetSubItemAdminFieldList(item As IPortalItem, context As PortalData.DataContext) As ArrayList
 
 #Region "Methods"
 

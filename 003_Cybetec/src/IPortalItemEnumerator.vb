@@ -1,0 +1,6 @@
+''' <summary>
+''' Enumerates the items of a PortalItemCollection.
+''' </summary>
+Public Interface IPortalItemEnumerator
+    Inherits IEnumerator
+End Interface

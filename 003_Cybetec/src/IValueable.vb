@@ -1,0 +1,3 @@
+Public Interface IValueable
+    Property Value() As Object
+End Interface
