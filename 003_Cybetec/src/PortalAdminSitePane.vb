@@ -169,7 +169,7 @@ Public Class PortalAdminSitePane
         MyBase.OnLoad(e)
 
         siteItemName = InvokingSite.SiteInfo.Name
-        SiteItem = SiteItems.Item(SiteInfo.Name)
+        SiteItem = SiteItems.ItemByName(SiteInfo.Name)
         ' Without a site item the pane loads nothing, and NavigateCtrl and the page frame are
         ' never created.
         If SiteItem Is Nothing Then Exit Sub
@@ -181,12 +181,12 @@ Public Class PortalAdminSitePane
         ' AdminSiteItems is read before its argument, and its getter sets m_adminSiteItemName to
         ' "AdminSettingsPage" when the admin site is found. So the lookup uses that name even
         ' though nothing assigned it before this line.
-        siteAdminItem = AdminSiteItems.Item(m_adminSiteItemName)
+        siteAdminItem = AdminSiteItems.ItemByName(m_adminSiteItemName)
 
         ' A page name restored from view state is dropped if its item is not accessible, so the
         ' fallback below replaces it.
         If PageItemName <> "" Then
-            pageItem = AdminSiteItems.Item(PageItemName)
+            pageItem = AdminSiteItems.ItemByName(PageItemName)
             If pageItem IsNot Nothing AndAlso pageItem.IsAccessable = False Then
                 pageItem = Nothing
                 PageItemName = ""

@@ -83,7 +83,7 @@ Public Class PortalSite
         End Set
     End Property
     Protected Sub m_pageSelector_SelectorChanged(ByVal sender As Object, ByVal sca As IPortalSelectable.SelectorChangedEventArgs) Handles m_pageSelector.SelectorChanging
-        m_pageItem = SiteItems.Item(sca.Value)
+        m_pageItem = SiteItems(sca.Value)
         If (Not (m_pageItem Is Nothing)) Then
             m_pageItemName = m_pageItem.ItemName
         Else
@@ -696,6 +696,7 @@ Public Class PortalSite
         ' create a new site style instance per page request
         m_siteStyles = PortalStyles.GetCopyOfGlobalStyles()
         m_siteStyles.ResetUsage()
+        AddHandler Head.PreRender, AddressOf m_siteStyles.Head_OnPreRender
 
 
     End Sub
@@ -1106,19 +1107,19 @@ Public Class PortalSite
     ' -------------------------------------------------------
 
     ' the portal structure itself
-    Private PageAdminPlaceHolder As UpdatePanel
-    Private PagesList As PortalPagesDumpPopup
-    Private SelectorsDump As PortalSelectorDumpPopup
+    Protected PageAdminPlaceHolder As UpdatePanel
+    Protected PagesList As PortalPagesDumpPopup
+    Protected SelectorsDump As PortalSelectorDumpPopup
 
-    Private PageFramePlaceHolder As PlaceHolder
+    Protected PageFramePlaceHolder As PlaceHolder
 
-    Private PopupPlaceholder As PopupContentsSite
-    Private ToolbarPrefix As PortalToolbarPrefix
-    Private ToolbarPostfix As PortalToolbarPostfix
+    Protected PopupPlaceholder As PopupContentsSite
+    Protected ToolbarPrefix As PortalToolbarPrefix
+    Protected ToolbarPostfix As PortalToolbarPostfix
 
-    Private Head As HtmlHead
+    Protected Head As HtmlHead
 
-    Private Body As HtmlGenericControl
+    Protected Body As HtmlGenericControl
 
     '   = PageTitle (pictures.. ') page title != site title
     Private Title As HtmlGenericControl = New HtmlGenericControl
@@ -1142,9 +1143,9 @@ Public Class PortalSite
     ' -------------------------------------------
     '  PACKAGED NAVIGATE CTRL
     ' -------------------------------------------
-    Private WithEvents AdminItemID As HtmlInputHidden
-    Private WithEvents PageForm As HtmlForm
-    Private WithEvents NavigateCtrl As PortalNavigateCtrl
+    Protected WithEvents AdminItemID As HtmlInputHidden
+    Protected WithEvents PageForm As HtmlForm
+    Protected WithEvents NavigateCtrl As PortalNavigateCtrl
 
     ' set visibility of admin toolbars
     Protected Overrides Sub RenderChildren(ByVal writer As HtmlTextWriter)
@@ -1186,7 +1187,7 @@ Public Class PortalSite
             End If
 
             If (Not (itemName Is Nothing) AndAlso itemName <> "") Then
-                m_pageItem = items.Item(itemName)
+                m_pageItem = items(itemName)
             Else
                 If (Not SiteItem.IsAdminable) Then
                     itemName = "Admin.FirstSteps.NoPage"
@@ -1227,7 +1228,7 @@ Public Class PortalSite
 
         Else
             If (Not (itemName Is Nothing)) Then
-                m_pageItem = items.Item(itemName)
+                m_pageItem = items(itemName)
             End If
 
             ' this will only happen in the case of AJAX

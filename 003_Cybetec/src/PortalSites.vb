@@ -1172,14 +1172,14 @@ Public Class PortalSites
                 If cachedSites Is Nothing Then
                     cachedSites = New PortalSites()
 
-                    Dim defaultDomainFile As String = System.IO.Path.Combine(System.Web.HttpContext.Current.Server.MapPath("~\Sites"), "Default.Sites")
+                    Dim defaultDomainFile As String = System.IO.Path.Combine(System.Web.HttpContext.Current.Server.MapPath("~/Sites"), "Default.Sites")
                     Dim defaultDomain As PortalSites.DomainInfo = PortalSites.DomainInfo.LoadDomain(defaultDomainFile)
                     ' The names from the files are overwritten, so these two domains are always
                     ' Default and Admin.
                     defaultDomain.Name = "Default"
                     cachedSites.Domains.Add(defaultDomain)
 
-                    Dim adminDomainFile As String = System.IO.Path.Combine(System.Web.HttpContext.Current.Server.MapPath("~\Sites"), "Admin.Sites")
+                    Dim adminDomainFile As String = System.IO.Path.Combine(System.Web.HttpContext.Current.Server.MapPath("~/Sites"), "Admin.Sites")
                     Dim adminDomain As PortalSites.DomainInfo = PortalSites.DomainInfo.LoadDomain(adminDomainFile)
                     adminDomain.Name = "Admin"
                     cachedSites.Domains.Add(adminDomain)
