@@ -5,8 +5,10 @@ Imports System.Web.UI.WebControls
 ''' The pane of a page and of a site frame: the item's panes laid out as a PortalLayoutPane lays
 ''' them out. As the site frame it leaves the site's pages out of the layout, since the site puts
 ''' the current page into SitePageContainer, below the layout; the tab container the site uses is
-''' the first one among the frame's panes.
+''' the first one among the frame's panes. It sits in an update panel, which the site updates on
+''' each load, so an asynchronous postback shows the page it loads.
 ''' </summary>
+<PortalPane.PortalAjaxUpdatePane()> _
 Public Class PortalPage
     Inherits PortalLayoutPane
     Implements IPortalFrame

@@ -151,6 +151,7 @@ Public Class PortalSite
 
         m_adminItemSelector = Selectors(ADMIN_ITEM_SELECTOR)
         m_pageSelector = Selectors(PAGE_SELECTOR_NAME)
+        SetCulture()
     End Sub
     Protected Sub LoadSelectors(ByVal source As SelectorSource)
         Me.LoadSelectors(source, Nothing, Nothing)
