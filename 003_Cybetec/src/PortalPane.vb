@@ -165,6 +165,25 @@ Public Class PortalPane
             writer.AddStyleAttribute(System.Web.UI.HtmlTextWriterStyle.Width, "100%")
             MyBase.Render(writer)
         End Sub
+
+        ''' <summary>
+        ''' Mono sends a refreshing panel inside a refreshing panel as an update of its own, ahead of
+        ''' the outer one, whose content then holds this panel empty; so it is written into the outer
+        ''' one's content, as ASP.NET does.
+        ''' </summary>
+        Protected Overrides Sub RenderChildren(ByVal writer As System.Web.UI.HtmlTextWriter)
+            Dim outer As Control = Parent
+            While Not outer Is Nothing AndAlso Not TypeOf outer Is System.Web.UI.UpdatePanel
+                outer = outer.Parent
+            End While
+            If IsInPartialRendering AndAlso Not outer Is Nothing AndAlso CType(outer, System.Web.UI.UpdatePanel).IsInPartialRendering Then
+                For Each child As Control In Controls
+                    child.RenderControl(writer)
+                Next
+            Else
+                MyBase.RenderChildren(writer)
+            End If
+        End Sub
     End Class
 
 #Region " Info "
