@@ -817,7 +817,7 @@ Public Class PortalSite
         If (Not (SiteItems.Collection Is Nothing) AndAlso SiteItems.Collection.Children(PortalItemState.Active).Count = 1) Then
             SiteItem = SiteItems.Collection.Children(PortalItemState.Active)(0)
         Else
-            SiteItem = SiteItems.Item(m_siteinfo.Name)
+            SiteItem = SiteItems(m_siteinfo.Name)
         End If
 
         If (SiteItem Is Nothing) Then
