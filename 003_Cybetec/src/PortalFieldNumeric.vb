@@ -15,12 +15,17 @@ Public Class PortalFieldNumeric
         Get
             Dim text As Object = MyBase.Value
             If PortalHelper.SafeCStr(text, "") = "" Then Return Nothing
-            Return PortalHelper.SafeCDouble(text, text)
+            If Not IsNumeric(text) Then Return text
+            Return ToNumber(text)
         End Get
         Set(ByVal Value As Object)
             MyBase.Value = Value
         End Set
     End Property
+
+    Protected Overridable Function ToNumber(ByVal text As Object) As Object
+        Return CDbl(text)
+    End Function
 
     Public Overrides Function Validate() As Boolean
         If ValueExists() AndAlso Not IsNumeric(Me.Value) Then
