@@ -14,13 +14,15 @@ Public MustInherit Class SiteServer
     Public ReadOnly Url As String
     Private ReadOnly m_root As String
     Private ReadOnly m_port As Integer
-    Private ReadOnly m_cookies As New CookieContainer()
+    Private m_cookies As New CookieContainer()
 
-    Protected Sub New(ByVal port As Integer, ByVal leaveOut As String)
+    ''' <summary>prepare, if given, runs on the copy of the web root before the site starts.</summary>
+    Protected Sub New(ByVal port As Integer, ByVal leaveOut As String, Optional ByVal prepare As Action(Of String) = Nothing)
         m_port = port
         m_root = Path.Combine(Path.GetTempPath(), "cybetec-site-" & Guid.NewGuid().ToString("N"))
         CopyTree(WebRoot.Shipped, m_root)
         If leaveOut IsNot Nothing Then File.Delete(Path.Combine(m_root, leaveOut))
+        If prepare IsNot Nothing Then prepare(m_root)
         Url = "http://127.0.0.1:" & port & "/"
         Site("start")
     End Sub
@@ -47,6 +49,11 @@ Public MustInherit Class SiteServer
         start.EnvironmentVariables("FCGI_PORT") = (m_port + 1000).ToString()
         start.EnvironmentVariables("SITE_RUN") = m_root & ".run"
         Process.Start(start).WaitForExit()
+    End Sub
+
+    ''' <summary>Later requests come from a browser without the cookies of the earlier ones.</summary>
+    Public Sub NewVisitor()
+        m_cookies = New CookieContainer()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' A top-level group of admin settings; the settings editor shows one tab per group, in Order.
 ''' </summary>
-Public Class FieldGroup
+<Serializable()> Public Class FieldGroup
     Public GroupName As String
     Public Order As Integer
 

@@ -1,0 +1,144 @@
+Imports System.Configuration.Install
+Imports System.IO
+Imports System.Security.Principal
+Imports System.Text.RegularExpressions
+Imports System.Web
+Imports Cybetec
+Imports Xunit
+
+' Issue 10: sign-in, sign-out, identity and roles, on a copy of the web root whose passwords the
+' installer has set (superadmin "super", AdminUser "designer", DemoUser "demo").
+
+Public Class InstalledSite
+    Inherits SiteServer
+    Public Sub New()
+        MyBase.New(8189, Nothing, AddressOf Install)
+    End Sub
+
+    Private Shared Sub Install(ByVal root As String)
+        ' the installer writes sites\Default.Domain.pi: the link the shipped web root has too
+        If Environment.OSVersion.Platform = PlatformID.Unix Then
+            Process.Start("ln", "-s Sites """ & Path.Combine(root, "sites") & """").WaitForExit()
+        End If
+        Dim installer As New Cybetec.ConfigInstall.CybetecConfigInstaller()
+        installer.Context = New InstallContext()
+        installer.Context.Parameters("SUPERADMINPW") = "super"
+        installer.Context.Parameters("DESIGNERPW") = "designer"
+        installer.Context.Parameters("DEMOUSERPW") = "demo"
+        installer.Context.Parameters("WFROOT") = root & "/"
+        installer.Install(New Hashtable())
+    End Sub
+End Class
+
+Public Class UserTests
+    Implements IClassFixture(Of InstalledSite)
+
+    Private Const LoginPage As String = "PortalSite.aspx?Site=Default.Demo&Page=Login"
+    Private Const AdminPane As String = "Only administrators see this pane."
+    Private Const Refused As String = "The user name or the password was not right."
+    Private ReadOnly m_site As InstalledSite
+
+    Public Sub New(ByVal site As InstalledSite)
+        m_site = site
+        m_site.NewVisitor()
+    End Sub
+
+    Private Shared Function Field(ByVal page As SiteServer.Answer, ByVal id As String) As String
+        Return Regex.Match(page.Text, "name=""([^""]*\$" & id & ")""").Groups(1).Value
+    End Function
+
+    ''' <summary>The login pane of the demo site's Login page, filled in and sent.</summary>
+    Private Function LogIn(ByVal user As String, ByVal password As String) As SiteServer.Answer
+        Dim page As SiteServer.Answer = m_site.Fetch(LoginPage)
+        Return m_site.PostBack(page, False, Field(page, "UserNameTextBox") & "=" & user, Field(page, "PasswordTextBox") & "=" & password,
+                               Field(page, "LoginButtonLinkButton") & "=Log in")
+    End Function
+
+    ' J11: a wrong password and an empty name run the pane's LoginFailed action (the LoginHelp page); the
+    ' right one signs in, and the next request keeps the identity (J13) without the admin role.
+    <Fact>
+    Public Sub J11_DemoUserSignsInAndAWrongPasswordIsRefused()
+        Assert.Contains(Refused, LogIn("demo", "wrong").Text)
+        Assert.Contains(Refused, LogIn("", "").Text)
+        Assert.Contains("You are not currently logged in.", m_site.Fetch(LoginPage).Text)
+
+        Assert.DoesNotContain(Refused, LogIn("demo", "demo").Text)
+        Dim page As String = m_site.Fetch(LoginPage).Text
+        Assert.Contains("You are currently logged in.", page)
+        Assert.DoesNotContain(AdminPane, page)
+    End Sub
+
+    ' J13: the roles come from the domain's RoleConfig/UserRoleConfig items: "designer" has the role admin.
+    <Fact>
+    Public Sub J13_AdminPaneIsShownToTheAdminUserOnly()
+        Assert.DoesNotContain(AdminPane, m_site.Fetch(LoginPage).Text)
+        LogIn("designer", "designer")
+        Assert.Contains(AdminPane, m_site.Fetch(LoginPage).Text)
+    End Sub
+
+    ' superadmin signs in with the password the installer wrote into web.config.
+    <Fact>
+    Public Sub SuperadminSignsInWithTheInstalledPassword()
+        Assert.Contains(Refused, LogIn("superadmin", "designer").Text)
+        LogIn("superadmin", "super")
+        Assert.Contains(AdminPane, m_site.Fetch(LoginPage).Text)
+    End Sub
+
+    ' J12: the logout action clears the sign-in; the next request is a guest's.
+    <Fact>
+    Public Sub J12_LogoutEndsTheSignIn()
+        LogIn("designer", "designer")
+        Dim page As SiteServer.Answer = m_site.Fetch(LoginPage)
+        Dim button As String = Regex.Match(page.Text, "name=""([^""]+)"" value=""Log out""").Groups(1).Value
+        m_site.PostBack(page, False, button & "=Log out")
+        Dim after As String = m_site.Fetch(LoginPage).Text
+        Assert.Contains("You are not currently logged in.", after)
+        Assert.DoesNotContain(AdminPane, after)
+    End Sub
+
+    ' J14: the sign-in page of Admin.SitesAdmin opens the domain's AuthConfig item in a settings pane,
+    ' which lists the fields of PortalDomainAuthConfigPane.
+    <Fact>
+    Public Sub J14_AdminOpensTheSignInConfiguration()
+        LogIn("designer", "designer")
+        Dim page As SiteServer.Answer = m_site.Fetch("PortalSite.aspx?Site=Admin.SitesAdmin&Page=SignIn")
+        Dim button As String = Regex.Match(page.Text, "name=""([^""]+)"" value=""Sign-in lookup""").Groups(1).Value
+        Dim settings As String = m_site.PostBack(page, False, button & "=Sign-in lookup").Text
+        Assert.Contains("AuthConfig", settings)
+        Assert.Contains("Use Windows Client Identity", settings)
+        Assert.Contains("Starting Identity", settings)
+    End Sub
+End Class
+
+Public Class RoleRuleTests
+
+    Private Shared Sub SignedIn(ByVal identity As String, ByVal ParamArray roles() As String)
+        HttpContext.Current = New HttpContext(New HttpRequest("", "http://localhost/", ""), New HttpResponse(TextWriter.Null))
+        HttpContext.Current.User = New GenericPrincipal(New GenericIdentity(identity), roles)
+    End Sub
+
+    ' The role words of PortalUser.IsInRoles: user, guest, everyone, owner (the item's "owner"
+    ' setting, read once), the identity's own name and a named role, in ";" lists.
+    <Fact>
+    Public Sub IsInRolesKnowsUserGuestEveryoneOwnerAndNamedRoles()
+        Dim item As New PortalItemSimple()
+        item("owner") = "demo"
+
+        SignedIn("demo", "member")
+        Assert.True(PortalUser.IsInRoles("user", item))
+        Assert.False(PortalUser.IsInRoles("guest", item))
+        Assert.True(PortalUser.IsInRoles("everyone", item))
+        Assert.True(PortalUser.IsInRoles("admin; member", item))
+        Assert.False(PortalUser.IsInRoles("admin", item))
+        Assert.True(PortalUser.IsInRoles("DEMO", item))
+        Assert.True(PortalUser.IsInRoles("owner", item))
+        item("owner") = "owner"
+        Assert.False(PortalUser.IsInRoles("owner", item))
+
+        SignedIn("", New String() {})
+        Assert.True(PortalUser.IsInRoles("guest", item))
+        Assert.False(PortalUser.IsInRoles("user", item))
+        SignedIn("Guest", "guest")
+        Assert.False(PortalUser.IsInRoles("user", item))
+    End Sub
+End Class
