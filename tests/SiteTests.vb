@@ -18,6 +18,8 @@ Public MustInherit Class SiteServer
 
     ''' <summary>prepare, if given, runs on the copy of the web root before the site starts.</summary>
     Protected Sub New(ByVal port As Integer, ByVal leaveOut As String, Optional ByVal prepare As Action(Of String) = Nothing)
+        ' TEST_PORT_OFFSET moves every test site, so that two checkouts can run their tests at once
+        port += CInt(Val(Environment.GetEnvironmentVariable("TEST_PORT_OFFSET")))
         m_port = port
         m_root = Path.Combine(Path.GetTempPath(), "cybetec-site-" & Guid.NewGuid().ToString("N"))
         CopyTree(WebRoot.Shipped, m_root)
