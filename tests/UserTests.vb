@@ -12,7 +12,12 @@ Imports Xunit
 Public Class InstalledSite
     Inherits SiteServer
     Public Sub New()
-        MyBase.New(8189, Nothing, AddressOf Install)
+        Me.New(8189)
+    End Sub
+
+    ''' <summary>Each test class that signs in starts its own copy on its own port.</summary>
+    Protected Sub New(ByVal port As Integer)
+        MyBase.New(port, Nothing, AddressOf Install)
     End Sub
 
     Private Shared Sub Install(ByVal root As String)
