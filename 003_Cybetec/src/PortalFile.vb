@@ -303,6 +303,8 @@ Public Class PortalFile
             Page.Response.Flush()
             Page.Response.End()
         Catch ex As Threading.ThreadAbortException
+            ' Response.End's abort ends the page; Mono does not always raise it again after this block
+            Throw
         Catch ex As Exception
             Page.Response.Clear()
             Page.Response.StatusCode = 403
