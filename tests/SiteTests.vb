@@ -53,6 +53,13 @@ Public MustInherit Class SiteServer
         Process.Start(start).WaitForExit()
     End Sub
 
+    ''' <summary>The copy of the web root that the site serves.</summary>
+    Public ReadOnly Property Root As String
+        Get
+            Return m_root
+        End Get
+    End Property
+
     ''' <summary>Later requests come from a browser without the cookies of the earlier ones.</summary>
     Public Sub NewVisitor()
         m_cookies = New CookieContainer()
@@ -68,6 +75,7 @@ Public MustInherit Class SiteServer
         Public Status As Integer
         Public ContentType As String
         Public Bytes As Byte()
+        Public Headers As WebHeaderCollection
         Public ReadOnly Property Text As String
             Get
                 Return System.Text.Encoding.UTF8.GetString(Bytes)
@@ -75,8 +83,10 @@ Public MustInherit Class SiteServer
         End Property
     End Class
 
-    ''' <summary>GET, or POST of the form fields; async as the page's script sends an UpdatePanel postback.</summary>
-    Public Function Fetch(ByVal path As String, Optional ByVal form As Dictionary(Of String, String) = Nothing, Optional ByVal async As Boolean = False) As Answer
+    ''' <summary>GET, or POST of the form fields; async as the page's script sends an UpdatePanel postback;
+    ''' with upload (field, file name, text) the fields and the file as multipart/form-data.</summary>
+    Public Function Fetch(ByVal path As String, Optional ByVal form As Dictionary(Of String, String) = Nothing, Optional ByVal async As Boolean = False,
+                          Optional ByVal upload As Tuple(Of String, String, String) = Nothing) As Answer
         Dim request As HttpWebRequest = CType(WebRequest.Create(Url & path), HttpWebRequest)
         request.CookieContainer = m_cookies
         If form IsNot Nothing Then
@@ -88,6 +98,16 @@ Public MustInherit Class SiteServer
                 body.Add(Uri.EscapeDataString(field.Key) & "=" & Uri.EscapeDataString(field.Value))
             Next
             Dim data As Byte() = System.Text.Encoding.UTF8.GetBytes(String.Join("&", body))
+            If upload IsNot Nothing Then
+                request.ContentType = "multipart/form-data; boundary=BOUNDARY"
+                Dim part As String = "--BOUNDARY" & vbCrLf & "Content-Disposition: form-data; name=""{0}""{1}" & vbCrLf & vbCrLf & "{2}" & vbCrLf
+                Dim parts As New System.Text.StringBuilder()
+                For Each field As KeyValuePair(Of String, String) In form
+                    parts.AppendFormat(part, field.Key, "", field.Value)
+                Next
+                parts.AppendFormat(part, upload.Item1, "; filename=""" & upload.Item2 & """", upload.Item3).Append("--BOUNDARY--" & vbCrLf)
+                data = System.Text.Encoding.UTF8.GetBytes(parts.ToString())
+            End If
             Using stream As Stream = request.GetRequestStream()
                 stream.Write(data, 0, data.Length)
             End Using
@@ -101,12 +121,17 @@ Public MustInherit Class SiteServer
         Using response
             Dim content As New MemoryStream()
             response.GetResponseStream().CopyTo(content)
-            Return New Answer With {.Status = CInt(response.StatusCode), .ContentType = response.ContentType, .Bytes = content.ToArray()}
+            Return New Answer With {.Status = CInt(response.StatusCode), .ContentType = response.ContentType, .Bytes = content.ToArray(), .Headers = response.Headers}
         End Using
     End Function
 
     ''' <summary>The page's form posted back: its hidden fields plus the given ones.</summary>
     Public Function PostBack(ByVal page As Answer, ByVal async As Boolean, ByVal ParamArray fields As String()) As Answer
+        Return PostBackTo("PortalSite.aspx", page, async, Nothing, fields)
+    End Function
+
+    ''' <summary>The same to the page at path, with an upload as Fetch takes it.</summary>
+    Public Function PostBackTo(ByVal path As String, ByVal page As Answer, ByVal async As Boolean, ByVal upload As Tuple(Of String, String, String), ByVal ParamArray fields As String()) As Answer
         Dim form As New Dictionary(Of String, String)
         For Each input As Match In Regex.Matches(page.Text, "<input[^>]*type=""hidden""[^>]*>")
             Dim name As Match = Regex.Match(input.Value, "name=""([^""]*)""")
@@ -116,7 +141,7 @@ Public MustInherit Class SiteServer
         For Each field As String In fields
             form(field.Substring(0, field.IndexOf("="c))) = field.Substring(field.IndexOf("="c) + 1)
         Next
-        Return Fetch("PortalSite.aspx", form, async)
+        Return Fetch(path, form, async, upload)
     End Function
 End Class
 
