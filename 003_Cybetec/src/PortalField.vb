@@ -43,15 +43,33 @@ Public Class PortalField
         Return ctrl
     End Function
 
+    ''' <summary>
+    ''' "Roles/Access", "Roles/Edit" and "Roles/Admin" (PortalPane's security fields) are the
+    ''' item's role lists 0 to 2 (IPortalItem.Roles) and "Pane/Name" is its name, not settings.
+    ''' </summary>
+    Private ReadOnly Property ItemField() As Integer
+        Get
+            Return Array.IndexOf(New String() {"Roles/Access", "Roles/Edit", "Roles/Admin", "Pane/Name"}, SettingName)
+        End Get
+    End Property
+
     Public Overrides Sub DataBind()
         MyBase.DataBind()
-        Me.Value = ReadValue("")
+        Select Case ItemField
+            Case -1 : Me.Value = ReadValue("")
+            Case 3 : Me.Value = Item.ItemName
+            Case Else : Me.Value = Item(ItemField)
+        End Select
     End Sub
 
     Public Overrides Sub Update()
         ' Disabled or not yet created fields never write.
         If ctrl IsNot Nothing AndAlso Enabled Then
-            UpdateTo(ctrl, Me.Value)
+            Select Case ItemField
+                Case -1 : UpdateTo(ctrl, Me.Value)
+                Case 3 : Item.ItemName = Me.Value
+                Case Else : Item(ItemField) = Me.Value
+            End Select
         End If
     End Sub
 

@@ -27,6 +27,28 @@ Public Class PortalFieldNumeric
         Return CDbl(text)
     End Function
 
+    ''' <summary>
+    ''' Text that is no number is not written: Update reports it by the field's error marker. A
+    ''' change to such text is not passed on either, since the field table would then build its
+    ''' fields again from the item and drop the text and the marker.
+    ''' </summary>
+    Public Overrides Sub Update()
+        If Validate() Then MyBase.Update()
+    End Sub
+
+    Public Overrides Function CreateControl(ByVal p As System.Web.UI.Page, ByVal preventAsync As Boolean) As System.Web.UI.Control
+        If ctrl Is Nothing Then
+            MyBase.CreateControl(p, preventAsync)
+            RemoveHandler ctrl.TextChanged, AddressOf OnChange
+            AddHandler ctrl.TextChanged, AddressOf OnNumberChange
+        End If
+        Return ctrl
+    End Function
+
+    Private Sub OnNumberChange(ByVal sender As Object, ByVal e As EventArgs)
+        If Not ValueExists() OrElse IsNumeric(Me.Value) Then OnChange(sender, e)
+    End Sub
+
     Public Overrides Function Validate() As Boolean
         If ValueExists() AndAlso Not IsNumeric(Me.Value) Then
             AddError(New PortalNotice("Notice_InvalidField", New NameValue("value", Me.Value)))
