@@ -145,6 +145,11 @@ Public Class PortalPane
 
         Protected Overrides Sub OnPreRender(ByVal e As System.EventArgs)
             MyBase.OnPreRender(e)
+            ' Mono writes a refreshing panel inside a panel whose children are triggers into that
+            ' panel's content, which is dropped when the outer panel does not refresh; so the outer
+            ' one refreshes too.
+            Dim outer As System.Web.UI.UpdatePanel = OuterPanel()
+            If RequiresUpdate AndAlso Not outer Is Nothing AndAlso outer.ChildrenAsTriggers AndAlso outer.UpdateMode = System.Web.UI.UpdatePanelUpdateMode.Conditional Then outer.Update()
             ' Runs only during asynchronous postbacks, so the script blocks go into the
             ' partial update response. A ScriptManager must be on the page, because GetCurrent
             ' returns Nothing without one.
@@ -166,17 +171,22 @@ Public Class PortalPane
             MyBase.Render(writer)
         End Sub
 
+        Private Function OuterPanel() As System.Web.UI.UpdatePanel
+            Dim outer As Control = Parent
+            While Not outer Is Nothing AndAlso Not TypeOf outer Is System.Web.UI.UpdatePanel
+                outer = outer.Parent
+            End While
+            Return CType(outer, System.Web.UI.UpdatePanel)
+        End Function
+
         ''' <summary>
         ''' Mono sends a refreshing panel inside a refreshing panel as an update of its own, ahead of
         ''' the outer one, whose content then holds this panel empty; so it is written into the outer
         ''' one's content, as ASP.NET does.
         ''' </summary>
         Protected Overrides Sub RenderChildren(ByVal writer As System.Web.UI.HtmlTextWriter)
-            Dim outer As Control = Parent
-            While Not outer Is Nothing AndAlso Not TypeOf outer Is System.Web.UI.UpdatePanel
-                outer = outer.Parent
-            End While
-            If IsInPartialRendering AndAlso Not outer Is Nothing AndAlso CType(outer, System.Web.UI.UpdatePanel).IsInPartialRendering Then
+            Dim outer As System.Web.UI.UpdatePanel = OuterPanel()
+            If IsInPartialRendering AndAlso Not outer Is Nothing AndAlso outer.IsInPartialRendering Then
                 For Each child As Control In Controls
                     child.RenderControl(writer)
                 Next
