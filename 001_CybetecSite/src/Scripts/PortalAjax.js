@@ -69,7 +69,8 @@ function plp_BuildToolbar(container) {
   };
 }
 
-// Shows the site buttons (the Pages and Selectors popups) and the selected pane's ungrouped commands.
+// Shows the site buttons (the Pages and Selectors popups), the selected pane's ungrouped commands and
+// its theme choosers.
 function plp_UpdateToolbar() {
   if (!toolbar || !toolbar.container) return;
   var html = '<a href="javascript:plp_ShowPopup(paj_getElementByID(\'PagesList\'), toolbar_site, PLP_SHOW);">Pages</a>' +
@@ -86,6 +87,36 @@ function plp_UpdateToolbar() {
     }
   }
   toolbar.container.innerHTML = html;
+  if (plp_selection) {
+    for (var j = 0; j < plp_selection.commands.length; j++) {
+      var g = plp_selection.commands[j];
+      if (g.group == 'theme_panetype' || g.group == 'theme_flavour') plp_ThemeChooser(g);
+    }
+  }
+}
+
+// A chooser for a theme command: PortalStyleChoices.aspx (PortalStyleChoicesPage) answers the choices
+// for the selected pane's "theme.panetype.flavour" as "value:name|..."; choosing one posts
+// "group,value" to the pane (PortalPane.ThemeStyle_Change, ThemeFlavour_Change).
+function plp_ThemeChooser(c) {
+  var current = plp_selection.flavour.replace(/^theme_def\./, '');
+  var select = document.createElement('select');
+  select.title = c.group;
+  toolbar.container.appendChild(select);
+  var request = new XMLHttpRequest();
+  request.open('GET', 'PortalStyleChoices.aspx?level=' + c.group + '&current=' + encodeURIComponent(current), true);
+  request.onload = function () {
+    var entries = request.responseText.split('|');
+    for (var i = 0; i < entries.length; i++) {
+      var pos = entries[i].indexOf(':');
+      var value = pos < 0 ? entries[i] : entries[i].substring(0, pos);
+      var option = new Option(entries[i].substring(pos + 1), value);
+      option.selected = (value == c.cmd);
+      select.options.add(option);
+    }
+  };
+  request.send();
+  select.onchange = function () { plp_PostCommand(c.group, select.value, ''); };
 }
 
 function plp_ShowPopup(popup, anchor, mode) {
