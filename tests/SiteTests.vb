@@ -58,6 +58,11 @@ Public MustInherit Class SiteServer
         m_cookies = New CookieContainer()
     End Sub
 
+    ''' <summary>A file of the served copy of the web root, as the site has written it.</summary>
+    Public Function ReadFile(ByVal relativePath As String) As String
+        Return File.ReadAllText(Path.Combine(m_root, relativePath))
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Site("stop")
         Directory.Delete(m_root, True)

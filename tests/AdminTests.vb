@@ -1,0 +1,203 @@
+Imports System.Net
+Imports System.Text.RegularExpressions
+Imports Xunit
+
+' Issue 11: admin mode on Default.Demo for AdminUser "designer": the pages and selectors popups, add a
+' page, the settings dialog (save, cancel, roles, a refused number), delete, pane theme, moving panes.
+
+Public Class AdminSite
+    Inherits InstalledSite
+    Public Sub New()
+        MyBase.New(8191)
+    End Sub
+End Class
+
+Public Class AdminTests
+    Implements IClassFixture(Of AdminSite)
+
+    Private Const HomePage As String = "PortalSite.aspx?Site=Default.Demo&Page=Home"
+    Private Const AboutPage As String = "PortalSite.aspx?Site=Default.Demo&Page=About"
+    Private Const DemoFile As String = "Sites/Default.Demo.pi"
+    Private ReadOnly m_site As AdminSite
+
+    Public Sub New(ByVal site As AdminSite)
+        m_site = site
+        m_site.NewVisitor()
+    End Sub
+
+    Private Shared Function Field(ByVal page As SiteServer.Answer, ByVal id As String) As String
+        Return Regex.Match(page.Text, "name=""([^""]*\$" & id & ")""").Groups(1).Value
+    End Function
+
+    Private Sub LogIn()
+        Dim page As SiteServer.Answer = m_site.Fetch("PortalSite.aspx?Site=Default.Demo&Page=Login")
+        m_site.PostBack(page, False, Field(page, "UserNameTextBox") & "=designer", Field(page, "PasswordTextBox") & "=designer",
+                        Field(page, "LoginButtonLinkButton") & "=Log in")
+    End Sub
+
+    ''' <summary>The form as a browser sends it: its text boxes and ticked check boxes, then the given fields.</summary>
+    Private Function Send(ByVal page As SiteServer.Answer, ByVal async As Boolean, ByVal ParamArray fields As String()) As SiteServer.Answer
+        Dim form As New List(Of String)
+        For Each input As Match In Regex.Matches(page.Text, "<input[^>]*type=""(text|checkbox)""[^>]*>")
+            Dim name As String = WebUtility.HtmlDecode(Regex.Match(input.Value, "name=""([^""]*)""").Groups(1).Value)
+            If input.Groups(1).Value = "text" Then
+                form.Add(name & "=" & WebUtility.HtmlDecode(Regex.Match(input.Value, "value=""([^""]*)""").Groups(1).Value))
+            ElseIf input.Value.Contains("checked=") Then
+                form.Add(name & "=on")
+            End If
+        Next
+        form.AddRange(fields)
+        Return m_site.PostBack(page, async, form.ToArray())
+    End Function
+
+    ''' <summary>A link or button that posts back with an empty argument, found by its text.</summary>
+    Private Shared Function Button(ByVal page As SiteServer.Answer, ByVal text As String) As String
+        Return "__EVENTTARGET=" & Regex.Match(page.Text, "__doPostBack\(&#39;([^&]+)&#39;,&#39;&#39;\)""><img [^>]*/>&nbsp;" & text & "</a>").Groups(1).Value
+    End Function
+
+    ''' <summary>The settings dialog of the pane with that handle title, opened by the toolbar's admin command.</summary>
+    Private Function Settings(ByVal page As SiteServer.Answer, ByVal title As String) As SiteServer.Answer
+        Dim pane As String = Regex.Match(page.Text, "plp_Select\(&#39;[^&]*&#39;,&#39;([^&]*)&#39;[^>]*><span>" & title & "</span>").Groups(1).Value
+        Return m_site.PostBack(page, False, "__EVENTTARGET=" & pane, "__EVENTARGUMENT=,pane_admin,")
+    End Function
+
+    ''' <summary>
+    ''' A tab of the settings dialog: its link runs an action through the page's NavigateCtrl, as the
+    ''' browser sends it (async: an UpdatePanel postback through NavigateCtrl$ASYNC) or as a whole page.
+    ''' </summary>
+    Private Function Tab(ByVal page As SiteServer.Answer, ByVal name As String, Optional ByVal async As Boolean = False) As SiteServer.Answer
+        Dim link As Match = Regex.Match(page.Text, "__Action\(true,'NavigateCtrl','([^']*)','([^']*)','([^']*)','" & name & "'\)")
+        Dim fields As String() = {"__EVENTTARGET=NavigateCtrl", "NavigateCtrl=Action", "NavigateCtrl_Site=" & link.Groups(1).Value,
+                                  "NavigateCtrl_Page=" & link.Groups(2).Value, "NavigateCtrl_Path=" & link.Groups(3).Value, "NavigateCtrl_Name=" & name}
+        If async Then fields = fields.Concat({"__EVENTTARGET=NavigateCtrl$ASYNC", "PageScriptManager=PageScriptManager|NavigateCtrl$ASYNC", "__ASYNCPOST=true"}).ToArray()
+        Return Send(page, async, fields)
+    End Function
+
+    ''' <summary>A Select or Admin command of the pages popup for the page with that name.</summary>
+    Private Function PagesCommand(ByVal page As SiteServer.Answer, ByVal command As String, ByVal name As String) As SiteServer.Answer
+        Dim id As String = Regex.Match(page.Text, "&#39;Select,(\d+)&#39;\)"">" & name & "</a>").Groups(1).Value
+        Return m_site.PostBack(page, False, "__EVENTTARGET=PagesList$pd", "__EVENTARGUMENT=" & command & "," & id)
+    End Function
+
+    ' J15: the admin frame and toolbar script for an admin only; the selectors popup shows the session's
+    ' selectors; the pages popup's Select shows a page and its Admin opens that page's settings.
+    <Fact>
+    Public Sub J15_ToolbarPagesAndSelectorsPopups()
+        Assert.DoesNotContain("admin_frame", m_site.Fetch(HomePage).Text)
+        LogIn()
+        Dim page As SiteServer.Answer = m_site.Fetch(HomePage)
+        Assert.Contains("<table class=""admin_frame""", page.Text)
+        Assert.Contains("var toolbar = plp_BuildToolbar( toolbar_site );", page.Text)
+        Assert.Contains("<td class=""admin_name_bold"">$Identity</td><td class=""admin_name"">&quot;designer&quot; (String)</td>", page.Text)
+
+        Dim about As SiteServer.Answer = PagesCommand(page, "Select", "About")
+        Assert.Contains("About this site", about.Text)
+        Assert.Contains("<td class=""admin_name_bold"">Page</td><td class=""admin_name"">&quot;About&quot; (String)</td>", about.Text)
+        Assert.Contains("<td class=""admin_properties_title"" valign=""bottom"">Login</td>", PagesCommand(about, "Admin", "Login").Text)
+    End Sub
+
+    ' J16: Add Page creates NewPage of class Standard.PortalNewPage, saves it and shows it.
+    <Fact>
+    Public Sub J16_AddPageSavesAndShowsTheNewPage()
+        LogIn()
+        Dim page As SiteServer.Answer = m_site.PostBack(m_site.Fetch(HomePage), False, "__EVENTTARGET=PagesList$AddButton")
+        Assert.Contains("<span>New Page</span>", page.Text)
+        Assert.Matches("<portalitem inherits=""Standard.PortalNewPage"" name=""NewPage\d*""", m_site.ReadFile(DemoFile))
+    End Sub
+
+    ' J17: Save writes the changed title (and keeps the name, which the Name field edits); Cancel leaves
+    ' the file as it was.
+    <Fact>
+    Public Sub J17_SettingsSaveWritesTheFileAndCancelLeavesIt()
+        LogIn()
+        Dim dialog As SiteServer.Answer = Settings(m_site.Fetch(AboutPage), "Back")
+        Assert.Contains("value=""BackHome""", dialog.Text)
+        Dim saved As SiteServer.Answer = Send(dialog, False, Field(dialog, "wTitle\$c") & "=Back again", Button(dialog, "Save"))
+        Assert.Contains("<span>Back again</span>", saved.Text)
+        Dim file As String = m_site.ReadFile(DemoFile)
+        Assert.Matches("name=""BackHome""[^>]*>(\s*<setting [^>]*>[^<]*</setting>)*?\s*<setting name=""Title"">Back again</setting>", file)
+        Assert.DoesNotContain("<setting name=""Pane""", file)
+
+        dialog = Settings(saved, "Back again")
+        Send(dialog, False, Field(dialog, "wTitle\$c") & "=Not kept", Button(dialog, "Cancel"))
+        Assert.Equal(file, m_site.ReadFile(DemoFile))
+        Assert.Contains("<span>Back again</span>", m_site.Fetch(AboutPage).Text)
+    End Sub
+
+    ' J17: the role fields of the Security tab are the item's roles: a View role "admin" is saved as
+    ' role_access and hides the pane from a guest.
+    <Fact>
+    Public Sub J17_RoleSetInTheDialogBecomesTheItemsRole()
+        LogIn()
+        Dim dialog As SiteServer.Answer = Settings(m_site.Fetch(HomePage), "English")
+        Dim delta As String = Tab(dialog, "Security", True).Text
+        Assert.Contains("|updatePanel|PageAdminPlaceHolder|", delta)
+        Assert.Contains("Roles-PAccess", delta)
+        Dim security As SiteServer.Answer = Tab(dialog, "Security")
+        Assert.Contains("value=""everyone""", security.Text)
+        Send(security, False, Field(security, "wRoles-PAccess\$c") & "=admin", Button(security, "Save"))
+        Assert.Matches("name=""English""[^>]* role_access=""admin""", m_site.ReadFile(DemoFile))
+        Assert.Contains("value=""English""", m_site.Fetch(HomePage).Text)
+        m_site.NewVisitor()
+        Assert.DoesNotContain("value=""English""", m_site.Fetch(HomePage).Text)
+    End Sub
+
+    ' J17: text in an integer field (the menu's Maximum Levels) is reported at the field and not saved;
+    ' a number is.
+    <Fact>
+    Public Sub RefusedIntegerValueIsReportedAndNotSaved()
+        LogIn()
+        Dim menu As SiteServer.Answer = Tab(Settings(m_site.Fetch(HomePage), "Menu"), "Menu")
+        Dim levels As String = Field(menu, "wMenuShowMaxLevel\$c")
+        Dim refused As SiteServer.Answer = Send(menu, False, levels & "=abc", Button(menu, "Apply"))
+        Assert.Contains("title=""&#39;abc&#39; is not a valid value. """, refused.Text)
+        Assert.DoesNotContain("MenuShowMaxLevel", m_site.ReadFile(DemoFile))
+        Send(refused, False, levels & "=3", Button(refused, "Apply"))
+        Assert.Matches("<setting name=""MenuShowMaxLevel""[^>]*>3</setting>", m_site.ReadFile(DemoFile))
+    End Sub
+
+    ' J18: Delete removes the page just added from the file and, as it was the current page, goes home.
+    <Fact>
+    Public Sub J18_DeleteRemovesThePageAndSavesTheFile()
+        LogIn()
+        Dim added As SiteServer.Answer = m_site.PostBack(m_site.Fetch(HomePage), False, "__EVENTTARGET=PagesList$AddButton")
+        Dim name As String = Regex.Match(added.Text, ">Page</td><td class=""admin_name"">&quot;(NewPage\d*)&quot;").Groups(1).Value
+        Assert.Contains("name=""" & name & """", m_site.ReadFile(DemoFile))
+        Dim dialog As SiteServer.Answer = PagesCommand(added, "Admin", name)
+        Assert.Contains("Delete \&quot;" & name & "\&quot;: Are you sure?", dialog.Text)
+        Dim after As SiteServer.Answer = m_site.PostBack(dialog, False, Button(dialog, "Delete"))
+        Assert.DoesNotContain("name=""" & name & """", m_site.ReadFile(DemoFile))
+        Assert.Contains("This is the demo site of the Cybetec portal.", after.Text)
+    End Sub
+
+    ' J20: the choices page answers the client chooser from Styles/Styles.xml; the toolbar's flavour
+    ' command saves PaneThemeFlavour and the pane takes the flavour's border; the dialog offers both.
+    <Fact>
+    Public Sub J20_PaneThemeTypeAndFlavour()
+        Assert.Equal("|Standard", m_site.Fetch("PortalStyleChoices.aspx?level=theme&current=").Text)
+        Assert.Equal("|Box", m_site.Fetch("PortalStyleChoices.aspx?level=theme_panetype&current=Standard.Box.").Text)
+        Assert.Equal("|Dark", m_site.Fetch("PortalStyleChoices.aspx?level=theme_flavour&current=Standard.Box.").Text)
+        LogIn()
+        Dim about As SiteServer.Answer = m_site.Fetch(AboutPage)
+        Assert.Contains("&#39;theme_def.Standard.Box.&#39;,&#39;pane_admin,,,1;Box,theme_panetype,,1;,theme_flavour,,1", about.Text)
+        Dim pane As String = Regex.Match(about.Text, "plp_Select\(&#39;[^&]*&#39;,&#39;([^&]*)&#39;[^>]*><span>About this site</span>").Groups(1).Value
+        Dim dark As SiteServer.Answer = m_site.PostBack(about, False, "__EVENTTARGET=" & pane, "__EVENTARGUMENT=theme_flavour,Dark,")
+        Assert.Contains("class=""box_dark""", dark.Text)
+        Assert.Matches("name=""AboutText""[^>]*>(\s*<setting [^>]*>[^<]*</setting>)*?\s*<setting name=""PaneThemeFlavour"">Dark</setting>", m_site.ReadFile(DemoFile))
+        Dim appearance As String = Tab(Settings(dark, "About this site"), "Appearance").Text
+        Assert.Contains("<option value=""Box"" selected=""selected"">Box</option>", appearance)
+        Assert.Contains("<option value=""Dark"" selected=""selected"">Dark</option>", appearance)
+    End Sub
+
+    ' J21: the Note pane stores its position in the site (PaneMoveableStorage "site"): the posted
+    ' position is shown on the next request.
+    <Fact>
+    Public Sub J21_MovedPaneKeepsItsPosition()
+        LogIn()
+        Dim about As SiteServer.Answer = m_site.Fetch(AboutPage)
+        Dim position As Match = Regex.Match(about.Text, "<input type=""hidden"" name=""([^""]+)"" id=""[^""]+"" value=""600,120,1,1""")
+        Assert.True(position.Success, "no moveable pane")
+        m_site.PostBack(about, False, position.Groups(1).Value & "=650,140,250,60")
+        Assert.Contains("position:absolute;left:650px;top:140px;", m_site.Fetch(AboutPage).Text)
+    End Sub
+End Class
