@@ -54,9 +54,18 @@ Public Class Portal
         Return PortalSites.Domains.ToStringArray
     End Function
 
-    <WebMethod(Description:="Login")> _
+    ''' <summary>The site a web service call signs in on: the Default domain's default site, as PortalSite.aspx without a site name opens it.</summary>
+    Private Class ServiceSite
+        Inherits PortalSite
+        Public Sub New()
+            SetSite(Nothing)
+        End Sub
+    End Class
+
+    <WebMethod(Description:="Login", EnableSession:=True)> _
     Public Function Login(ByVal UserName As String, ByVal Password As String) As Boolean
-        Dim DataContext As New PortalData.DataContext(Nothing, Nothing, Nothing, Nothing)
+        Dim Site As New ServiceSite()
+        Dim DataContext As New PortalData.DataContext(Site, Site, Nothing, Nothing)
         Dim PasswordHash As String = PortalUser.HashPassword(DataContext, Nothing, Password)
         Return PortalUser.Login(DataContext, UserName, PasswordHash, False)
     End Function
@@ -157,6 +166,7 @@ Public Class Portal
                         If RepositorySite.Collection IsNot Nothing Then
                             RepositorySite.Collection.AttachChild(CopyItem)
                         End If
+                        PortalItemHelper.ConnectInheritance(CopyItem, Inheritance.ConnectAll)
                         CopyItem.ItemName = SiteName
                         PortalItemHelper.SaveRecursive(CopyItem)
                     End If
@@ -217,7 +227,7 @@ Public Class Portal
         Else
             Throw New Exception(String.Format("Site could not be removed. Domain '{0}' does not exist and domain could not be determined from Site '{1}'.", SiteDomain, SiteName))
         End If
-        Return False
+        Return True
     End Function
 
     <WebMethod(Description:="Change Site Properties"), PortalAction.Invokable(Title:="Change Site Properties")> _
@@ -321,6 +331,7 @@ Public Class Portal
                 If SiteRepository IsNot Nothing Then
                     Dim Newitem As IPortalItem = PortalItemHelper.ImportFromXML(SiteRepository, SiteRepository, CType(Item, System.Xml.XmlElement), True, Inheritance.ConnectAll)
                     If Newitem IsNot Nothing Then
+                        PortalItemHelper.ConnectInheritance(Newitem, Inheritance.ConnectAll)
                         If ItemRootName <> "" Then
                             Dim ItemRoot As IPortalItem = SiteRepository.GetItem(ItemRootName)
                             If ItemRoot IsNot Nothing Then
@@ -386,7 +397,7 @@ Public Class Portal
     Public Function FileAreaFileList(ByVal ResUrl As String, ByVal Filter As String, ByVal SubDirs As Boolean) As DataSet
         Dim File As New PortalFile.ResourceUrl(Nothing, ResUrl, Nothing)
         If File.Area IsNot Nothing Then
-            Return File.Area.GetRelFileDataSet(ResUrl, New PortalData.DataContext(CType(Nothing, PortalData.DataContext), Nothing, Nothing, Nothing), Filter, SubDirs, False)
+            Return File.Area.GetRelFileDataSet(File.PathFilename, New PortalData.DataContext(CType(Nothing, PortalData.DataContext), Nothing, Nothing, Nothing), Filter, SubDirs, False)
         End If
         Return Nothing
     End Function
