@@ -13,6 +13,13 @@ Public MustInherit Class SiteServer
 
     Public ReadOnly Url As String
     Private ReadOnly m_root As String
+
+    ''' <summary>The copy of the web root the site serves.</summary>
+    Public ReadOnly Property Root As String
+        Get
+            Return m_root
+        End Get
+    End Property
     Private ReadOnly m_port As Integer
     Private m_cookies As New CookieContainer()
 
