@@ -13,6 +13,13 @@ Public MustInherit Class SiteServer
 
     Public ReadOnly Url As String
     Private ReadOnly m_root As String
+
+    ''' <summary>The copy of the web root the site serves.</summary>
+    Public ReadOnly Property Root As String
+        Get
+            Return m_root
+        End Get
+    End Property
     Private ReadOnly m_port As Integer
     Private m_cookies As New CookieContainer()
 
@@ -52,13 +59,6 @@ Public MustInherit Class SiteServer
         start.EnvironmentVariables("SITE_RUN") = m_root & ".run"
         Process.Start(start).WaitForExit()
     End Sub
-
-    ''' <summary>The copy of the web root that the site serves.</summary>
-    Public ReadOnly Property Root As String
-        Get
-            Return m_root
-        End Get
-    End Property
 
     ''' <summary>Later requests come from a browser without the cookies of the earlier ones.</summary>
     Public Sub NewVisitor()
