@@ -97,7 +97,7 @@ Public Class PortalScript
 
     ' add the portal DLL
     Dim codebase As String = System.Reflection.Assembly.GetAssembly(GetType(PortalScript)).CodeBase
-    Params.ReferencedAssemblies.Add(codebase.Substring(8))
+    Params.ReferencedAssemblies.Add(New Uri(codebase).LocalPath)
 
     ' generate expression
     Dim Begin As String = "Imports System" + vbCrLf + _

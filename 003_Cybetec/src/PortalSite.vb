@@ -627,7 +627,7 @@ Public Class PortalSite
         Select Case dataType
             Case IPortalSite.Format.Download
                 OnLoadCommands &= "window.location = '" & url.Replace("\", "\\") & "';" & vbCrLf
-            Case IPortalSite.Format.Content
+            Case IPortalSite.Format.Content, IPortalSite.Format.Normal
                 If (target = "") Then
                     Response.Redirect(url)
 

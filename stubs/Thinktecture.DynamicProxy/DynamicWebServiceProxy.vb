@@ -74,7 +74,7 @@ Namespace Thinktecture.Tools.Web.Services.DynamicProxy
             Next
 
             Using provider As New Microsoft.CSharp.CSharpCodeProvider()
-                Dim params As New CompilerParameters(New String() {"System.dll", "System.Xml.dll", "System.Web.Services.dll", _
+                Dim params As New CompilerParameters(New String() {"System.dll", "System.Xml.dll", "System.Data.dll", "System.Web.Services.dll", _
                                                                    GetType(SoapHttpClientProtocolExtended).Assembly.Location})
                 params.GenerateInMemory = True
                 Dim results As CompilerResults = provider.CompileAssemblyFromDom(params, unit)
