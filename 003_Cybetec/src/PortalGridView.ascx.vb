@@ -1677,7 +1677,10 @@ Public Class PortalGridView
 
         ' Nothing moves for ID -1 or when paging is off.
         If (Not itemID = -1) And (PageSize > 0) Then
-            For Each item As IPortalItem In Collection
+            ' The pages show the items in sort order, so the item is looked for in that order.
+            Dim items As New ArrayList(Collection)
+            If Not (SortByField = "") And Not (SortByFieldPolarity = 0) Then items.Sort(New PortalItemSorter(SortByField, SortByFieldPolarity))
+            For Each item As IPortalItem In items
                 If item.ItemID = itemID Then
                     Exit For
                 End If
