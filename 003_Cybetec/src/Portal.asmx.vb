@@ -386,7 +386,7 @@ Public Class Portal
     Public Function FileAreaFileList(ByVal ResUrl As String, ByVal Filter As String, ByVal SubDirs As Boolean) As DataSet
         Dim File As New PortalFile.ResourceUrl(Nothing, ResUrl, Nothing)
         If File.Area IsNot Nothing Then
-            Return File.Area.GetRelFileDataSet(ResUrl, New PortalData.DataContext(CType(Nothing, PortalData.DataContext), Nothing, Nothing, Nothing), Filter, SubDirs, False)
+            Return File.Area.GetRelFileDataSet(File.PathFilename, New PortalData.DataContext(CType(Nothing, PortalData.DataContext), Nothing, Nothing, Nothing), Filter, SubDirs, False)
         End If
         Return Nothing
     End Function
