@@ -12,7 +12,8 @@ Public MustInherit Class SiteServer
     Implements IDisposable
 
     Public ReadOnly Url As String
-    Private ReadOnly m_root As String
+    ''' <summary>The copy of the web root; its run folder (logs, mail) is Root &amp; ".run".</summary>
+    Public ReadOnly Root As String
     Private ReadOnly m_port As Integer
     Private m_cookies As New CookieContainer()
 
@@ -21,10 +22,10 @@ Public MustInherit Class SiteServer
         ' TEST_PORT_OFFSET moves every test site, so that two checkouts can run their tests at once
         port += CInt(Val(Environment.GetEnvironmentVariable("TEST_PORT_OFFSET")))
         m_port = port
-        m_root = Path.Combine(Path.GetTempPath(), "cybetec-site-" & Guid.NewGuid().ToString("N"))
-        CopyTree(WebRoot.Shipped, m_root)
-        If leaveOut IsNot Nothing Then File.Delete(Path.Combine(m_root, leaveOut))
-        If prepare IsNot Nothing Then prepare(m_root)
+        Root = Path.Combine(Path.GetTempPath(), "cybetec-site-" & Guid.NewGuid().ToString("N"))
+        CopyTree(WebRoot.Shipped, Root)
+        If leaveOut IsNot Nothing Then File.Delete(Path.Combine(Root, leaveOut))
+        If prepare IsNot Nothing Then prepare(Root)
         Url = "http://127.0.0.1:" & port & "/"
         Site("start")
     End Sub
@@ -46,10 +47,10 @@ Public MustInherit Class SiteServer
         Dim top As String = Path.GetDirectoryName(Path.GetDirectoryName(WebRoot.Shipped))
         Dim start As New ProcessStartInfo("bash", """" & Path.Combine(top, "scripts", "site") & """ " & command)
         start.UseShellExecute = False
-        start.EnvironmentVariables("SITE_ROOT") = m_root
+        start.EnvironmentVariables("SITE_ROOT") = Root
         start.EnvironmentVariables("SITE_PORT") = m_port.ToString()
         start.EnvironmentVariables("FCGI_PORT") = (m_port + 1000).ToString()
-        start.EnvironmentVariables("SITE_RUN") = m_root & ".run"
+        start.EnvironmentVariables("SITE_RUN") = Root & ".run"
         Process.Start(start).WaitForExit()
     End Sub
 
@@ -60,7 +61,7 @@ Public MustInherit Class SiteServer
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Site("stop")
-        Directory.Delete(m_root, True)
+        Directory.Delete(Root, True)
     End Sub
 
     ''' <summary>One answer of the site.</summary>

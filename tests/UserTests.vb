@@ -15,9 +15,13 @@ Public Class InstalledSite
         Me.New(8189)
     End Sub
 
-    ''' <summary>Each test class that signs in starts its own copy on its own port.</summary>
-    Protected Sub New(ByVal port As Integer)
-        MyBase.New(port, Nothing, AddressOf Install)
+    ''' <summary>Each test class that signs in starts its own copy on its own port; prepare, if given,
+    ''' runs on the copy after the installer.</summary>
+    Protected Sub New(ByVal port As Integer, Optional ByVal prepare As Action(Of String) = Nothing)
+        MyBase.New(port, Nothing, Sub(root)
+                                      Install(root)
+                                      If prepare IsNot Nothing Then prepare(root)
+                                  End Sub)
     End Sub
 
     Private Shared Sub Install(ByVal root As String)
