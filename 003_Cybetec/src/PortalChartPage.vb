@@ -110,10 +110,13 @@ Public Class PortalChartPage
     End Function
 
     ''' <summary>
-    ''' The entry's own color, else the palette color at paletteIndex.
+    ''' The entry's own color (a color name, or six hex digits, which a URL carries without "#"),
+    ''' else the palette color at paletteIndex.
     ''' </summary>
     Private Shared Function EntryColor(ByVal params As NameValueCollection, ByVal s As Integer, ByVal i As Integer, ByVal paletteIndex As Integer) As Color
-        Return PortalHelper.SafeColor(params("c_" & s & "_" & i), Palette(paletteIndex Mod Palette.Length))
+        Dim c As String = params("c_" & s & "_" & i)
+        If c IsNot Nothing AndAlso System.Text.RegularExpressions.Regex.IsMatch(c, "^[0-9A-Fa-f]{6}$") Then c = "#" & c
+        Return PortalHelper.SafeColor(c, Palette(paletteIndex Mod Palette.Length))
     End Function
 
     Private Shared Sub DrawPie(ByVal g As Graphics, ByVal plot As RectangleF, ByVal params As NameValueCollection, ByVal itemCount As Integer)

@@ -678,10 +678,11 @@ Public Class PortalHelper
     End Sub
 
     Public Shared Function PathMap(ByVal filename As String, ByVal relativeToPath As String)
-        ' After slashes become backslashes, filename must start with relativeToPath, compared
-        ' ignoring case. relativeToPath is not converted, so it must already use backslashes.
+        ' After slashes become backslashes in both, filename must start with relativeToPath,
+        ' compared ignoring case.
         ' Example: "C:\site\img\a.png" relative to "C:\site\" gives "img/a.png".
         filename = filename.Replace("/"c, "\"c)
+        relativeToPath = relativeToPath.Replace("/"c, "\"c)
         If (filename.Length < relativeToPath.Length) OrElse _
             (String.Compare(filename.Substring(0, relativeToPath.Length), relativeToPath, True) <> 0) Then
             Throw New Exception("Invalid local path: " & filename)

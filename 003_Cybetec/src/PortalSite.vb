@@ -1273,7 +1273,8 @@ Public Class PortalSite
 
         Head.Title = SiteTitle
 
-        Me.Scripts.Register(Me.Page)
+        ' The panes register their scripts in their own PreRender, which follows the page's.
+        AddHandler Me.PreRenderComplete, Sub() Me.Scripts.Register(Me.Page)
         Me.Styles.AddStyleSheetLink("Styles/Standard/Standard.css")
         Me.Styles.AddStyleSheetLink("Styles/Standard/Admin/Admin.css")
 
