@@ -487,7 +487,8 @@ Public Class PortalFile
     End Function
     Public Shared Function ResolveFilename(ByVal fname As String, ByVal createPath As Boolean) As String
         If fname <> "" Then
-            If fname.StartsWith("~/") OrElse (fname.StartsWith("/") AndAlso Not fname.StartsWith("//")) Then
+            ' A physical path under the web root (which on Linux starts with "/" too) is mapped already.
+            If fname.StartsWith("~/") OrElse (fname.StartsWith("/") AndAlso Not fname.StartsWith("//") AndAlso Not fname.StartsWith(HttpRuntime.AppDomainAppPath)) Then
                 fname = HttpContext.Current.Server.MapPath(fname)
             End If
         End If

@@ -107,6 +107,8 @@ Public Class PortalAction
             ' "(New Item ID)" stores the literal "{wf_additem_}" as the selector value.
             DataCollection.CreateScriptableChoice(fieldlist, context.Item, m_actionName + "SelectorValue", FieldDescriptor("Selector Value", 1), context, False, DataCollection.StockItems_Notset).addItem(1, "(New Item ID)", "{wf_additem_}")
             Dim actiontype As New PortalFieldChoice(context.Item, m_actionName + "ActionType", FieldDescriptor("Action", 5), False, True)
+            ' Every action offers the same types: one list, which PortalValues_js.aspx?id=ActionType sends.
+            actiontype.SharedValuesKey = "ActionType"
 
             actiontype.addItem("(Not Set)", "")
             actiontype.addItem("Link To Url / Download", "linktourl")

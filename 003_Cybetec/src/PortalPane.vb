@@ -1726,11 +1726,6 @@ Public Class PortalPane
                     If TypeOf _subPane Is ISubLayoutPane Then
                         DirectCast(_subPane, ISubLayoutPane).ShowMode = ShowMode
                     End If
-                    ' A list view (chart, grid) shows the items of its item's data source.
-                    If TypeOf _subPane Is IPortalListView Then
-                        Dim collection As PortalData.DataCollection = PortalData.DataCollection.CreateCollection(_paneItem, DirectCast(_subPane, IPortalItemControl).PaneContext)
-                        If Not collection Is Nothing Then DirectCast(_subPane, IPortalListView).Collection = collection.Items
-                    End If
                 ElseIf ShowMode = ISubLayoutPane.ShowModeTypes.SHOW_DETAIL Then
                     _subPane = New Cybetec.PortalNoticeControl(New PortalNotice("Notice_PaneMissing", Nothing), PaneContext)
                 End If

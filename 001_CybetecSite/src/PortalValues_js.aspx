@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" Inherits="Cybetec.Site.PortalValues_js" %>
