@@ -175,7 +175,7 @@ Public Class AdminTests
     <Fact>
     Public Sub J20_PaneThemeTypeAndFlavour()
         Assert.Equal("|Standard", m_site.Fetch("PortalStyleChoices.aspx?level=theme&current=").Text)
-        Assert.Equal("|Box", m_site.Fetch("PortalStyleChoices.aspx?level=theme_panetype&current=Standard.Box.").Text)
+        Assert.Equal("|Box|Panel", m_site.Fetch("PortalStyleChoices.aspx?level=theme_panetype&current=Standard.Box.").Text)
         Assert.Equal("|Dark", m_site.Fetch("PortalStyleChoices.aspx?level=theme_flavour&current=Standard.Box.").Text)
         LogIn()
         Dim about As SiteServer.Answer = m_site.Fetch(AboutPage)

@@ -264,7 +264,8 @@ Public Class SitesAdminSourceTests
     <Fact>
     Public Sub J28_AdminSourcesListAndSaveTheSitesOfADomain()
         Dim sites As IPortalItemRepository = Source("Cybetec.SitesDataRepository", "SitesDomainName=Default")
-        Dim demo As IPortalItem = Assert.Single(Rows(sites))
+        Assert.Equal({"Default.Demo", "Default.Panes"}, Rows(sites).Select(Function(row) row("SiteID")))
+        Dim demo As IPortalItem = Rows(sites)(0)
         Assert.Equal("Default.Demo", demo("SiteID"))
         Assert.Equal("True", demo("IsDefault"))
         Assert.Equal("Active", demo("StatusText"))
