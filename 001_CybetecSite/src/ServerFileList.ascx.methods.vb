@@ -6,6 +6,13 @@ Partial Public Class ServerFileList
     Protected Overrides Sub OnLoad(ByVal e As EventArgs)
         MyBase.OnLoad(e)
 
+        ' A file input posts no file in an UpdatePanel's async postback (the Filename wizard's popup), and
+        ' the form takes the multipart encoding only when the whole page shows the input: both go as pages.
+        Dim scripts As System.Web.UI.ScriptManager = System.Web.UI.ScriptManager.GetCurrent(Page)
+        If scripts IsNot Nothing Then
+            scripts.RegisterPostBackControl(UploadButton)
+            scripts.RegisterPostBackControl(BeginUploadButton)
+        End If
     End Sub
 #End Region
 

@@ -231,6 +231,8 @@ Public Class PortalFieldFilename
         ' form happens later, when Value is read.
         Dim resourceUrl As String = m_filenameWizardPage.ResourceUrl
         SetFilename(resourceUrl)
+        ' The pane's update panel refreshes only when told, so the field shows the chosen file.
+        PortalPane.Update(m_containerCtrl)
 
         If ReportChange Then
             OnChange(sender, args)
@@ -360,11 +362,13 @@ Public Class PortalFieldFilename
                 iconpath = "reject.gif" ' no icon available
             End Try
 
+            ' The page resolves the path: m_ctrl sits in user controls made in code, which have no
+            ' template folder of their own (Mono's ResolveUrl throws on them).
             If TypeOf (m_icon) Is Image Then
-                DirectCast(m_icon, Image).ImageUrl = m_ctrl.ResolveUrl("Icons/" & iconpath)
+                DirectCast(m_icon, Image).ImageUrl = m_ctrl.Page.ResolveUrl("Icons/" & iconpath)
                 DirectCast(m_icon, Image).ImageAlign = ImageAlign.AbsMiddle
             ElseIf TypeOf (m_icon) Is ImageButton Then
-                DirectCast(m_icon, ImageButton).ImageUrl = m_ctrl.ResolveUrl("Icons/" & iconpath)
+                DirectCast(m_icon, ImageButton).ImageUrl = m_ctrl.Page.ResolveUrl("Icons/" & iconpath)
                 DirectCast(m_icon, ImageButton).ImageAlign = ImageAlign.AbsMiddle
             End If
         End If
