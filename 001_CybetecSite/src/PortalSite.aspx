@@ -17,7 +17,7 @@
     <asp:UpdatePanel ID="PageAdminPlaceHolder" runat="server" UpdateMode="Conditional"><ContentTemplate></ContentTemplate></asp:UpdatePanel>
     <cybetec:PortalPagesDumpPopup ID="PagesList" runat="server" OnCommand="PagesListCtrl_ItemCommand" />
     <cybetec:PortalSelectorDumpPopup ID="SelectorsDump" runat="server" />
-    <cybetec:PopupContentsSite ID="PopupPlaceholder" runat="server" />
+    <asp:UpdatePanel ID="PopupUpdatePanel" runat="server"><ContentTemplate><cybetec:PopupContentsSite ID="PopupPlaceholder" runat="server" /></ContentTemplate></asp:UpdatePanel>
   </form>
   <script type="text/javascript">
     document.PageForm = document.forms['PageForm'];
