@@ -189,6 +189,32 @@ Public Class AdminTests
         Assert.Contains("<option value=""Dark"" selected=""selected"">Dark</option>", appearance)
     End Sub
 
+    ' J26 (issue 13): the Image URL field of an action pane opens the Filename wizard on the demo site's
+    ' files, as the browser posts the click (async: the popups' panel refreshes; the upload goes as a
+    ' whole page); a double click on a file row puts its pres:// URL into the field, Save writes it, the
+    ' pane shows the picture.
+    <Fact>
+    Public Sub J26_FilenameWizardPicksTheFileForTheField()
+        LogIn()
+        Dim data As SiteServer.Answer = Tab(Settings(m_site.Fetch(HomePage), "Welcome"), "Data")
+        Dim wizard As String = Field(data, "wIconUrl\$wbtn")
+        Dim open As String() = {wizard & ".x=1", wizard & ".y=1"}
+        Dim delta As String = Send(data, True, open.Concat({"PageScriptManager=PageScriptManager|" & wizard, "__ASYNCPOST=true"}).ToArray()).Text
+        Assert.Matches("\|updatePanel\|PopupUpdatePanel\|[^|]*Choose File[^|]*>picture.png<", delta)
+        Assert.Matches("\|postBackControlIDs\|\|[^|]*BeginUploadButton", delta)
+
+        Dim list As SiteServer.Answer = Send(data, False, open)
+        Dim pick As String = Regex.Match(list.Text, "__doPostBack\(&#39;([^&]*FileDataGrid\$ctl\d+)\$Action&#39;,&#39;&#39;\)"">picture.png<").Groups(1).Value & "$ActionDbl"
+        Const Url As String = "pres://Default.Demo/Files/picture.png"
+        delta = Send(list, True, "__EVENTTARGET=" & pick, "PageScriptManager=PopupUpdatePanel|" & pick, "__ASYNCPOST=true").Text
+        Assert.Matches("\|updatePanel\|PageAdminPlaceHolder\|[^|]*value=""" & Url & """", delta)
+        Assert.DoesNotContain("Choose File", delta)
+
+        Send(list, False, Field(list, "wIconUrl\$ed") & "=" & Url, Button(list, "Save"))
+        Assert.Matches("name=""Welcome""[^>]*>(\s*<setting [^>]*>[^<]*</setting>)*?\s*<setting name=""IconUrl"">" & Url & "</setting>", m_site.ReadFile(DemoFile))
+        Assert.Contains("<img class=""img"" src=""/PortalSite.aspx/Demo/Files/picture.png"" />&nbsp;<font class=""text"">This is the demo site", m_site.Fetch(HomePage).Text)
+    End Sub
+
     ' J21: the Note pane stores its position in the site (PaneMoveableStorage "site"): the posted
     ' position is shown on the next request.
     <Fact>
