@@ -45,11 +45,12 @@ Public Class PortalField
 
     ''' <summary>
     ''' "Roles/Access", "Roles/Edit" and "Roles/Admin" (PortalPane's security fields) are the
-    ''' item's role lists 0 to 2 (IPortalItem.Roles) and "Pane/Name" is its name, not settings.
+    ''' item's role lists 0 to 2 (IPortalItem.Roles), "Pane/Name" is its name and "Pane/Order" its
+    ''' order, not settings.
     ''' </summary>
     Private ReadOnly Property ItemField() As Integer
         Get
-            Return Array.IndexOf(New String() {"Roles/Access", "Roles/Edit", "Roles/Admin", "Pane/Name"}, SettingName)
+            Return Array.IndexOf(New String() {"Roles/Access", "Roles/Edit", "Roles/Admin", "Pane/Name", "Pane/Order"}, SettingName)
         End Get
     End Property
 
@@ -58,6 +59,7 @@ Public Class PortalField
         Select Case ItemField
             Case -1 : Me.Value = ReadValue("")
             Case 3 : Me.Value = Item.ItemName
+            Case 4 : Me.Value = Item.ItemOrder
             Case Else : Me.Value = Item(ItemField)
         End Select
     End Sub
@@ -68,6 +70,7 @@ Public Class PortalField
             Select Case ItemField
                 Case -1 : UpdateTo(ctrl, Me.Value)
                 Case 3 : Item.ItemName = Me.Value
+                Case 4 : Item.ItemOrder = PortalHelper.SafeCInt(Me.Value, Item.ItemOrder)
                 Case Else : Item(ItemField) = Me.Value
             End Select
         End If
