@@ -169,11 +169,9 @@ Friend Class PortalAdminSettingsPane
 
             Dim fieldlist As ArrayList = pp.GetAdminFieldList(loadedContext)
 
-            ' reset
+            ' reset; the parent keeps its context, as its fields for the item (a menu's Copy) act
+            ' through it when clicked
             pp.PaneContext = Nothing
-            If realParentControl IsNot Nothing AndAlso TypeOf realParentControl Is IPortalItemControl Then
-                CType(realParentControl, IPortalItemControl).PaneContext = Nothing
-            End If
 
             Return fieldlist
         End Get

@@ -84,7 +84,9 @@ Public MustInherit Class PortalMenuPane
     End Sub
 
     Public Sub OnCopyAllClick(ByVal sender As Object, ByVal e As PortalActionButtonClickEventArgs)
-        PortalItemHelper.CopyAllToClipboard(PaneContext, PortalItemHelper.CopyMode.Copy)
+        ' The button is in the settings dialog, whose pane shows a copy of the item without its
+        ' children: the children copied are those of the item the dialog edits.
+        PortalItemHelper.CopyAllToClipboard(New PortalData.DataContext(PaneContext, PaneContext.Site.AdminItem), PortalItemHelper.CopyMode.Copy)
     End Sub
 
     Public Sub OnPasteClick(ByVal sender As Object, ByVal e As PortalActionButtonClickEventArgs)
