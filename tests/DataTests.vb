@@ -48,12 +48,12 @@ Public Class DataTests
     End Function
 
     ''' <summary>The names of the page's text boxes, in order.</summary>
-    Private Shared Function Inputs(ByVal page As SiteServer.Answer) As String()
+    Friend Shared Function Inputs(ByVal page As SiteServer.Answer) As String()
         Return Regex.Matches(page.Text, "<input type=""text""(?: value=""[^""]*"")? name=""([^""]+)""").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToArray()
     End Function
 
     ''' <summary>The page as text: buttons and text boxes as [value], tags and scripts left out.</summary>
-    Private Shared Function Plain(ByVal page As SiteServer.Answer) As String
+    Friend Shared Function Plain(ByVal page As SiteServer.Answer) As String
         Dim text As String = Regex.Replace(page.Text, "<script.*?</script>|<input[^>]*type=""hidden""[^>]*>", "", RegexOptions.Singleline)
         text = Regex.Replace(Regex.Replace(text, "<input[^>]*value=""([^""]*)""[^>]*>", " [$1] "), "<input[^>]*>", " [] ")
         text = WebUtility.HtmlDecode(Regex.Replace(text, "<[^>]+>", " "))

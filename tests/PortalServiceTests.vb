@@ -1,8 +1,6 @@
 Imports System.Data
 Imports System.IO
-Imports System.Security.Principal
-Imports System.Web
-Imports System.Web.Hosting
+Imports System.Text.RegularExpressions
 Imports System.Web.Services.Protocols
 Imports System.Xml
 Imports Cybetec
@@ -211,103 +209,87 @@ Public Class PortalServiceTests
     End Sub
 End Class
 
-' J27, J28: the admin data sources as the panes of Admin.SitesAdmin build them (a DataProvider named
-' on an item), in a request at a copy of the web root. The grids that show them on Admin.SitesAdmin
-' need the list pane of issue 14.
-Public Class SitesAdminSourceTests
-
-    ''' <summary>A request whose virtual paths map under root.</summary>
-    Private Class RootedRequest
-        Inherits SimpleWorkerRequest
-        Private ReadOnly m_root As String
-        Public Sub New(ByVal root As String)
-            MyBase.New("/", root, "PortalSite.aspx", "", New StringWriter())
-            m_root = root
-        End Sub
-        Public Overrides Function MapPath(ByVal virtualPath As String) As String
-            Return Path.Combine(m_root, virtualPath.TrimStart("~"c, "/"c))
-        End Function
-    End Class
-
-    Private ReadOnly m_root As String = WebRoot.Copy()
-
+' J27, J28: the integrity report and the sites administration sources in the grids of Admin.SitesAdmin,
+' opened by an admin, on a copy whose demo site file is damaged: a button carries an old setting name
+' (ActionText for Message) and an item inherits a class that does not exist.
+Public Class SitesAdminSite
+    Inherits InstalledSite
     Public Sub New()
-        ' the class items the site items inherit from
-        For Each classes As String In {"Standard.pi", "Modules.pi"}
-            File.Copy(Path.Combine(WebRoot.Shipped, classes), Path.Combine(m_root, classes))
-        Next
-        If HttpRuntime.AppDomainAppVirtualPath Is Nothing Then AppDomain.CurrentDomain.SetData(".appVPath", "/")
-        HttpContext.Current = New HttpContext(New RootedRequest(m_root))
-        HttpContext.Current.User = New GenericPrincipal(New GenericIdentity("designer"), New String() {"admin"})
-        ' the domains and site items another test's copy left in the cache
-        For Each key As DictionaryEntry In HttpRuntime.Cache
-            If CStr(key.Key) = "Sites" OrElse CStr(key.Key).StartsWith("PortalItems_") Then HttpRuntime.Cache.Remove(CStr(key.Key))
-        Next
+        MyBase.New(8205, Sub(root)
+                             Dim demo As String = Path.Combine(root, "Sites", "Default.Demo.pi")
+                             File.WriteAllText(demo, File.ReadAllText(demo).Replace(
+                                 "<setting name=""Message"">Back to the home page</setting>", "<setting name=""ActionText"">Back to the home page</setting>").Replace(
+                                 "<portalitem name=""AboutText""", "<portalitem name=""Broken"" inherits=""Modules.NoSuchClass"" order=""9"" state=""Active"" /><portalitem name=""AboutText"""))
+                         End Sub)
+    End Sub
+End Class
+
+Public Class SitesAdminTests
+    Implements IClassFixture(Of SitesAdminSite)
+
+    Private ReadOnly m_site As SitesAdminSite
+
+    Public Sub New(ByVal site As SitesAdminSite)
+        m_site = site
+        m_site.NewVisitor()
+        Dim page As SiteServer.Answer = m_site.Fetch("PortalSite.aspx?Site=Default.Demo&Page=Login")
+        Dim field As Func(Of String, String) = Function(id) Regex.Match(page.Text, "name=""([^""]*\$" & id & ")""").Groups(1).Value
+        m_site.PostBack(page, False, field("UserNameTextBox") & "=designer", field("PasswordTextBox") & "=designer", field("LoginButtonLinkButton") & "=Log in")
     End Sub
 
-    ''' <summary>The repository an item with that DataProvider and "name=value" settings builds.</summary>
-    Private Shared Function Source(ByVal provider As String, ByVal ParamArray settings As String()) As IPortalItemRepository
-        Dim item As IPortalItem = New PortalItemRepositoryMemory().CreateItem("Source")
-        item("DataProvider") = provider
-        For Each setting As String In settings
-            item(setting.Substring(0, setting.IndexOf("="c))) = setting.Substring(setting.IndexOf("="c) + 1)
-        Next
-        Return PortalData.DataCollection.BuildRepositoryFromItem(item, New PortalData.DataContext(CType(Nothing, PortalData.DataContext), item, Nothing, Nothing))
+    Private Function Open(ByVal page As String) As SiteServer.Answer
+        Return m_site.Fetch("PortalSite.aspx?Site=Admin.SitesAdmin&Page=" & page)
     End Function
 
-    Private Shared Function Rows(ByVal rep As IPortalItemRepository) As List(Of IPortalItem)
-        Return rep.Collection.Children(PortalItemState.Active).Cast(Of IPortalItem)().ToList()
+    ''' <summary>The n-th button with that caption clicked, with the given fields.</summary>
+    Private Function Click(ByVal page As SiteServer.Answer, ByVal caption As String, Optional ByVal n As Integer = 0, Optional ByVal fields As String() = Nothing) As SiteServer.Answer
+        Dim buttons As MatchCollection = Regex.Matches(page.Text, "name=""([^""]+)"" value=""" & caption & """")
+        Return m_site.PostBack(page, False, New String() {buttons(n).Groups(1).Value & "=" & caption}.Concat(If(fields, New String() {})).ToArray())
     End Function
 
-    ' J28: the sites of a domain (not its Domain site), saved back to the domain file; the file areas
-    ' of a domain's sites; the status values; the items of another site.
+    ' J28: the sites of the Default domain (not its Domain entry), the file areas of the Admin domain, the
+    ' status values and the items of the demo site are listed; a site's status, description, category and
+    ' the default site are saved into Default.Sites (its title is not), a file area's title into Admin.Sites.
     <Fact>
-    Public Sub J28_AdminSourcesListAndSaveTheSitesOfADomain()
-        Dim sites As IPortalItemRepository = Source("Cybetec.SitesDataRepository", "SitesDomainName=Default")
-        Assert.Equal({"Default.Demo", "Default.Panes"}, Rows(sites).Select(Function(row) row("SiteID")))
-        Dim demo As IPortalItem = Rows(sites)(0)
-        Assert.Equal("Default.Demo", demo("SiteID"))
-        Assert.Equal("True", demo("IsDefault"))
-        Assert.Equal("Active", demo("StatusText"))
-        demo("Status") = "8"
-        demo("Description") = "Saved from the list"
-        sites.SaveItem(demo)
-        Dim saved As String = File.ReadAllText(Path.Combine(m_root, "Sites", "Default.Sites"))
-        Assert.Contains("Status=""Hidden"" Name=""Demo""", saved)
-        Assert.Contains("<Description>Saved from the list</Description>", saved)
-        Assert.Empty(Rows(Source("Cybetec.SitesDataRepository", "SitesDomainName=Nosuch")))
+    Public Sub J28_AdminListsAndSavesTheSitesOfADomain()
+        Dim page As SiteServer.Answer = Open("Domains")
+        Assert.Contains("[Edit] Demo Demo 0 Active Site True [Edit] Panes More Panes 0 Active Site False File areas", DataTests.Plain(page))
+        Assert.Contains("[Save] [Admin.Help] [HelpTopics] [Help Topics] [~/Help/]", DataTests.Plain(page))
+        Assert.Contains("0 Active 1 Disabled 2 Unavailable 4 Protected 8 Hidden 25 Saveable", DataTests.Plain(page))
+        Assert.Contains("About this site", DataTests.Plain(Open("Items")))
 
-        Dim area As IPortalItem = Assert.Single(Rows(Source("Cybetec.SiteAreasDataRepository", "SitesDomainName=Admin")))
-        Assert.Equal("Admin.Help", area("SiteID"))
-        Assert.Equal("HelpTopics", area("Name"))
-        Assert.Equal("~/Help/", area("Path"))
+        page = Click(page, "Edit", 1)
+        Dim boxes As String() = DataTests.Inputs(page)
+        Dim isDefault As String = Regex.Match(page.Text, "type=""checkbox"" name=""([^""]+)""").Groups(1).Value
+        page = Click(page, "Save", 0, {boxes(1) & "=Renamed", boxes(2) & "=8", boxes(4) & "=Saved from the grid", boxes(5) & "=Tests", isDefault & "=on"})
+        Assert.Contains("[Edit] Demo Demo 0 Active Site False [Edit] Panes More Panes 8 Hidden Saved from the grid Tests True", DataTests.Plain(page))
+        Dim sites As String = m_site.ReadFile(Path.Combine("Sites", "Default.Sites"))
+        Assert.Contains("DefaultSiteName=""Panes""", sites)
+        Assert.Contains("<Site Status=""Hidden"" Name=""Panes"" Title=""More Panes"" Category=""Tests""", sites)
+        Assert.Contains("<Description>Saved from the grid</Description>", sites)
 
-        Assert.Equal({"Active", "Disabled", "Unavailable", "Protected", "Hidden", "Saveable"},
-                     Rows(Source("Cybetec.SiteStatusDataRepository")).Select(Function(row) row("StatusTitle")))
-
-        Dim items As IPortalItemRepository = Source("Cybetec.PortalSiteItemsDataRepository", "DomainName=Default", "SiteName=Demo")
-        Assert.Equal("About this site", items("AboutText")("Title"))
-        Assert.Null(Source("Cybetec.PortalSiteItemsDataRepository", "DomainName=Default", "SiteName=Nosuch"))
+        page = Click(page, "Save", 0, {DataTests.Inputs(page)(2) & "=Help pages"})
+        Assert.Contains("[Admin.Help] [HelpTopics] [Help pages] [~/Help/]", DataTests.Plain(page))
+        Assert.Contains("<SiteFileArea Name=""HelpTopics"" Title=""Help pages"" Path=""~/Help/""", m_site.ReadFile(Path.Combine("Sites", "Admin.Sites")))
     End Sub
 
-    ' J27: the report lists each kind of item with its counts; with FixProblems the checkers' repairs
-    ' are saved to the site file.
+    ' J27: the report counts each kind of item of the demo site, the upgrade the action pane's checker finds
+    ' among them; only Fix problems moves the old setting to its current name, in the file. The item of
+    ' no class is counted under its own kind and left as it is.
     <Fact>
-    Public Sub J27_IntegrityReportCountsPerTypeAndFixesOnRequest()
-        Dim file As String = Path.Combine(m_root, "Sites", "Default.Demo.pi")
-        System.IO.File.WriteAllText(file, System.IO.File.ReadAllText(file).Replace(
-            "<setting name=""Message"">Back to the home page</setting>", "<setting name=""ActionText"">Back to the home page</setting>"))
+    Public Sub J27_IntegrityReportPerTypeAndRepairFromThePage()
+        Dim report As String = DataTests.Plain(Open("Integrity"))
+        Assert.Contains("[Type] [Inherits] [Control] [Count] [Checked] [Oddities] [Warnings] [Upgrades] [Errors] [Fixes] Site Standard.PortalSite Cybetec.PortalPage 1 0 0 0 0 0 0 ", report)
+        Assert.Matches("Action Button Modules.ActionButton Cybetec.PortalActionPane (\d+) \1 0 0 1 0 0 ", report)
+        Assert.Contains(" Modules.NoSuchClass 1 0 0 0 0 0 0 ", report)
+        Assert.Contains("ActionText", m_site.ReadFile(Path.Combine("Sites", "Default.Demo.pi")))
 
-        Dim report As List(Of IPortalItem) = Rows(Source("Cybetec.IntegrityReportDataRepository", "SiteID=Default.Demo", "FixProblems=False"))
-        Dim buttons As IPortalItem = report.Single(Function(row) row("Inheritance") = "Modules.ActionButton")
-        Assert.Equal("Cybetec.PortalActionPane", buttons("Control"))
-        Assert.Equal(buttons("Count"), buttons("Checked"))
-        Assert.Equal("1", buttons("Upgrades"))
-        Assert.Equal("0", report.Single(Function(row) row("Inheritance") = "Standard.PortalSite")("Checked"))
-        Assert.Contains("ActionText", System.IO.File.ReadAllText(file))
-
-        Source("Cybetec.IntegrityReportDataRepository", "SiteID=Default.Demo", "FixProblems=True")
-        Assert.DoesNotContain("ActionText", System.IO.File.ReadAllText(file))
-        Assert.Null(Source("Cybetec.IntegrityReportDataRepository", "SiteID=Default.Nosuch"))
+        Assert.Matches("Action Button Modules.ActionButton Cybetec.PortalActionPane (\d+) \1 0 0 1 0 0 ", DataTests.Plain(Click(Open("Integrity"), "Fix problems")))
+        Dim demo As New XmlDocument()
+        demo.LoadXml(m_site.ReadFile(Path.Combine("Sites", "Default.Demo.pi")))
+        Assert.Equal("Back to the home page", demo.SelectSingleNode("//portalitem[@name='BackHome']/setting[@name='Message' and not(@culture)]").InnerText)
+        Assert.Null(demo.SelectSingleNode("//setting[@name='ActionText']"))
+        Assert.Equal("Modules.NoSuchClass", demo.SelectSingleNode("//portalitem[@name='Broken']/@inherits").Value)
+        Assert.Matches("Action Button Modules.ActionButton Cybetec.PortalActionPane (\d+) \1 0 0 0 0 0 ", DataTests.Plain(Open("Integrity")))
     End Sub
 End Class
