@@ -12,7 +12,8 @@ Namespace ExpressionEvaluator
     ''' meaning, "a.b" member access and "a(b, c)" calls or indexes. Names ignore case, and [..]
     ''' quotes a name that holds other characters.
     ''' A plain name is asked of the GetVariable handlers, in the order they were added, until one
-    ''' finds it; otherwise it is a property of EvalFunctions or of ExtraFunctions. A name with
+    ''' finds it; otherwise it is a property of EvalFunctions or of ExtraFunctions (a name followed by
+    ''' ".member" is first a property of ExtraFunctions). A name with
     ''' arguments is a function of EvalFunctions, then of ExtraFunctions, else a variable indexed
     ''' by the arguments. An IValue takes part in operators and arguments by its Value, and
     ''' "v.name" reads v.Value(name). Syntax errors throw a FormatException and unknown names a
@@ -63,8 +64,14 @@ Namespace ExpressionEvaluator
         End Function
 
         ' name or name(args) in an expression
-        Private Function Resolve(ByVal name As String, ByVal args As Object()) As Object
+        Private Function Resolve(ByVal name As String, ByVal args As Object(), Optional ByVal memberTarget As Boolean = False) As Object
             Dim value As Object = Nothing
+            ' A name whose members are read ("Site.SiteInfo.Name", PortalMenu's "(Entire Site)") is first a
+            ' property of ExtraFunctions (the context's Site, Item, Pane): a selector of that name holds no members.
+            If memberTarget AndAlso m_extraFunctions IsNot Nothing Then
+                Dim p As PropertyInfo = m_extraFunctions.GetType().GetProperty(name, BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.IgnoreCase)
+                If p IsNot Nothing AndAlso p.GetIndexParameters().Length = 0 Then Return p.GetValue(m_extraFunctions, Nothing)
+            End If
             If args Is Nothing AndAlso FindVariable(name, value) Then Return value
             Dim host As Object = FunctionHost(name)
             If host IsNot Nothing Then Return NewLateBinding.LateGet(host, Nothing, name, If(args, New Object() {}), Nothing, Nothing, Nothing)
@@ -378,7 +385,8 @@ Namespace ExpressionEvaluator
                             Dim args As Func(Of Object()) = ParseArguments()
                             Return Function() owner.Resolve(name, args())
                         End If
-                        Return Function() owner.Resolve(name, Nothing)
+                        Dim memberTarget As Boolean = IsSymbol(".")
+                        Return Function() owner.Resolve(name, Nothing, memberTarget)
                     Case Else
                         If IsSymbol("(") Then
                             m_index += 1
