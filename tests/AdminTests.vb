@@ -25,31 +25,6 @@ Public Class AdminTests
         m_site.NewVisitor()
     End Sub
 
-    Private Shared Function Field(ByVal page As SiteServer.Answer, ByVal id As String) As String
-        Return Regex.Match(page.Text, "name=""([^""]*\$" & id & ")""").Groups(1).Value
-    End Function
-
-    Private Sub LogIn()
-        Dim page As SiteServer.Answer = m_site.Fetch("PortalSite.aspx?Site=Default.Demo&Page=Login")
-        m_site.PostBack(page, False, Field(page, "UserNameTextBox") & "=designer", Field(page, "PasswordTextBox") & "=designer",
-                        Field(page, "LoginButtonLinkButton") & "=Log in")
-    End Sub
-
-    ''' <summary>The form as a browser sends it: its text boxes and ticked check boxes, then the given fields.</summary>
-    Private Function Send(ByVal page As SiteServer.Answer, ByVal async As Boolean, ByVal ParamArray fields As String()) As SiteServer.Answer
-        Dim form As New List(Of String)
-        For Each input As Match In Regex.Matches(page.Text, "<input[^>]*type=""(text|checkbox)""[^>]*>")
-            Dim name As String = WebUtility.HtmlDecode(Regex.Match(input.Value, "name=""([^""]*)""").Groups(1).Value)
-            If input.Groups(1).Value = "text" Then
-                form.Add(name & "=" & WebUtility.HtmlDecode(Regex.Match(input.Value, "value=""([^""]*)""").Groups(1).Value))
-            ElseIf input.Value.Contains("checked=") Then
-                form.Add(name & "=on")
-            End If
-        Next
-        form.AddRange(fields)
-        Return m_site.PostBack(page, async, form.ToArray())
-    End Function
-
     ''' <summary>A link or button that posts back with an empty argument, found by its text.</summary>
     Private Shared Function Button(ByVal page As SiteServer.Answer, ByVal text As String) As String
         Return "__EVENTTARGET=" & Regex.Match(page.Text, "__doPostBack\(&#39;([^&]+)&#39;,&#39;&#39;\)""><img [^>]*/>&nbsp;" & text & "</a>").Groups(1).Value
@@ -70,7 +45,7 @@ Public Class AdminTests
         Dim fields As String() = {"__EVENTTARGET=NavigateCtrl", "NavigateCtrl=Action", "NavigateCtrl_Site=" & link.Groups(1).Value,
                                   "NavigateCtrl_Page=" & link.Groups(2).Value, "NavigateCtrl_Path=" & link.Groups(3).Value, "NavigateCtrl_Name=" & name}
         If async Then fields = fields.Concat({"__EVENTTARGET=NavigateCtrl$ASYNC", "PageScriptManager=PageScriptManager|NavigateCtrl$ASYNC", "__ASYNCPOST=true"}).ToArray()
-        Return Send(page, async, fields)
+        Return m_site.SendForm(page, async, fields)
     End Function
 
     ''' <summary>A Select or Admin command of the pages popup for the page with that name.</summary>
@@ -84,7 +59,7 @@ Public Class AdminTests
     <Fact>
     Public Sub J15_ToolbarPagesAndSelectorsPopups()
         Assert.DoesNotContain("admin_frame", m_site.Fetch(HomePage).Text)
-        LogIn()
+        m_site.LogIn("designer", "designer")
         Dim page As SiteServer.Answer = m_site.Fetch(HomePage)
         Assert.Contains("<table class=""admin_frame""", page.Text)
         Assert.Contains("var toolbar = plp_BuildToolbar( toolbar_site );", page.Text)
@@ -99,7 +74,7 @@ Public Class AdminTests
     ' J16: Add Page creates NewPage of class Standard.PortalNewPage, saves it and shows it.
     <Fact>
     Public Sub J16_AddPageSavesAndShowsTheNewPage()
-        LogIn()
+        m_site.LogIn("designer", "designer")
         Dim page As SiteServer.Answer = m_site.PostBack(m_site.Fetch(HomePage), False, "__EVENTTARGET=PagesList$AddButton")
         Assert.Contains("<span>New Page</span>", page.Text)
         Assert.Matches("<portalitem inherits=""Standard.PortalNewPage"" name=""NewPage\d*""", m_site.ReadFile(DemoFile))
@@ -109,17 +84,17 @@ Public Class AdminTests
     ' the file as it was.
     <Fact>
     Public Sub J17_SettingsSaveWritesTheFileAndCancelLeavesIt()
-        LogIn()
+        m_site.LogIn("designer", "designer")
         Dim dialog As SiteServer.Answer = Settings(m_site.Fetch(AboutPage), "Back")
         Assert.Contains("value=""BackHome""", dialog.Text)
-        Dim saved As SiteServer.Answer = Send(dialog, False, Field(dialog, "wTitle\$c") & "=Back again", Button(dialog, "Save"))
+        Dim saved As SiteServer.Answer = m_site.SendForm(dialog, False, SiteServer.Field(dialog, "wTitle\$c") & "=Back again", Button(dialog, "Save"))
         Assert.Contains("<span>Back again</span>", saved.Text)
         Dim file As String = m_site.ReadFile(DemoFile)
         Assert.Matches("name=""BackHome""[^>]*>(\s*<setting [^>]*>[^<]*</setting>)*?\s*<setting name=""Title"">Back again</setting>", file)
         Assert.DoesNotContain("<setting name=""Pane""", file)
 
         dialog = Settings(saved, "Back again")
-        Send(dialog, False, Field(dialog, "wTitle\$c") & "=Not kept", Button(dialog, "Cancel"))
+        m_site.SendForm(dialog, False, SiteServer.Field(dialog, "wTitle\$c") & "=Not kept", Button(dialog, "Cancel"))
         Assert.Equal(file, m_site.ReadFile(DemoFile))
         Assert.Contains("<span>Back again</span>", m_site.Fetch(AboutPage).Text)
     End Sub
@@ -128,14 +103,14 @@ Public Class AdminTests
     ' role_access and hides the pane from a guest.
     <Fact>
     Public Sub J17_RoleSetInTheDialogBecomesTheItemsRole()
-        LogIn()
+        m_site.LogIn("designer", "designer")
         Dim dialog As SiteServer.Answer = Settings(m_site.Fetch(HomePage), "English")
         Dim delta As String = Tab(dialog, "Security", True).Text
         Assert.Contains("|updatePanel|PageAdminPlaceHolder|", delta)
         Assert.Contains("Roles-PAccess", delta)
         Dim security As SiteServer.Answer = Tab(dialog, "Security")
         Assert.Contains("value=""everyone""", security.Text)
-        Send(security, False, Field(security, "wRoles-PAccess\$c") & "=admin", Button(security, "Save"))
+        m_site.SendForm(security, False, SiteServer.Field(security, "wRoles-PAccess\$c") & "=admin", Button(security, "Save"))
         Assert.Matches("name=""English""[^>]* role_access=""admin""", m_site.ReadFile(DemoFile))
         Assert.Contains("value=""English""", m_site.Fetch(HomePage).Text)
         m_site.NewVisitor()
@@ -146,20 +121,20 @@ Public Class AdminTests
     ' a number is.
     <Fact>
     Public Sub RefusedIntegerValueIsReportedAndNotSaved()
-        LogIn()
+        m_site.LogIn("designer", "designer")
         Dim menu As SiteServer.Answer = Tab(Settings(m_site.Fetch(HomePage), "Menu"), "Menu")
-        Dim levels As String = Field(menu, "wMenuShowMaxLevel\$c")
-        Dim refused As SiteServer.Answer = Send(menu, False, levels & "=abc", Button(menu, "Apply"))
+        Dim levels As String = SiteServer.Field(menu, "wMenuShowMaxLevel\$c")
+        Dim refused As SiteServer.Answer = m_site.SendForm(menu, False, levels & "=abc", Button(menu, "Apply"))
         Assert.Contains("title=""&#39;abc&#39; is not a valid value. """, refused.Text)
         Assert.DoesNotContain("MenuShowMaxLevel", m_site.ReadFile(DemoFile))
-        Send(refused, False, levels & "=3", Button(refused, "Apply"))
+        m_site.SendForm(refused, False, levels & "=3", Button(refused, "Apply"))
         Assert.Matches("<setting name=""MenuShowMaxLevel""[^>]*>3</setting>", m_site.ReadFile(DemoFile))
     End Sub
 
     ' J18: Delete removes the page just added from the file and, as it was the current page, goes home.
     <Fact>
     Public Sub J18_DeleteRemovesThePageAndSavesTheFile()
-        LogIn()
+        m_site.LogIn("designer", "designer")
         Dim added As SiteServer.Answer = m_site.PostBack(m_site.Fetch(HomePage), False, "__EVENTTARGET=PagesList$AddButton")
         Dim name As String = Regex.Match(added.Text, ">Page</td><td class=""admin_name"">&quot;(NewPage\d*)&quot;").Groups(1).Value
         Assert.Contains("name=""" & name & """", m_site.ReadFile(DemoFile))
@@ -177,7 +152,7 @@ Public Class AdminTests
         Assert.Equal("|Standard", m_site.Fetch("PortalStyleChoices.aspx?level=theme&current=").Text)
         Assert.Equal("|Box|Panel", m_site.Fetch("PortalStyleChoices.aspx?level=theme_panetype&current=Standard.Box.").Text)
         Assert.Equal("|Dark", m_site.Fetch("PortalStyleChoices.aspx?level=theme_flavour&current=Standard.Box.").Text)
-        LogIn()
+        m_site.LogIn("designer", "designer")
         Dim about As SiteServer.Answer = m_site.Fetch(AboutPage)
         Assert.Contains("&#39;theme_def.Standard.Box.&#39;,&#39;pane_admin,,,1;Box,theme_panetype,,1;,theme_flavour,,1", about.Text)
         Dim pane As String = Regex.Match(about.Text, "plp_Select\(&#39;[^&]*&#39;,&#39;([^&]*)&#39;[^>]*><span>About this site</span>").Groups(1).Value
@@ -195,22 +170,22 @@ Public Class AdminTests
     ' pane shows the picture.
     <Fact>
     Public Sub J26_FilenameWizardPicksTheFileForTheField()
-        LogIn()
+        m_site.LogIn("designer", "designer")
         Dim data As SiteServer.Answer = Tab(Settings(m_site.Fetch(HomePage), "Welcome"), "Data")
-        Dim wizard As String = Field(data, "wIconUrl\$wbtn")
+        Dim wizard As String = SiteServer.Field(data, "wIconUrl\$wbtn")
         Dim open As String() = {wizard & ".x=1", wizard & ".y=1"}
-        Dim delta As String = Send(data, True, open.Concat({"PageScriptManager=PageScriptManager|" & wizard, "__ASYNCPOST=true"}).ToArray()).Text
+        Dim delta As String = m_site.SendForm(data, True, open.Concat({"PageScriptManager=PageScriptManager|" & wizard, "__ASYNCPOST=true"}).ToArray()).Text
         Assert.Matches("\|updatePanel\|PopupUpdatePanel\|[^|]*Choose File[^|]*>picture.png<", delta)
         Assert.Matches("\|postBackControlIDs\|\|[^|]*BeginUploadButton", delta)
 
-        Dim list As SiteServer.Answer = Send(data, False, open)
+        Dim list As SiteServer.Answer = m_site.SendForm(data, False, open)
         Dim pick As String = Regex.Match(list.Text, "__doPostBack\(&#39;([^&]*FileDataGrid\$ctl\d+)\$Action&#39;,&#39;&#39;\)"">picture.png<").Groups(1).Value & "$ActionDbl"
         Const Url As String = "pres://Default.Demo/Files/picture.png"
-        delta = Send(list, True, "__EVENTTARGET=" & pick, "PageScriptManager=PopupUpdatePanel|" & pick, "__ASYNCPOST=true").Text
+        delta = m_site.SendForm(list, True, "__EVENTTARGET=" & pick, "PageScriptManager=PopupUpdatePanel|" & pick, "__ASYNCPOST=true").Text
         Assert.Matches("\|updatePanel\|PageAdminPlaceHolder\|[^|]*value=""" & Url & """", delta)
         Assert.DoesNotContain("Choose File", delta)
 
-        Send(list, False, Field(list, "wIconUrl\$ed") & "=" & Url, Button(list, "Save"))
+        m_site.SendForm(list, False, SiteServer.Field(list, "wIconUrl\$ed") & "=" & Url, Button(list, "Save"))
         Assert.Matches("name=""Welcome""[^>]*>(\s*<setting [^>]*>[^<]*</setting>)*?\s*<setting name=""IconUrl"">" & Url & "</setting>", m_site.ReadFile(DemoFile))
         Assert.Contains("<img class=""img"" src=""/PortalSite.aspx/Demo/Files/picture.png"" />&nbsp;<font class=""text"">This is the demo site", m_site.Fetch(HomePage).Text)
     End Sub
@@ -219,7 +194,7 @@ Public Class AdminTests
     ' position is shown on the next request.
     <Fact>
     Public Sub J21_MovedPaneKeepsItsPosition()
-        LogIn()
+        m_site.LogIn("designer", "designer")
         Dim about As SiteServer.Answer = m_site.Fetch(AboutPage)
         Dim position As Match = Regex.Match(about.Text, "<input type=""hidden"" name=""([^""]+)"" id=""[^""]+"" value=""600,120,1,1""")
         Assert.True(position.Success, "no moveable pane")

@@ -66,12 +66,6 @@ Public Class DataTests
         Return Array.IndexOf(names, name)
     End Function
 
-    Private Sub LogIn(ByVal user As String, ByVal password As String)
-        Dim page As SiteServer.Answer = Open("Login")
-        Dim field As Func(Of String, String) = Function(id) Regex.Match(page.Text, "name=""([^""]*\$" & id & ")""").Groups(1).Value
-        m_site.PostBack(page, False, field("UserNameTextBox") & "=" & user, field("PasswordTextBox") & "=" & password, field("LoginButtonLinkButton") & "=Log in")
-    End Sub
-
     Private Function DemoSite() As String
         Return File.ReadAllText(Path.Combine(m_site.Root, "Sites", "Default.Demo.pi"))
     End Function
@@ -170,7 +164,7 @@ Public Class DataTests
     ' step is written into the site's file.
     <Fact>
     Public Sub J31_GridAddsEditsAndDeletesRows()
-        LogIn("designer", "designer")
+        m_site.LogIn("designer", "designer")
         Dim page As SiteServer.Answer = Click(Open("People"), "Add")
         Dim boxes As String() = Inputs(page)
         page = Click(page, "Save", 0, {boxes(0) & "=Zed", boxes(1) & "=30", boxes(2) & "=Red"})
@@ -192,7 +186,7 @@ Public Class DataTests
     ' its field says why.
     <Fact>
     Public Sub GridRefusesAnInvalidRow()
-        LogIn("designer", "designer")
+        m_site.LogIn("designer", "designer")
         Dim page As SiteServer.Answer = Click(Open("People"), "Edit", 1)
         page = Click(page, "Save", 0, {Inputs(page)(1) & "=abc"})
         Assert.Contains("title=""&#39;abc&#39; is not a valid value. """, page.Text)
@@ -244,7 +238,7 @@ Public Class DataTests
     ' J33: rows written through the XML file and the ODBC (PostgreSQL) sources reach the file and the table.
     <Fact>
     Public Sub J33_XmlFileAndOdbcSourcesWriteRows()
-        LogIn("designer", "designer")
+        m_site.LogIn("designer", "designer")
         Dim page As SiteServer.Answer = Click(Open("Sources"), "Edit", 1)
         page = Click(page, "Save", 0, {Inputs(page)(2) & "=1902"})
         Assert.Contains("<Year>1902</Year>", File.ReadAllText(Path.Combine(m_site.Root, "Data", "Books.xml")))

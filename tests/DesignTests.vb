@@ -22,28 +22,12 @@ Public Class DesignTests
     Public Sub New(ByVal site As DesignSite)
         m_site = site
         m_site.NewVisitor()
-        Dim login As SiteServer.Answer = m_site.Fetch("PortalSite.aspx?Site=Default.Demo&Page=Login")
-        m_site.PostBack(login, False, Field(login, "UserNameTextBox") & "=designer", Field(login, "PasswordTextBox") & "=designer",
-                        Field(login, "LoginButtonLinkButton") & "=Log in")
+        m_site.LogIn("designer", "designer")
     End Sub
 
-    Private Shared Function Field(ByVal page As SiteServer.Answer, ByVal id As String) As String
-        Return Regex.Match(page.Text, "name=""([^""]*\$" & id & ")""").Groups(1).Value
-    End Function
-
-    ''' <summary>The form as a browser sends it: its text boxes and ticked check boxes, then the given fields.</summary>
+    ''' <summary>The form as a browser sends it, as a full postback.</summary>
     Private Function Send(ByVal page As SiteServer.Answer, ByVal ParamArray fields As String()) As SiteServer.Answer
-        Dim form As New List(Of String)
-        For Each input As Match In Regex.Matches(page.Text, "<input[^>]*type=""(text|checkbox)""[^>]*>")
-            Dim name As String = WebUtility.HtmlDecode(Regex.Match(input.Value, "name=""([^""]*)""").Groups(1).Value)
-            If input.Groups(1).Value = "text" Then
-                form.Add(name & "=" & WebUtility.HtmlDecode(Regex.Match(input.Value, "value=""([^""]*)""").Groups(1).Value))
-            ElseIf input.Value.Contains("checked=") Then
-                form.Add(name & "=on")
-            End If
-        Next
-        form.AddRange(fields)
-        Return m_site.PostBack(page, False, form.ToArray())
+        Return m_site.SendForm(page, False, fields)
     End Function
 
     ''' <summary>A link of the settings dialog (Save, Cancel, a clipboard button) found by its text or ID.</summary>
@@ -86,7 +70,7 @@ Public Class DesignTests
         Assert.Contains("<span>Action Button</span>", converted.Text)
 
         Dim dialog As SiteServer.Answer = Command(converted, "Action Button", "pane_admin")
-        Dim classBox As String = Field(dialog, "wPane-PClass\$c")
+        Dim classBox As String = SiteServer.Field(dialog, "wPane-PClass\$c")
         Dim changed As SiteServer.Answer = Send(dialog, classBox & "=Modules.Menu", "__EVENTTARGET=" & classBox)
         Dim saved As String = Send(changed, Link(changed, "\$Ok")).Text
         Assert.Contains("inherits=""Modules.Menu"" name=""" & name & """", m_site.ReadFile(DemoFile))
@@ -129,7 +113,7 @@ Public Class DesignTests
     Public Sub J24_AddItemCreatesAMenuItemTheMenuShows()
         Dim dialog As SiteServer.Answer = Command(m_site.Fetch(ToolsPage), "Links", "pane_new")
         Assert.Contains("class=""tab_a""><nobr>Menu Item</nobr>", dialog.Text)
-        Dim saved As SiteServer.Answer = Send(dialog, Field(dialog, "wMenuTitle\$c") & "=Contact", Field(dialog, "wPane-POrder\$c") & "=5", Link(dialog, "\$Ok"))
+        Dim saved As SiteServer.Answer = Send(dialog, SiteServer.Field(dialog, "wMenuTitle\$c") & "=Contact", SiteServer.Field(dialog, "wPane-POrder\$c") & "=5", Link(dialog, "\$Ok"))
         Assert.Contains("<setting name=""MenuTitle"">Contact</setting>", SavedSettings("inherits=""Standard.PortalMenuItem"" name=""__MenuItem"" order=""5"""))
         Assert.Matches(">Start</span>[\s\S]*>Contact</span>", saved.Text)
     End Sub

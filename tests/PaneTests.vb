@@ -44,13 +44,6 @@ Public Class PaneTests
         Return Regex.Match(page.Text, "name=""([^""]+)"" value=""" & text & """").Groups(1).Value & "=" & text
     End Function
 
-    ''' <summary>Signs in through the demo site's Login page.</summary>
-    Private Sub LogIn(ByVal user As String)
-        Dim login As SiteServer.Answer = m_site.Fetch("PortalSite.aspx?Site=Default.Demo&Page=Login")
-        Dim field As Func(Of String, String) = Function(id) Regex.Match(login.Text, "name=""([^""]*\$" & id & ")""").Groups(1).Value
-        m_site.PostBack(login, False, field("UserNameTextBox") & "=" & user, field("PasswordTextBox") & "=" & user, field("LoginButtonLinkButton") & "=Log in")
-    End Sub
-
     ''' <summary>The settings pane of the Help page, opened on the item the button selects.</summary>
     Private Function OpenSettings(ByVal buttonText As String) As SiteServer.Answer
         Dim help As SiteServer.Answer = Page("Help")
@@ -106,7 +99,7 @@ Public Class PaneTests
     ' Disconnect or ConnectFailed action, and ErrorLoading without an action hides the pane.
     <Fact>
     Public Sub J36_RemoteDesktopPaneConnectsAndHandlesTheClientsEvents()
-        LogIn("demo")
+        m_site.LogIn("demo", "demo")
         Dim desktop As SiteServer.Answer = Page("RemoteDesktop")
         Assert.Contains("client.Server = 'ts.example.invalid';", desktop.Text)
         Assert.Contains("client.AdvancedSettings2.RDPPort = 3390;", desktop.Text)
@@ -162,7 +155,7 @@ Public Class PaneTests
     <Fact>
     Public Sub J40_CachedOptionListIsSentAsScript()
         Assert.Equal(0, m_site.Fetch("PortalValues_js.aspx?id=NoSuchList").Bytes.Length)
-        LogIn("designer")
+        m_site.LogIn("designer", "designer")
         Dim settings As SiteServer.Answer = OpenSettings("Settings of the remote desktop")
         Assert.Contains("Terminal Server", settings.Text)
         ' no topic file for this pane type, and designer is not in _WFDesigner: no help link
@@ -194,7 +187,7 @@ Public Class PaneTests
     ' page of Admin.Help, which shows the topic file.
     <Fact>
     Public Sub J42_HelpLinkOpensTheTopicPage()
-        LogIn("designer")
+        m_site.LogIn("designer", "designer")
         Dim settings As SiteServer.Answer = OpenSettings("Settings of the clock")
         Assert.Contains("<img src=""Styles/Standard/Layout/Icons/Medium/OnWhite/help2.gif""", settings.Text)
         Dim url As String = Regex.Match(settings.Text, "window\.open\('/([^']+)','CybetecHelp'").Groups(1).Value

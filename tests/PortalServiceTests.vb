@@ -232,9 +232,7 @@ Public Class SitesAdminTests
     Public Sub New(ByVal site As SitesAdminSite)
         m_site = site
         m_site.NewVisitor()
-        Dim page As SiteServer.Answer = m_site.Fetch("PortalSite.aspx?Site=Default.Demo&Page=Login")
-        Dim field As Func(Of String, String) = Function(id) Regex.Match(page.Text, "name=""([^""]*\$" & id & ")""").Groups(1).Value
-        m_site.PostBack(page, False, field("UserNameTextBox") & "=designer", field("PasswordTextBox") & "=designer", field("LoginButtonLinkButton") & "=Log in")
+        m_site.LogIn("designer", "designer")
     End Sub
 
     Private Function Open(ByVal page As String) As SiteServer.Answer

@@ -125,6 +125,26 @@ Public MustInherit Class SiteServer
     End Function
 
     ''' <summary>The page's form posted back: its hidden fields plus the given ones.</summary>
+    ''' <summary>The name of the page's form field whose name ends in "$" and id.</summary>
+    Public Shared Function Field(ByVal page As Answer, ByVal id As String) As String
+        Return Regex.Match(page.Text, "name=""([^""]*\$" & id & ")""").Groups(1).Value
+    End Function
+
+    ''' <summary>The form as a browser sends it: its text boxes and ticked check boxes, then the given fields.</summary>
+    Public Function SendForm(ByVal page As Answer, ByVal async As Boolean, ByVal ParamArray fields As String()) As Answer
+        Dim form As New List(Of String)
+        For Each input As Match In Regex.Matches(page.Text, "<input[^>]*type=""(text|checkbox)""[^>]*>")
+            Dim name As String = WebUtility.HtmlDecode(Regex.Match(input.Value, "name=""([^""]*)""").Groups(1).Value)
+            If input.Groups(1).Value = "text" Then
+                form.Add(name & "=" & WebUtility.HtmlDecode(Regex.Match(input.Value, "value=""([^""]*)""").Groups(1).Value))
+            ElseIf input.Value.Contains("checked=") Then
+                form.Add(name & "=on")
+            End If
+        Next
+        form.AddRange(fields)
+        Return PostBack(page, async, form.ToArray())
+    End Function
+
     Public Function PostBack(ByVal page As Answer, ByVal async As Boolean, ByVal ParamArray fields As String()) As Answer
         Return PostBackTo("PortalSite.aspx", page, async, Nothing, fields)
     End Function

@@ -24,6 +24,13 @@ Public Class InstalledSite
                                   End Sub)
     End Sub
 
+    ''' <summary>The login pane of the demo site's Login page, filled in and sent; the answer to the post.</summary>
+    Public Function LogIn(ByVal user As String, ByVal password As String) As Answer
+        Dim page As Answer = Fetch("PortalSite.aspx?Site=Default.Demo&Page=Login")
+        Return PostBack(page, False, Field(page, "UserNameTextBox") & "=" & user, Field(page, "PasswordTextBox") & "=" & password,
+                        Field(page, "LoginButtonLinkButton") & "=Log in")
+    End Function
+
     Private Shared Sub Install(ByVal root As String)
         ' the installer writes sites\Default.Domain.pi: the link the shipped web root has too
         If Environment.OSVersion.Platform = PlatformID.Unix Then
@@ -52,26 +59,15 @@ Public Class UserTests
         m_site.NewVisitor()
     End Sub
 
-    Private Shared Function Field(ByVal page As SiteServer.Answer, ByVal id As String) As String
-        Return Regex.Match(page.Text, "name=""([^""]*\$" & id & ")""").Groups(1).Value
-    End Function
-
-    ''' <summary>The login pane of the demo site's Login page, filled in and sent.</summary>
-    Private Function LogIn(ByVal user As String, ByVal password As String) As SiteServer.Answer
-        Dim page As SiteServer.Answer = m_site.Fetch(LoginPage)
-        Return m_site.PostBack(page, False, Field(page, "UserNameTextBox") & "=" & user, Field(page, "PasswordTextBox") & "=" & password,
-                               Field(page, "LoginButtonLinkButton") & "=Log in")
-    End Function
-
     ' J11: a wrong password and an empty name run the pane's LoginFailed action (the LoginHelp page); the
     ' right one signs in, and the next request keeps the identity (J13) without the admin role.
     <Fact>
     Public Sub J11_DemoUserSignsInAndAWrongPasswordIsRefused()
-        Assert.Contains(Refused, LogIn("demo", "wrong").Text)
-        Assert.Contains(Refused, LogIn("", "").Text)
+        Assert.Contains(Refused, m_site.LogIn("demo", "wrong").Text)
+        Assert.Contains(Refused, m_site.LogIn("", "").Text)
         Assert.Contains("You are not currently logged in.", m_site.Fetch(LoginPage).Text)
 
-        Assert.DoesNotContain(Refused, LogIn("demo", "demo").Text)
+        Assert.DoesNotContain(Refused, m_site.LogIn("demo", "demo").Text)
         Dim page As String = m_site.Fetch(LoginPage).Text
         Assert.Contains("You are currently logged in.", page)
         Assert.DoesNotContain(AdminPane, page)
@@ -81,22 +77,22 @@ Public Class UserTests
     <Fact>
     Public Sub J13_AdminPaneIsShownToTheAdminUserOnly()
         Assert.DoesNotContain(AdminPane, m_site.Fetch(LoginPage).Text)
-        LogIn("designer", "designer")
+        m_site.LogIn("designer", "designer")
         Assert.Contains(AdminPane, m_site.Fetch(LoginPage).Text)
     End Sub
 
     ' superadmin signs in with the password the installer wrote into web.config.
     <Fact>
     Public Sub SuperadminSignsInWithTheInstalledPassword()
-        Assert.Contains(Refused, LogIn("superadmin", "designer").Text)
-        LogIn("superadmin", "super")
+        Assert.Contains(Refused, m_site.LogIn("superadmin", "designer").Text)
+        m_site.LogIn("superadmin", "super")
         Assert.Contains(AdminPane, m_site.Fetch(LoginPage).Text)
     End Sub
 
     ' J12: the logout action clears the sign-in; the next request is a guest's.
     <Fact>
     Public Sub J12_LogoutEndsTheSignIn()
-        LogIn("designer", "designer")
+        m_site.LogIn("designer", "designer")
         Dim page As SiteServer.Answer = m_site.Fetch(LoginPage)
         Dim button As String = Regex.Match(page.Text, "name=""([^""]+)"" value=""Log out""").Groups(1).Value
         m_site.PostBack(page, False, button & "=Log out")
@@ -109,7 +105,7 @@ Public Class UserTests
     ' which lists the fields of PortalDomainAuthConfigPane.
     <Fact>
     Public Sub J14_AdminOpensTheSignInConfiguration()
-        LogIn("designer", "designer")
+        m_site.LogIn("designer", "designer")
         Dim page As SiteServer.Answer = m_site.Fetch("PortalSite.aspx?Site=Admin.SitesAdmin&Page=SignIn")
         Dim button As String = Regex.Match(page.Text, "name=""([^""]+)"" value=""Sign-in lookup""").Groups(1).Value
         Dim settings As String = m_site.PostBack(page, False, button & "=Sign-in lookup").Text
