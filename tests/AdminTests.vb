@@ -26,7 +26,7 @@ Public Class AdminTests
     End Sub
 
     ''' <summary>A link or button that posts back with an empty argument, found by its text.</summary>
-    Private Shared Function Button(ByVal page As SiteServer.Answer, ByVal text As String) As String
+    Friend Shared Function Button(ByVal page As SiteServer.Answer, ByVal text As String) As String
         Return "__EVENTTARGET=" & Regex.Match(page.Text, "__doPostBack\(&#39;([^&]+)&#39;,&#39;&#39;\)""><img [^>]*/>&nbsp;" & text & "</a>").Groups(1).Value
     End Function
 

@@ -67,7 +67,10 @@ Public Class UserTests
         Assert.Contains(Refused, m_site.LogIn("", "").Text)
         Assert.Contains("You are not currently logged in.", m_site.Fetch(LoginPage).Text)
 
-        Assert.DoesNotContain(Refused, m_site.LogIn("demo", "demo").Text)
+        ' the answer to the sign-in already shows the Login page as the signed-in user sees it
+        Dim answer As String = m_site.LogIn("demo", "demo").Text
+        Assert.DoesNotContain(Refused, answer)
+        Assert.Contains("You are currently logged in.", answer)
         Dim page As String = m_site.Fetch(LoginPage).Text
         Assert.Contains("You are currently logged in.", page)
         Assert.DoesNotContain(AdminPane, page)
@@ -102,16 +105,25 @@ Public Class UserTests
     End Sub
 
     ' J14: the sign-in page of Admin.SitesAdmin opens the domain's AuthConfig item in a settings pane,
-    ' which lists the fields of PortalDomainAuthConfigPane.
+    ' which lists the fields of PortalDomainAuthConfigPane; its Save writes the item into the domain's
+    ' file and answers the page.
     <Fact>
-    Public Sub J14_AdminOpensTheSignInConfiguration()
+    Public Sub J14_AdminOpensAndSavesTheSignInConfiguration()
         m_site.LogIn("designer", "designer")
         Dim page As SiteServer.Answer = m_site.Fetch("PortalSite.aspx?Site=Admin.SitesAdmin&Page=SignIn")
         Dim button As String = Regex.Match(page.Text, "name=""([^""]+)"" value=""Sign-in lookup""").Groups(1).Value
-        Dim settings As String = m_site.PostBack(page, False, button & "=Sign-in lookup").Text
-        Assert.Contains("AuthConfig", settings)
-        Assert.Contains("Use Windows Client Identity", settings)
-        Assert.Contains("Starting Identity", settings)
+        Dim settings As SiteServer.Answer = m_site.PostBack(page, False, button & "=Sign-in lookup")
+        Assert.Contains("AuthConfig", settings.Text)
+        Assert.Contains("Use Windows Client Identity", settings.Text)
+        Assert.Contains("Starting Identity", settings.Text)
+
+        Dim saved As SiteServer.Answer = m_site.SendForm(settings, False, SiteServer.Field(settings, "wTitle\$c") & "=Sign-in lookup",
+                                                         AdminTests.Button(settings, "Save"))
+        Assert.Equal(200, saved.Status)
+        Assert.Contains("value=""Sign-in lookup""", saved.Text)
+        Assert.DoesNotContain("Starting Identity", saved.Text)
+        Assert.Matches("name=""AuthConfig""[^>]*>(\s*<setting [^>]*>[^<]*</setting>)*?\s*<setting name=""Title"">Sign-in lookup</setting>",
+                       m_site.ReadFile("Sites/Default.Domain.pi"))
     End Sub
 End Class
 

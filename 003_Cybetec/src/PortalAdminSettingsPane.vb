@@ -621,15 +621,15 @@ Friend Class PortalAdminSettingsPane
 
             m_settingsItem.Change()
 
+            ' Setting the selector to "0" triggers AdminSelector_Change, which rebinds and moves
+            ' the pane off this item. Cancel and Delete use the same value. Apply leaves the
+            ' selector alone, so editing continues. It is set before the panes reload, which
+            ' dispose of this pane when it sits on the page itself.
+            m_adminItemSelector.Value = "0"
+
             If TypeOf Page Is PortalSite Then
                 CType(Page, PortalSite).LoadPanes() ' reload panes (special cases where only DB items change)
             End If
-
-            ' Setting the selector to "0" triggers AdminSelector_Change, which rebinds and moves
-            ' the pane off this item. Cancel and Delete use the same value. Apply leaves the
-            ' selector alone, so editing continues.
-            m_adminItemSelector.Value = "0"
-
 
         End If
     End Sub

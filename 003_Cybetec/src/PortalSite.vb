@@ -553,11 +553,12 @@ Public Class PortalSite
         End If
         Return changedsuccess
     End Function
+    ' once the page is loaded, the new frame shows it again (a frame alone has an empty page container)
     Public Sub ReloadPageNow() Implements IPortalSite.ReloadPageNow
-        LoadPageFrame(True)
+        If (m_pageItem Is Nothing) Then LoadPageFrame(True) Else LoadPage(SiteItems, PageItemName, PageFormat, True)
     End Sub
     Public Sub ReloadPage() Implements IPortalSite.ReloadPage
-        LoadPageFrame(True)
+        ReloadPageNow()
     End Sub
 
     ''' <summary>
