@@ -119,7 +119,8 @@ Public Class DesignTests
     End Sub
 
     ' J25: the Tools page's grids have no layout, so each pops up the wizard: the first is finished
-    ' (horizontal, the fields Name and Phone), which builds and saves its sections; the second is
+    ' (horizontal, the fields Name and Phone), which builds and saves its sections, and the grid lists
+    ' the rows of its list pane; the second is
     ' cancelled, which stores Default, and no wizard pops up again.
     <Fact>
     Public Sub J25_GridLayoutWizardBuildsTheGridOrStoresDefault()
@@ -135,7 +136,7 @@ Public Class DesignTests
         Dim file As String = m_site.ReadFile(DemoFile)
         Assert.Contains("<setting name=""Fields"">Name:String,Phone:String</setting>", file)
         Assert.Matches("name=""PhoneList""[\s\S]*name=""__Body""[\s\S]*inherits=""Standard.PortalGridField"" name=""__Phone""[\s\S]*name=""PhoneCards""", file)
-        Assert.Contains("<span>Phone Hdg</span>", page.Text)
+        Assert.Matches(">Phone</font>[\s\S]*<span>Anna</span>[\s\S]*<span>555-0101</span>[\s\S]*<span>Ben</span>", page.Text)
 
         Dim second As String = wizards(1).Groups(1).Value
         Send(page, "__EVENTTARGET=" & second & "CancelButton")
