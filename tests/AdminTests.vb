@@ -71,13 +71,22 @@ Public Class AdminTests
         Assert.Contains("<td class=""admin_properties_title"" valign=""bottom"">Login</td>", PagesCommand(about, "Admin", "Login").Text)
     End Sub
 
-    ' J16: Add Page creates NewPage of class Standard.PortalNewPage, saves it and shows it.
+    ' J16: Add Page creates NewPage of class Standard.PortalNewPage, saves it and shows it; a second
+    ' one gets a name of its own, by which it is shown. A guest's post of Add Page is refused.
     <Fact>
     Public Sub J16_AddPageSavesAndShowsTheNewPage()
+        Dim pages As Integer = Regex.Matches(m_site.ReadFile(DemoFile), "name=""NewPage").Count
+        m_site.PostBack(m_site.Fetch(HomePage), False, "__EVENTTARGET=PagesList$AddButton")
+        Assert.Equal(pages, Regex.Matches(m_site.ReadFile(DemoFile), "name=""NewPage").Count)
         m_site.LogIn("designer", "designer")
         Dim page As SiteServer.Answer = m_site.PostBack(m_site.Fetch(HomePage), False, "__EVENTTARGET=PagesList$AddButton")
         Assert.Contains("<span>New Page</span>", page.Text)
-        Assert.Matches("<portalitem inherits=""Standard.PortalNewPage"" name=""NewPage\d*""", m_site.ReadFile(DemoFile))
+        Dim second As SiteServer.Answer = m_site.PostBack(page, False, "__EVENTTARGET=PagesList$AddButton")
+        Dim names As MatchCollection = Regex.Matches(m_site.ReadFile(DemoFile), "<portalitem inherits=""Standard.PortalNewPage"" name=""(NewPage(?:_\d+)?)""")
+        Dim name As String = names(names.Count - 1).Groups(1).Value
+        Assert.NotEqual(names(names.Count - 2).Groups(1).Value, name)
+        Assert.Contains(">Page</td><td class=""admin_name"">&quot;" & name & "&quot;", second.Text)
+        Assert.Contains(">Page</td><td class=""admin_name"">&quot;" & name & "&quot;", m_site.Fetch("PortalSite.aspx?Site=Default.Demo&Page=" & name).Text)
     End Sub
 
     ' J17: Save writes the changed title (and keeps the name, which the Name field edits); Cancel leaves
@@ -136,7 +145,7 @@ Public Class AdminTests
     Public Sub J18_DeleteRemovesThePageAndSavesTheFile()
         m_site.LogIn("designer", "designer")
         Dim added As SiteServer.Answer = m_site.PostBack(m_site.Fetch(HomePage), False, "__EVENTTARGET=PagesList$AddButton")
-        Dim name As String = Regex.Match(added.Text, ">Page</td><td class=""admin_name"">&quot;(NewPage\d*)&quot;").Groups(1).Value
+        Dim name As String = Regex.Match(added.Text, ">Page</td><td class=""admin_name"">&quot;(NewPage(?:_\d+)?)&quot;").Groups(1).Value
         Assert.Contains("name=""" & name & """", m_site.ReadFile(DemoFile))
         Dim dialog As SiteServer.Answer = PagesCommand(added, "Admin", name)
         Assert.Contains("Delete \&quot;" & name & "\&quot;: Are you sure?", dialog.Text)

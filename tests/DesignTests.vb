@@ -65,7 +65,7 @@ Public Class DesignTests
         Assert.Contains("<td class=""admin_title"" valign=""top"">Menu</td>", added.Text)
         Dim choice As String = Regex.Match(added.Text, "name=""([^""]*\$Modules_ActionButton)""").Groups(1).Value
         Dim converted As SiteServer.Answer = m_site.PostBack(added, False, choice & ".x=1", choice & ".y=1")
-        Dim name As String = Regex.Match(m_site.ReadFile(DemoFile), "inherits=""Modules.ActionButton"" name=""(NewPane\d*)""").Groups(1).Value
+        Dim name As String = Regex.Match(m_site.ReadFile(DemoFile), "inherits=""Modules.ActionButton"" name=""(NewPane(?:_\d+)?)""").Groups(1).Value
         Assert.NotEqual("", name)
         Assert.Contains("<span>Action Button</span>", converted.Text)
 
@@ -83,28 +83,35 @@ Public Class DesignTests
     Public Sub J22_AddPanePutsANewPaneBelowTheOthers()
         Dim page As SiteServer.Answer = Command(m_site.Fetch(ToolsPage), "Tools", "pane_new")
         Assert.Contains("<span>New Pane</span>", page.Text)
-        Dim settings As String = SavedSettings("inherits=""Standard.PortalNewPane"" name=""NewPane\d*""")
+        Dim settings As String = SavedSettings("inherits=""Standard.PortalNewPane"" name=""NewPane(?:_\d+)?""")
         Assert.Contains("<setting name=""Row"" type=""Int32"">2</setting>", settings)
         Assert.Contains("<setting name=""Column"" type=""Int32"">0</setting>", settings)
     End Sub
 
     ' J23: Copy Contents in the Links menu's dialog puts its items on the clipboard, Paste on Favourites
-    ' clones them with their children; Copy in a menu item's dialog copies the menu itself.
+    ' clones every one (two of them added by Add Item) with their children, under names of their own;
+    ' Copy in a menu item's dialog copies the menu itself.
     <Fact>
     Public Sub J23_CopiedMenuItemsArePastedWithTheirChildren()
+        For Each title As String In {"Help desk", "Oops"}
+            Dim added As SiteServer.Answer = Command(m_site.Fetch(ToolsPage), "Links", "pane_new")
+            Send(added, SiteServer.Field(added, "wMenuTitle\$c") & "=" & title, Link(added, "\$Ok"))
+        Next
         Dim edit As SiteServer.Answer = Tab(Command(m_site.Fetch(ToolsPage), "Links", "pane_admin"), "Edit")
         Dim copied As SiteServer.Answer = m_site.PostBack(edit, False, Link(edit, "\$CopyAll"))
-        Assert.StartsWith("&quot;StartLink", Selector(copied, "$AdminCopyNames"))
+        Assert.Contains("__MenuItem_", Selector(copied, "$AdminCopyNames"))
         Assert.Equal("&quot;Default.Demo&quot; (String)", Selector(copied, "$AdminCopySite"))
         Dim pasted As SiteServer.Answer = Command(Send(copied, Link(copied, "\$No")), "Favourites", "edit_paste")
-        Assert.Matches("name=""Favourites""[^>]*>(\s*<setting [^>]*>[^<]*</setting>)*\s*<portalitem [^>]*name=""StartLink""[^>]*>(\s*<setting [^>]*>[^<]*</setting>)*\s*<portalitem [^>]*name=""AboutLink""", m_site.ReadFile(DemoFile))
+        Assert.Matches("name=""Favourites""[^>]*>(\s*<setting [^>]*>[^<]*</setting>)*\s*<portalitem [^>]*name=""StartLink_\d+""[^>]*>(\s*<setting [^>]*>[^<]*</setting>)*\s*<portalitem [^>]*name=""AboutLink_\d+""", m_site.ReadFile(DemoFile))
+        Assert.Equal(2, Regex.Matches(pasted.Text, ">Help desk</span>").Count)
+        Assert.Equal(2, Regex.Matches(pasted.Text, ">Oops</span>").Count)
 
         Dim startID As String = Regex.Match(pasted.Text, "&#39;(\d+),\d+,\d+,1&#39;,&#39;Menu&#39;\);"">Start<").Groups(1).Value
         edit = Tab(m_site.PostBack(pasted, False, "AdminItemID=" & startID), "Edit")
         copied = m_site.PostBack(edit, False, Link(edit, "\$Copy"))
         Assert.Equal("&quot;Links&quot; (String)", Selector(copied, "$AdminCopyNames"))
         Command(Send(copied, Link(copied, "\$No")), "Favourites", "edit_paste")
-        Assert.Matches("name=""Favourites""[\s\S]*<portalitem [^>]*name=""Links""[^>]*>(\s*<setting [^>]*>[^<]*</setting>)*\s*<portalitem [^>]*name=""StartLink""", m_site.ReadFile(DemoFile))
+        Assert.Matches("name=""Favourites""[\s\S]*<portalitem [^>]*name=""Links_\d+""[^>]*>(\s*<setting [^>]*>[^<]*</setting>)*\s*<portalitem [^>]*name=""StartLink_\d+""", m_site.ReadFile(DemoFile))
     End Sub
 
     ' J24: Add Item on the Links menu creates __MenuItem and opens its Menu Item fields; the saved title
@@ -114,7 +121,7 @@ Public Class DesignTests
         Dim dialog As SiteServer.Answer = Command(m_site.Fetch(ToolsPage), "Links", "pane_new")
         Assert.Contains("class=""tab_a""><nobr>Menu Item</nobr>", dialog.Text)
         Dim saved As SiteServer.Answer = Send(dialog, SiteServer.Field(dialog, "wMenuTitle\$c") & "=Contact", SiteServer.Field(dialog, "wPane-POrder\$c") & "=5", Link(dialog, "\$Ok"))
-        Assert.Contains("<setting name=""MenuTitle"">Contact</setting>", SavedSettings("inherits=""Standard.PortalMenuItem"" name=""__MenuItem"" order=""5"""))
+        Assert.Contains("<setting name=""MenuTitle"">Contact</setting>", SavedSettings("inherits=""Standard.PortalMenuItem"" name=""__MenuItem(?:_\d+)?"" order=""5"""))
         Assert.Matches(">Start</span>[\s\S]*>Contact</span>", saved.Text)
     End Sub
 

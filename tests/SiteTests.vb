@@ -152,7 +152,9 @@ Public MustInherit Class SiteServer
     ''' <summary>The same to the page at path, with an upload as Fetch takes it.</summary>
     Public Function PostBackTo(ByVal path As String, ByVal page As Answer, ByVal async As Boolean, ByVal upload As Tuple(Of String, String, String), ByVal ParamArray fields As String()) As Answer
         Dim form As New Dictionary(Of String, String)
-        For Each input As Match In Regex.Matches(page.Text, "<input[^>]*type=""hidden""[^>]*>")
+        ' a browser posts the checked radio buttons too (event validation refuses a group without a value)
+        For Each input As Match In Regex.Matches(page.Text, "<input[^>]*type=""(hidden|radio)""[^>]*>")
+            If input.Groups(1).Value = "radio" AndAlso Not input.Value.Contains("checked=") Then Continue For
             Dim name As Match = Regex.Match(input.Value, "name=""([^""]*)""")
             Dim value As Match = Regex.Match(input.Value, "value=""([^""]*)""")
             form(WebUtility.HtmlDecode(name.Groups(1).Value)) = WebUtility.HtmlDecode(value.Groups(1).Value)

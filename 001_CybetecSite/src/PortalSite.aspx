@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" Inherits="Cybetec.PortalSite" EnableEventValidation="false" %>
+<%@ Page Language="vb" AutoEventWireup="false" Inherits="Cybetec.PortalSite" %>
 <!DOCTYPE html>
 <html>
 <head id="Head" runat="server">

@@ -289,10 +289,12 @@ Public MustInherit Class PortalItemBase
     End Sub
 
     ''' <summary>
-    ''' Creates the item in this item's repository and attaches it here.
+    ''' Creates the item in this item's repository and attaches it here. A name the repository
+    ''' already holds gets its next free index (items loaded from a file are made by CreateItem).
     ''' </summary>
     Public Overridable Function CreateChildItem(ByVal Name As String) As IPortalItem Implements IPortalItem.CreateChildItem
         Dim child As IPortalItem = Repository.CreateItem(Name)
+        If TypeOf Repository Is PortalItemRepositoryBase Then child.ItemName = "" : child.ItemName = CType(Repository, PortalItemRepositoryBase).GetUniqueName(child, Name)
         AttachChild(child)
         Return child
     End Function
