@@ -40,11 +40,13 @@ Public Class DataTests
         Return m_site.Fetch("PortalSite.aspx?Site=Default.Demo&Page=" & page)
     End Function
 
-    ''' <summary>The n-th button with that caption clicked, with the given fields.</summary>
-    Private Function Click(ByVal page As SiteServer.Answer, ByVal caption As String, Optional ByVal n As Integer = 0, Optional ByVal fields As String() = Nothing) As SiteServer.Answer
+    ''' <summary>The n-th button with that caption clicked, with the given fields; async as the page's script posts it.</summary>
+    Private Function Click(ByVal page As SiteServer.Answer, ByVal caption As String, Optional ByVal n As Integer = 0, Optional ByVal fields As String() = Nothing, Optional ByVal async As Boolean = False) As SiteServer.Answer
         Dim buttons As MatchCollection = Regex.Matches(page.Text, "name=""([^""]+)"" value=""" & Regex.Escape(WebUtility.HtmlEncode(caption)) & """")
         Assert.True(buttons.Count > n, "no button " & caption)
-        Return m_site.PostBack(page, False, New String() {buttons(n).Groups(1).Value & "=" & caption}.Concat(If(fields, New String() {})).ToArray())
+        Dim button As String = buttons(n).Groups(1).Value
+        If async Then fields = If(fields, New String() {}).Concat({"PageScriptManager=PageScriptManager|" & button, "__ASYNCPOST=true"}).ToArray()
+        Return m_site.PostBack(page, async, New String() {button & "=" & caption}.Concat(If(fields, New String() {})).ToArray())
     End Function
 
     ''' <summary>The names of the page's text boxes, in order.</summary>
@@ -106,6 +108,14 @@ Public Class DataTests
         Dim export As SiteServer.Answer = Click(page, "Export")
         Assert.Equal("text/calendar", export.ContentType)
         Assert.Equal("BEGIN:VCALENDAR" & vbCrLf & "END:VCALENDAR" & vbCrLf, export.Text)
+
+        ' the page's script posts the whole page for a button whose id it finds among the postback controls
+        Dim button As String = Regex.Match(page.Text, "name=""([^""]+)"" value=""Export""").Groups(1).Value
+        Assert.Contains("name=""" & button & """ value=""Export"" id=""" & button.Replace("$", "_") & """", page.Text)
+        Assert.Matches("_updateControls\(\[[^\]]*\], \[[^\]]*\], \[[^\]]*'" & Regex.Escape(button) & "'", page.Text)
+        ' other clicks post asynchronously, and the partial answer carries the script that opens or closes a window
+        Assert.Contains("|scriptStartupBlock|ScriptContentNoTags|window.open('PortalSite.aspx/Default.Demo/About','_blank','resizable=1", Click(page, "Link in a popup", async:=True).Text)
+        Assert.Contains("|scriptBlock|ScriptContentWithTags|{""type"":""text/javascript"",""text"":""window.close();""}", Click(page, "Close the window", async:=True).Text)
     End Sub
 
     ' J30: the actions that run on the server: set, script (compiled VB), invoke (in process and through

@@ -77,7 +77,8 @@ Public Class PaneTests
         Assert.Contains("function pifp_SizeFrames", m_site.Fetch("Scripts/PortalIFramePane.js").Text)
     End Sub
 
-    ' J35: the polling script is included and polls the RealTimeData item, which is fresh on every request.
+    ' J35: the polling script is included and polls the RealTimeData item, which is fresh on every request,
+    ' for a guest and for an admin.
     <Fact>
     Public Sub J35_RealtimePanePollsItsDataItem()
         Dim text As String = Page("Realtime").Text
@@ -93,6 +94,9 @@ Public Class PaneTests
         Assert.DoesNotContain("<html", first)
         Assert.NotEqual(first, second)
         Assert.Contains("function RealTimePane", m_site.Fetch("Scripts/PortalRealtimeDataPane.js").Text)
+        ' an admin's poll answers the content as well
+        m_site.LogIn("designer", "designer")
+        Assert.Contains("Server time ", m_site.Fetch(url.PathAndQuery.TrimStart("/"c)).Text)
     End Sub
 
     ' J36: the client gets the scripted host, port, user and resolution; what it posts runs the

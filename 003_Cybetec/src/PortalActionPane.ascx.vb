@@ -421,6 +421,8 @@ Public Class PortalActionPane
                 lnkBtn.CssClass = headerStyle & "_input"
 
                 AddHandler lnkBtn.Click, AddressOf Me.Action
+                ' An id on the input lets the page's script find it among the whole-page postback controls.
+                lnkBtn.ID = "BTN"
                 If ActionQuestion <> "" Then
                     ' Single quotes are escaped for the JavaScript string literal. For
                     ' example, Don't becomes 'Don\'t'. Returning the confirm result lets

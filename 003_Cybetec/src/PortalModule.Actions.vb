@@ -636,9 +636,10 @@ Public Class PortalAction
                 Case "closebrowser"
                     If (Not checkOnly) Then
                         ' Closing the window is possible only when the site is a Web Forms
-                        ' page that can register a client script.
+                        ' page that can register a client script; the ScriptManager also puts it
+                        ' into an asynchronous postback's answer.
                         If TypeOf context.Site Is System.Web.UI.Page Then
-                            DirectCast(context.Site, System.Web.UI.Page).ClientScript.RegisterClientScriptBlock(GetType(PortalAction), "close_script", "<script type=""text/javascript"">window.close();</script>")
+                            System.Web.UI.ScriptManager.RegisterClientScriptBlock(DirectCast(context.Site, System.Web.UI.Page), GetType(PortalAction), "close_script", "<script type=""text/javascript"">window.close();</script>", False)
                         End If
                     End If
 

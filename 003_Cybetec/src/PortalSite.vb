@@ -1173,6 +1173,9 @@ Public Class PortalSite
                 outputrequired = True
         End Select
 
+        PagesList.PaneContext = PaneContext
+        SelectorsDump.PaneContext = PaneContext
+
         If (outputrequired) Then
 
             If (itemName <> "") Then
@@ -1206,9 +1209,6 @@ Public Class PortalSite
                 SiteItem = m_pageItem
             End If
 
-
-            PagesList.PaneContext = PaneContext
-            SelectorsDump.PaneContext = PaneContext
 
             LoadPageFrame(reloadSite)
             If Not (pageTabContainer Is Nothing) Then
@@ -1271,6 +1271,8 @@ Public Class PortalSite
         startupCommandsScript.AppendLine( _
             "--></script>")
         Me.ClientScript.RegisterStartupScript(Me.GetType(), "Init", startupCommandsScript.ToString)
+        ' window.onload runs them after a whole page; an asynchronous postback's answer runs them itself
+        If ScriptManager.GetCurrent(Me).IsInAsyncPostBack Then ScriptManager.RegisterStartupScript(Me, Me.GetType(), "OnLoad", OnLoadCommands, True)
 
         Head.Title = SiteTitle
 
