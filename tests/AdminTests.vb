@@ -30,10 +30,24 @@ Public Class AdminTests
         Return "__EVENTTARGET=" & Regex.Match(page.Text, "__doPostBack\(&#39;([^&]+)&#39;,&#39;&#39;\)""><img [^>]*/>&nbsp;" & text & "</a>").Groups(1).Value
     End Function
 
-    ''' <summary>The settings dialog of the pane with that handle title, opened by the toolbar's admin command.</summary>
-    Private Function Settings(ByVal page As SiteServer.Answer, ByVal title As String) As SiteServer.Answer
+    ''' <summary>The settings dialog of the pane with that handle title, opened by the toolbar's admin command
+    ''' (async: as the browser posts it when the pane's own field is inside an UpdatePanel).</summary>
+    Private Function Settings(ByVal page As SiteServer.Answer, ByVal title As String, Optional ByVal async As Boolean = False) As SiteServer.Answer
         Dim pane As String = Regex.Match(page.Text, "plp_Select\(&#39;[^&]*&#39;,&#39;([^&]*)&#39;[^>]*><span>" & title & "</span>").Groups(1).Value
-        Return m_site.PostBack(page, False, "__EVENTTARGET=" & pane, "__EVENTARGUMENT=,pane_admin,")
+        Dim fields As String() = {"__EVENTTARGET=" & pane, "__EVENTARGUMENT=,pane_admin,"}
+        Return m_site.PostBack(page, async, If(async, AsyncPost(fields(0)).Concat(fields), fields).ToArray())
+    End Function
+
+    ''' <summary>The ScriptManager fields of the browser's asynchronous post of a postback ("__EVENTTARGET=..."), with it.</summary>
+    Friend Shared Function AsyncPost(ByVal postback As String) As String()
+        Return {postback, "PageScriptManager=PageScriptManager|" & postback.Substring(postback.IndexOf("="c) + 1), "__ASYNCPOST=true"}
+    End Function
+
+    ''' <summary>The panels an asynchronous answer refreshes that the page it was posted from lacks: the
+    ''' browser stops at the first ("Could not find UpdatePanel") and applies nothing.</summary>
+    Friend Shared Function MissingPanels(ByVal page As SiteServer.Answer, ByVal delta As SiteServer.Answer) As String()
+        Dim ids As String = Regex.Match(delta.Text, "\|panelsToRefreshIDs\|\|([^|]*)\|").Groups(1).Value
+        Return ids.Split(","c).Where(Function(id) id <> "" AndAlso Not page.Text.Contains("id=""" & id.Replace("$", "_") & """")).ToArray()
     End Function
 
     ''' <summary>
@@ -105,7 +119,14 @@ Public Class AdminTests
         dialog = Settings(saved, "Back again")
         m_site.SendForm(dialog, False, SiteServer.Field(dialog, "wTitle\$c") & "=Not kept", Button(dialog, "Cancel"))
         Assert.Equal(file, m_site.ReadFile(DemoFile))
-        Assert.Contains("<span>Back again</span>", m_site.Fetch(AboutPage).Text)
+        Dim about As SiteServer.Answer = m_site.Fetch(AboutPage)
+        Assert.Contains("<span>Back again</span>", about.Text)
+
+        ' the moveable Note's hidden position field is in an UpdatePanel: its command posts async, the
+        ' answer brings the dialog in the admin panel and names no panel the page lacks
+        Dim note As SiteServer.Answer = Settings(about, "Note", True)
+        Assert.Empty(MissingPanels(about, note))
+        Assert.Matches("\|updatePanel\|PageAdminPlaceHolder\|[^|]*value=""Note""", note.Text)
     End Sub
 
     ' J17: the role fields of the Security tab are the item's roles: a View role "admin" is saved as
@@ -135,12 +156,16 @@ Public Class AdminTests
         Dim levels As String = SiteServer.Field(menu, "wMenuShowMaxLevel\$c")
         Dim refused As SiteServer.Answer = m_site.SendForm(menu, False, levels & "=abc", Button(menu, "Apply"))
         Assert.Contains("title=""&#39;abc&#39; is not a valid value. """, refused.Text)
+        ' the browser's asynchronous Apply refreshes the dialog with the marker
+        Assert.Matches("\|updatePanel\|PageAdminPlaceHolder\|[^|]*title=""&#39;abc&#39; is not a valid value. """,
+                       m_site.SendForm(menu, True, AsyncPost(Button(menu, "Apply")).Concat({levels & "=abc"}).ToArray()).Text)
         Assert.DoesNotContain("MenuShowMaxLevel", m_site.ReadFile(DemoFile))
         m_site.SendForm(refused, False, levels & "=3", Button(refused, "Apply"))
         Assert.Matches("<setting name=""MenuShowMaxLevel""[^>]*>3</setting>", m_site.ReadFile(DemoFile))
     End Sub
 
-    ' J18: Delete removes the page just added from the file and, as it was the current page, goes home.
+    ' J18: Delete removes the page just added from the file and from the pages popup and, as it was the
+    ' current page, goes home.
     <Fact>
     Public Sub J18_DeleteRemovesThePageAndSavesTheFile()
         m_site.LogIn("designer", "designer")
@@ -149,9 +174,12 @@ Public Class AdminTests
         Assert.Contains("name=""" & name & """", m_site.ReadFile(DemoFile))
         Dim dialog As SiteServer.Answer = PagesCommand(added, "Admin", name)
         Assert.Contains("Delete \&quot;" & name & "\&quot;: Are you sure?", dialog.Text)
-        Dim after As SiteServer.Answer = m_site.PostBack(dialog, False, Button(dialog, "Delete"))
+        Dim after As SiteServer.Answer = m_site.PostBack(dialog, True, AsyncPost(Button(dialog, "Delete")))
         Assert.DoesNotContain("name=""" & name & """", m_site.ReadFile(DemoFile))
         Assert.Contains("This is the demo site of the Cybetec portal.", after.Text)
+        ' the browser posts Delete asynchronously; the answer's pages popup lists the pages as they are
+        Assert.Matches("\|updatePanel\|PagesUpdatePanel\|[^|]*>About</a>", after.Text)
+        Assert.DoesNotContain(">" & name & "</a>", after.Text)
     End Sub
 
     ' J20: the choices page answers the client chooser from Styles/Styles.xml; the toolbar's flavour

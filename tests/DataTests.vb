@@ -54,18 +54,28 @@ Public Class DataTests
         Return Regex.Matches(page.Text, "<input type=""text""(?: value=""[^""]*"")? name=""([^""]+)""").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToArray()
     End Function
 
-    ''' <summary>The page as text: buttons and text boxes as [value], tags and scripts left out.</summary>
+    ''' <summary>The page as text: buttons and text boxes as [value], tags, scripts and the titles of admin
+    ''' handles left out.</summary>
     Friend Shared Function Plain(ByVal page As SiteServer.Answer) As String
-        Dim text As String = Regex.Replace(page.Text, "<script.*?</script>|<input[^>]*type=""hidden""[^>]*>", "", RegexOptions.Singleline)
+        Dim text As String = Regex.Replace(page.Text, "<script.*?</script>|<input[^>]*type=""hidden""[^>]*>|<td class=""admin_handle_text""[^>]*><span>[^<]*</span></td>", "", RegexOptions.Singleline)
         text = Regex.Replace(Regex.Replace(text, "<input[^>]*value=""([^""]*)""[^>]*>", " [$1] "), "<input[^>]*>", " [] ")
         text = WebUtility.HtmlDecode(Regex.Replace(text, "<[^>]+>", " "))
         Return Regex.Replace(text, "\s+", " ")
     End Function
 
-    ''' <summary>The place of the row that shows name, counting the rows with an Edit button.</summary>
+    ''' <summary>The place of the row that shows name, counting the rows with an Edit button (in admin mode
+    ''' the first row shows every button of the grid's body).</summary>
     Private Shared Function Row(ByVal page As SiteServer.Answer, ByVal name As String) As Integer
-        Dim names As String() = Regex.Matches(Plain(page), "\[Edit\] \[Delete\] (\S+)").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToArray()
+        Dim names As String() = Regex.Matches(Plain(page), "\[Edit\] (?:\[Save\] \[Cancel\] )?\[Delete\] (\S+)").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToArray()
         Return Array.IndexOf(names, name)
+    End Function
+
+    ''' <summary>The place, among the buttons with that caption, of the one in the grid row of the text box
+    ''' named box: a row's controls are named ...$i&lt;item&gt;_b&lt;section&gt;_&lt;row&gt;$.</summary>
+    Friend Shared Function InRow(ByVal page As SiteServer.Answer, ByVal caption As String, ByVal box As String) As Integer
+        Dim row As Match = Regex.Match(box, "^(.*\$)i\d+(_b\d+_\d+\$)")
+        Dim buttons As String() = Regex.Matches(page.Text, "name=""([^""]+)"" value=""" & caption & """").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToArray()
+        Return Array.FindIndex(buttons, Function(b) Regex.IsMatch(b, "^" & Regex.Escape(row.Groups(1).Value) & "i\d+" & Regex.Escape(row.Groups(2).Value)))
     End Function
 
     Private Function DemoSite() As String
@@ -175,14 +185,17 @@ Public Class DataTests
     <Fact>
     Public Sub J31_GridAddsEditsAndDeletesRows()
         m_site.LogIn("designer", "designer")
-        Dim page As SiteServer.Answer = Click(Open("People"), "Add")
+        ' an admin sees the grid's own handle and its sections' handles around the rows
+        Dim people As SiteServer.Answer = Open("People")
+        Assert.Matches("<span>Header</span>[\s\S]*<span>Body</span>[\s\S]*>Ann<[\s\S]*<span>Footer</span>", people.Text)
+        Dim page As SiteServer.Answer = Click(people, "Add")
         Dim boxes As String() = Inputs(page)
-        page = Click(page, "Save", 0, {boxes(0) & "=Zed", boxes(1) & "=30", boxes(2) & "=Red"})
+        page = Click(page, "Save", InRow(page, "Save", boxes(0)), {boxes(0) & "=Zed", boxes(1) & "=30", boxes(2) & "=Red"})
         Assert.Contains("Zed 30 Red", Plain(page))
         Assert.Contains("<setting name=""Name"">Zed</setting>", DemoSite())
 
         page = Click(page, "Edit", Row(page, "Zed"))
-        page = Click(page, "Save", 0, {Inputs(page)(1) & "=31"})
+        page = Click(page, "Save", InRow(page, "Save", Inputs(page)(1)), {Inputs(page)(1) & "=31"})
         page = Click(page, "Join Blue", Row(page, "Zed"))
         Assert.Contains("Zed 31 Blue", Plain(page))
         Assert.Matches("<setting name=""Age""[^>]*>31</setting>", DemoSite())
@@ -198,10 +211,10 @@ Public Class DataTests
     Public Sub GridRefusesAnInvalidRow()
         m_site.LogIn("designer", "designer")
         Dim page As SiteServer.Answer = Click(Open("People"), "Edit", 1)
-        page = Click(page, "Save", 0, {Inputs(page)(1) & "=abc"})
+        page = Click(page, "Save", InRow(page, "Save", Inputs(page)(1)), {Inputs(page)(1) & "=abc"})
         Assert.Contains("title=""&#39;abc&#39; is not a valid value. """, page.Text)
         Assert.Contains("[Save] [Cancel]", Plain(page))
-        page = Click(page, "Save", 0, {Inputs(page)(0) & "=", Inputs(page)(1) & "=28"})
+        page = Click(page, "Save", InRow(page, "Save", Inputs(page)(0)), {Inputs(page)(0) & "=", Inputs(page)(1) & "=28"})
         Assert.Contains("title=""A value is needed here. """, page.Text)
         Assert.Contains("<setting name=""Name"">Bob</setting>", DemoSite())
         Assert.DoesNotContain(">abc<", DemoSite())
@@ -250,14 +263,14 @@ Public Class DataTests
     Public Sub J33_XmlFileAndOdbcSourcesWriteRows()
         m_site.LogIn("designer", "designer")
         Dim page As SiteServer.Answer = Click(Open("Sources"), "Edit", 1)
-        page = Click(page, "Save", 0, {Inputs(page)(2) & "=1902"})
+        page = Click(page, "Save", InRow(page, "Save", Inputs(page)(2)), {Inputs(page)(2) & "=1902"})
         Assert.Contains("<Year>1902</Year>", File.ReadAllText(Path.Combine(m_site.Root, "Data", "Books.xml")))
 
         page = Click(Open("Parts"), "Add")
-        page = Click(page, "Save", 0, {Inputs(page)(0) & "=Screw", Inputs(page)(1) & "=42"})
+        page = Click(page, "Save", InRow(page, "Save", Inputs(page)(0)), {Inputs(page)(0) & "=Screw", Inputs(page)(1) & "=42"})
         Assert.Equal(42, PartsTable()("Screw"))
         page = Click(page, "Edit", Row(page, "Screw"))
-        page = Click(page, "Save", 0, {Inputs(page)(1) & "=43"})
+        page = Click(page, "Save", InRow(page, "Save", Inputs(page)(1)), {Inputs(page)(1) & "=43"})
         Assert.Equal(43, PartsTable()("Screw"))
         page = Click(page, "Delete", Row(page, "Screw"))
         Assert.False(PartsTable().ContainsKey("Screw"))

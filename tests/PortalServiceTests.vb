@@ -251,7 +251,7 @@ Public Class SitesAdminTests
     <Fact>
     Public Sub J28_AdminListsAndSavesTheSitesOfADomain()
         Dim page As SiteServer.Answer = Open("Domains")
-        Assert.Contains("[Edit] Demo Demo 0 Active Site True [Edit] Panes More Panes 0 Active Site False File areas", DataTests.Plain(page))
+        Assert.Contains("[Edit] [Save] [Cancel] Demo Demo 0 Active Site True [Edit] Panes More Panes 0 Active Site False [Site]", DataTests.Plain(page))
         Assert.Contains("[Save] [Admin.Help] [HelpTopics] [Help Topics] [~/Help/]", DataTests.Plain(page))
         Assert.Contains("0 Active 1 Disabled 2 Unavailable 4 Protected 8 Hidden 25 Saveable", DataTests.Plain(page))
         Assert.Contains("About this site", DataTests.Plain(Open("Items")))
@@ -259,14 +259,14 @@ Public Class SitesAdminTests
         page = Click(page, "Edit", 1)
         Dim boxes As String() = DataTests.Inputs(page)
         Dim isDefault As String = Regex.Match(page.Text, "type=""checkbox"" name=""([^""]+)""").Groups(1).Value
-        page = Click(page, "Save", 0, {boxes(1) & "=Renamed", boxes(2) & "=8", boxes(4) & "=Saved from the grid", boxes(5) & "=Tests", isDefault & "=on"})
-        Assert.Contains("[Edit] Demo Demo 0 Active Site False [Edit] Panes More Panes 8 Hidden Saved from the grid Tests True", DataTests.Plain(page))
+        page = Click(page, "Save", DataTests.InRow(page, "Save", boxes(1)), {boxes(1) & "=Renamed", boxes(2) & "=8", boxes(4) & "=Saved from the grid", boxes(5) & "=Tests", isDefault & "=on"})
+        Assert.Contains("[Edit] [Save] [Cancel] Demo Demo 0 Active Site False [Edit] Panes More Panes 8 Hidden Saved from the grid Tests True", DataTests.Plain(page))
         Dim sites As String = m_site.ReadFile(Path.Combine("Sites", "Default.Sites"))
         Assert.Contains("DefaultSiteName=""Panes""", sites)
         Assert.Contains("<Site Status=""Hidden"" Name=""Panes"" Title=""More Panes"" Category=""Tests""", sites)
         Assert.Contains("<Description>Saved from the grid</Description>", sites)
 
-        page = Click(page, "Save", 0, {DataTests.Inputs(page)(2) & "=Help pages"})
+        page = Click(page, "Save", DataTests.InRow(page, "Save", DataTests.Inputs(page)(2)), {DataTests.Inputs(page)(2) & "=Help pages"})
         Assert.Contains("[Admin.Help] [HelpTopics] [Help pages] [~/Help/]", DataTests.Plain(page))
         Assert.Contains("<SiteFileArea Name=""HelpTopics"" Title=""Help pages"" Path=""~/Help/""", m_site.ReadFile(Path.Combine("Sites", "Admin.Sites")))
     End Sub

@@ -117,6 +117,11 @@ Public Class UserTests
         Assert.Contains("Use Windows Client Identity", settings.Text)
         Assert.Contains("Starting Identity", settings.Text)
 
+        ' as the browser posts it (async), the answer names only panels on the page and closes the pane
+        Dim delta As SiteServer.Answer = m_site.SendForm(settings, True, AdminTests.AsyncPost(AdminTests.Button(settings, "Save")))
+        Assert.Empty(AdminTests.MissingPanels(settings, delta))
+        Assert.DoesNotContain("Starting Identity", delta.Text)
+
         Dim saved As SiteServer.Answer = m_site.SendForm(settings, False, SiteServer.Field(settings, "wTitle\$c") & "=Sign-in lookup",
                                                          AdminTests.Button(settings, "Save"))
         Assert.Equal(200, saved.Status)

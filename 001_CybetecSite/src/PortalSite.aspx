@@ -15,7 +15,7 @@
     <asp:PlaceHolder ID="PageFramePlaceHolder" runat="server" />
     <cybetec:PortalToolbarPostfix ID="ToolbarPostfix" runat="server" />
     <asp:UpdatePanel ID="PageAdminPlaceHolder" runat="server" UpdateMode="Conditional"><ContentTemplate></ContentTemplate></asp:UpdatePanel>
-    <cybetec:PortalPagesDumpPopup ID="PagesList" runat="server" OnCommand="PagesListCtrl_ItemCommand" />
+    <asp:UpdatePanel ID="PagesUpdatePanel" runat="server"><ContentTemplate><cybetec:PortalPagesDumpPopup ID="PagesList" runat="server" OnCommand="PagesListCtrl_ItemCommand" /></ContentTemplate></asp:UpdatePanel>
     <cybetec:PortalSelectorDumpPopup ID="SelectorsDump" runat="server" />
     <asp:UpdatePanel ID="PopupUpdatePanel" runat="server"><ContentTemplate><cybetec:PopupContentsSite ID="PopupPlaceholder" runat="server" /></ContentTemplate></asp:UpdatePanel>
   </form>

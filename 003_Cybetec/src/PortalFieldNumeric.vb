@@ -28,12 +28,13 @@ Public Class PortalFieldNumeric
     End Function
 
     ''' <summary>
-    ''' Text that is no number is not written: Update reports it by the field's error marker. A
-    ''' change to such text is not passed on either, since the field table would then build its
-    ''' fields again from the item and drop the text and the marker.
+    ''' Text that is no number is not written: Update reports it by the field's error marker, and
+    ''' the pane that holds the field is refreshed, so that an asynchronous postback's answer shows
+    ''' the marker too. A change to such text is not passed on either, since the field table would
+    ''' then build its fields again from the item and drop the text and the marker.
     ''' </summary>
     Public Overrides Sub Update()
-        If Validate() Then MyBase.Update()
+        If Validate() Then MyBase.Update() Else PortalPane.Update(ctrl)
     End Sub
 
     Public Overrides Function CreateControl(ByVal p As System.Web.UI.Page, ByVal preventAsync As Boolean) As System.Web.UI.Control

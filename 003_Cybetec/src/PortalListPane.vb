@@ -9,7 +9,7 @@ Imports System.Web.UI
 <PortalPane.PortalPaneBlockType()> _
 Public Class PortalListPane
     Inherits Control
-    Implements IPortalItemControl, IPortalViewContainerPane, IPortalXMLRenderableControl, INamingContainer
+    Implements IPortalItemControl, IPortalViewContainerPane, IPortalXMLRenderableControl, INamingContainer, ISubLayoutPane
 
     Private Shared m_xmlRendererHelper As New PortalXMLRendererControlHelper(PortalXMLRendererControlHelper.ModeFlags.Container)
 
@@ -27,6 +27,11 @@ Public Class PortalListPane
             m_context = Value
         End Set
     End Property
+
+    ''' <summary>
+    ''' The show mode the pane's container hands down; the views are shown in it too.
+    ''' </summary>
+    Public Property ShowMode() As ISubLayoutPane.ShowModeTypes Implements ISubLayoutPane.ShowMode
 
     ''' <summary>
     ''' Set while a new item is filled in: it is made again on every postback until it is saved or
@@ -75,7 +80,7 @@ Public Class PortalListPane
         Next
         For Each child As IPortalItem In PaneContext.Item.Children(PortalItemState.Active)
             If child.IsAccessable AndAlso PortalItemHelper.ResolveItemPaneClass(child) <> "" Then
-                Dim pane As New PortalPane(Me, New PortalData.DataContext(PaneContext, child, Nothing, Nothing), ISubLayoutPane.ShowModeTypes.SHOW_NORMAL, PortalFieldTypes.All)
+                Dim pane As New PortalPane(Me, New PortalData.DataContext(PaneContext, child, Nothing, Nothing), ShowMode, PortalFieldTypes.All)
                 pane.ID = PortalHelper.PaneID("v", child)
                 If TypeOf pane.SubPane Is IPortalListView Then
                     Dim view As IPortalListView = CType(pane.SubPane, IPortalListView)

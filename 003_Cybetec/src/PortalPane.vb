@@ -180,6 +180,28 @@ Public Class PortalPane
         End Function
 
         ''' <summary>
+        ''' Mono names every panel that requires an update among the panels the browser must find on
+        ''' the page before it applies the answer. As in ASP.NET, a panel inside a refreshing panel
+        ''' comes with that panel's content (the panel may be new), and a panel taken off the page
+        ''' (panes replaced by LoadPanes) sends nothing.
+        ''' </summary>
+        Protected Overrides ReadOnly Property RequiresUpdate() As Boolean
+            Get
+                Dim top As Control = Me
+                While Not top.Parent Is Nothing
+                    top = top.Parent
+                End While
+                Return MyBase.RequiresUpdate AndAlso TypeOf top Is Page AndAlso Not OuterRefreshes()
+            End Get
+        End Property
+
+        Private Function OuterRefreshes() As Boolean
+            Dim outer As System.Web.UI.UpdatePanel = OuterPanel()
+            If TypeOf outer Is PortalUpdatePanel Then Return CType(outer, PortalUpdatePanel).RequiresUpdate OrElse CType(outer, PortalUpdatePanel).OuterRefreshes()
+            Return Not outer Is Nothing AndAlso (outer.UpdateMode = System.Web.UI.UpdatePanelUpdateMode.Always OrElse outer.IsInPartialRendering)
+        End Function
+
+        ''' <summary>
         ''' Mono sends a refreshing panel inside a refreshing panel as an update of its own, ahead of
         ''' the outer one, whose content then holds this panel empty; so it is written into the outer
         ''' one's content, as ASP.NET does.
@@ -2030,10 +2052,11 @@ Public Class PortalPane
                 AddStyleAttribute(writer, HtmlTextWriterStyle.Cursor, "pointer")
                 writer.AddAttribute("ondblclick", "plp_RulerCommand( 'pane_admin', plp_editItem ); return false;")
                 writer.AddAttribute(HtmlTextWriterAttribute.Title, "Click to Select, Double Click for Properties")
-                ' The startup script selects the highlighted pane again after the page loads.
+                ' The startup script selects the highlighted pane again after the page loads (or after an
+                ' asynchronous postback, through the ScriptManager).
                 If Me.ClientID & "_handle" = PaneContext.Site.InstanceCache.Item("HighlightedPane") Then
                     'setup the pane to highlight
-                    Page.ClientScript.RegisterStartupScript(Me.GetType, "PortalPaneHighlight", command, True)
+                    ScriptManager.RegisterStartupScript(Me, Me.GetType, "PortalPaneHighlight", command, True)
                 End If
                 writer.RenderBeginTag(HtmlTextWriterTag.Td)
                 writer.RenderBeginTag(HtmlTextWriterTag.Span)
