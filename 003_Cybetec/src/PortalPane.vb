@@ -1326,6 +1326,8 @@ Public Class PortalPane
                 End If
             End If
             BuildControls()
+            ' The rebuilt pane has a new update panel, which an asynchronous postback's answer sends.
+            PortalPane.Update(Me)
         End If
     End Sub
 
