@@ -58,7 +58,7 @@ Public Class AdminTests
         Dim link As Match = Regex.Match(page.Text, "__Action\(true,'NavigateCtrl','([^']*)','([^']*)','([^']*)','" & name & "'\)")
         Dim fields As String() = {"__EVENTTARGET=NavigateCtrl", "NavigateCtrl=Action", "NavigateCtrl_Site=" & link.Groups(1).Value,
                                   "NavigateCtrl_Page=" & link.Groups(2).Value, "NavigateCtrl_Path=" & link.Groups(3).Value, "NavigateCtrl_Name=" & name}
-        If async Then fields = fields.Concat({"__EVENTTARGET=NavigateCtrl$ASYNC", "PageScriptManager=PageScriptManager|NavigateCtrl$ASYNC", "__ASYNCPOST=true"}).ToArray()
+        If async Then fields = fields.Concat(AsyncPost("__EVENTTARGET=NavigateCtrl$ASYNC")).ToArray()
         Return m_site.SendForm(page, async, fields)
     End Function
 

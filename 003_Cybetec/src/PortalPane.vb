@@ -195,9 +195,17 @@ Public Class PortalPane
             End Get
         End Property
 
+        ''' <summary>
+        ''' Whether this panel's content is sent: it is updated, or a panel around it is (a panel off
+        ''' the page has its inner panels off the page too, which RequiresUpdate leaves out).
+        ''' </summary>
+        Private Function Refreshes() As Boolean
+            Return MyBase.RequiresUpdate OrElse OuterRefreshes()
+        End Function
+
         Private Function OuterRefreshes() As Boolean
             Dim outer As System.Web.UI.UpdatePanel = OuterPanel()
-            If TypeOf outer Is PortalUpdatePanel Then Return CType(outer, PortalUpdatePanel).RequiresUpdate OrElse CType(outer, PortalUpdatePanel).OuterRefreshes()
+            If TypeOf outer Is PortalUpdatePanel Then Return CType(outer, PortalUpdatePanel).Refreshes()
             Return Not outer Is Nothing AndAlso (outer.UpdateMode = System.Web.UI.UpdatePanelUpdateMode.Always OrElse outer.IsInPartialRendering)
         End Function
 
