@@ -127,11 +127,12 @@ Public Class AdminTests
         Dim note As SiteServer.Answer = Settings(about, "Note", True)
         Assert.Empty(MissingPanels(about, note))
         Assert.Matches("\|updatePanel\|PageAdminPlaceHolder\|[^|]*value=""Note""", note.Text)
-        ' Apply rebuilds the panes of the changed item (here the site's frame); the answer sends them
+        ' Apply rebuilds the panes of the changed item (here the site's frame, with the page loaded into it
+        ' again); the answer sends them
         dialog = Settings(about, "Cybetec Demo")
         Dim applied As SiteServer.Answer = m_site.SendForm(dialog, True, AsyncPost(Button(dialog, "Apply")))
         Assert.Empty(MissingPanels(dialog, applied))
-        Assert.Contains("|updatePanel|i1_up|", applied.Text)
+        Assert.Matches("\|updatePanel\|i1_up\|[^|]*About this site", applied.Text)
     End Sub
 
     ' J17: the role fields of the Security tab are the item's roles: a View role "admin" is saved as
