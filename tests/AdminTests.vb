@@ -135,6 +135,15 @@ Public Class AdminTests
         Assert.Matches("\|updatePanel\|i1_up\|[^|]*About this site", applied.Text)
     End Sub
 
+    ' J17 with J32: the chart view's Data tab offers the list's fields, the drawn ones chosen; Save keeps the chart.
+    <Fact>
+    Public Sub J17_ChartDataTabOffersTheListsFields()
+        m_site.LogIn("designer", "designer")
+        Dim data As SiteServer.Answer = Tab(Settings(m_site.Fetch("PortalSite.aspx?Site=Default.Panes&Page=Chart"), "All fruit"), "Data")
+        Assert.Contains("<option value=""Value"" selected=""selected"">Value</option>", data.Text)
+        Assert.Contains("&amp;n_0_0=30&amp;l_0_0=Apples&amp;c_0_0=Red", m_site.SendForm(data, False, Button(data, "Save")).Text)
+    End Sub
+
     ' J17: the role fields of the Security tab are the item's roles: a View role "admin" is saved as
     ' role_access and hides the pane from a guest.
     <Fact>
