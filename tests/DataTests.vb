@@ -188,6 +188,9 @@ Public Class DataTests
         ' an admin sees the grid's own handle and its sections' handles around the rows
         Dim people As SiteServer.Answer = Open("People")
         Assert.Matches("<span>Header</span>[\s\S]*<span>Body</span>[\s\S]*>Ann<[\s\S]*<span>Footer</span>", people.Text)
+        ' the browser's asynchronous Select refreshes the selectors popup as well
+        Assert.Matches("\|updatePanel\|SelectorsUpdatePanel\|[^|]*>SelectedPerson</td><td class=""admin_name"">&quot;Bob&quot;",
+                       Click(people, "Select", 1, async:=True).Text)
         Dim page As SiteServer.Answer = Click(people, "Add")
         Dim boxes As String() = Inputs(page)
         page = Click(page, "Save", InRow(page, "Save", boxes(0)), {boxes(0) & "=Zed", boxes(1) & "=30", boxes(2) & "=Red"})

@@ -16,7 +16,7 @@
     <cybetec:PortalToolbarPostfix ID="ToolbarPostfix" runat="server" />
     <asp:UpdatePanel ID="PageAdminPlaceHolder" runat="server" UpdateMode="Conditional"><ContentTemplate></ContentTemplate></asp:UpdatePanel>
     <asp:UpdatePanel ID="PagesUpdatePanel" runat="server"><ContentTemplate><cybetec:PortalPagesDumpPopup ID="PagesList" runat="server" OnCommand="PagesListCtrl_ItemCommand" /></ContentTemplate></asp:UpdatePanel>
-    <cybetec:PortalSelectorDumpPopup ID="SelectorsDump" runat="server" />
+    <asp:UpdatePanel ID="SelectorsUpdatePanel" runat="server"><ContentTemplate><cybetec:PortalSelectorDumpPopup ID="SelectorsDump" runat="server" /></ContentTemplate></asp:UpdatePanel>
     <asp:UpdatePanel ID="PopupUpdatePanel" runat="server"><ContentTemplate><cybetec:PopupContentsSite ID="PopupPlaceholder" runat="server" /></ContentTemplate></asp:UpdatePanel>
   </form>
   <script type="text/javascript">
