@@ -739,7 +739,10 @@ Public Class PortalSite
     End Sub
     Public Sub LoadPanes()
         ' a frame rebuilt since (its item changed) has no page yet: the page is loaded into it again
-        If (Not (pageFramePane Is Nothing) AndAlso Not (pageFramePane.SubPane Is PageFrameCtrl)) Then ReloadPageNow() : Return
+        If (Not (pageFramePane Is Nothing) AndAlso Not (pageFramePane.SubPane Is PageFrameCtrl)) Then
+            ReloadPageNow()
+            Return
+        End If
         If (Not (m_pageItem Is Nothing)) Then
             If (Not (pageFrame Is Nothing)) Then
                 If (Not (pageFrame.SitePageContainer Is Nothing)) Then
