@@ -214,6 +214,11 @@ Public Class AdminTests
         Dim appearance As String = Tab(Settings(dark, "About this site"), "Appearance").Text
         Assert.Contains("<option value=""Box"" selected=""selected"">Box</option>", appearance)
         Assert.Contains("<option value=""Dark"" selected=""selected"">Dark</option>", appearance)
+        ' chosen on the site's frame or its Layout, the answer shows the page under the rebuilt frame
+        For Each frame As String In {"Cybetec Demo", "Layout"}
+            pane = Regex.Match(about.Text, "plp_Select\(&#39;[^&]*&#39;,&#39;([^&]*)&#39;[^>]*><span>" & frame & "</span>").Groups(1).Value
+            Assert.Contains("a few panes", m_site.PostBack(about, False, "__EVENTTARGET=" & pane, "__EVENTARGUMENT=theme_panetype,Panel,").Text)
+        Next
     End Sub
 
     ' J26 (issue 13): the Image URL field of an action pane opens the Filename wizard on the demo site's

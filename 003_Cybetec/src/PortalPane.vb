@@ -2370,9 +2370,10 @@ Public Class PortalPane
         If Me.PaneContext Is Nothing Then Exit Sub
         Me.PaneContext.Item.Value("PaneThemeType") = e.CommandName
         ' Saving and then raising Change rebuilds the pane with the new theme through
-        ' PaneItem_Changed.
+        ' PaneItem_Changed; the site then loads its page again, as after the settings dialog's Apply.
         Me.PaneContext.Item.Save()
         Me.PaneContext.Item.Change()
+        ReloadSitePanes()
     End Sub
 
     Public Sub ThemeFlavour_Change(ByVal sender As Object, ByVal e As PortalActionButtonClickEventArgs)
@@ -2380,6 +2381,13 @@ Public Class PortalPane
         Me.PaneContext.Item.Value("PaneThemeFlavour") = e.CommandName
         Me.PaneContext.Item.Save()
         Me.PaneContext.Item.Change()
+        ReloadSitePanes()
+    End Sub
+
+    Private Sub ReloadSitePanes()
+        If TypeOf Page Is PortalSite Then
+            CType(Page, PortalSite).LoadPanes()
+        End If
     End Sub
 
     Private Sub AdminButton_Click(ByVal sender As Object, ByVal e As Cybetec.PortalActionButtonClickEventArgs)
