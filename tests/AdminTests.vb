@@ -30,10 +30,15 @@ Public Class AdminTests
         Return "__EVENTTARGET=" & Regex.Match(page.Text, "__doPostBack\(&#39;([^&]+)&#39;,&#39;&#39;\)""><img [^>]*/>&nbsp;" & text & "</a>").Groups(1).Value
     End Function
 
+    ''' <summary>The postback target of the pane with that handle title.</summary>
+    Friend Shared Function Handle(ByVal page As SiteServer.Answer, ByVal title As String) As String
+        Return Regex.Match(page.Text, "plp_Select\(&#39;[^&]*&#39;,&#39;([^&]*)&#39;[^>]*><span>" & title & "</span>").Groups(1).Value
+    End Function
+
     ''' <summary>The settings dialog of the pane with that handle title, opened by the toolbar's admin command
     ''' (async: as the browser posts it when the pane's own field is inside an UpdatePanel).</summary>
     Private Function Settings(ByVal page As SiteServer.Answer, ByVal title As String, Optional ByVal async As Boolean = False) As SiteServer.Answer
-        Dim pane As String = Regex.Match(page.Text, "plp_Select\(&#39;[^&]*&#39;,&#39;([^&]*)&#39;[^>]*><span>" & title & "</span>").Groups(1).Value
+        Dim pane As String = Handle(page, title)
         Dim fields As String() = {"__EVENTTARGET=" & pane, "__EVENTARGUMENT=,pane_admin,"}
         Return m_site.PostBack(page, async, If(async, AsyncPost(fields(0)).Concat(fields), fields).ToArray())
     End Function
@@ -207,7 +212,7 @@ Public Class AdminTests
         m_site.LogIn("designer", "designer")
         Dim about As SiteServer.Answer = m_site.Fetch(AboutPage)
         Assert.Contains("&#39;theme_def.Standard.Box.&#39;,&#39;pane_admin,,,1;Box,theme_panetype,,1;,theme_flavour,,1", about.Text)
-        Dim pane As String = Regex.Match(about.Text, "plp_Select\(&#39;[^&]*&#39;,&#39;([^&]*)&#39;[^>]*><span>About this site</span>").Groups(1).Value
+        Dim pane As String = Handle(about, "About this site")
         Dim dark As SiteServer.Answer = m_site.PostBack(about, False, "__EVENTTARGET=" & pane, "__EVENTARGUMENT=theme_flavour,Dark,")
         Assert.Contains("class=""box_dark""", dark.Text)
         Assert.Matches("name=""AboutText""[^>]*>(\s*<setting [^>]*>[^<]*</setting>)*?\s*<setting name=""PaneThemeFlavour"">Dark</setting>", m_site.ReadFile(DemoFile))
@@ -216,7 +221,7 @@ Public Class AdminTests
         Assert.Contains("<option value=""Dark"" selected=""selected"">Dark</option>", appearance)
         ' chosen on the site's frame or its Layout, the answer shows the page under the rebuilt frame
         For Each frame As String In {"Cybetec Demo", "Layout"}
-            pane = Regex.Match(about.Text, "plp_Select\(&#39;[^&]*&#39;,&#39;([^&]*)&#39;[^>]*><span>" & frame & "</span>").Groups(1).Value
+            pane = Handle(about, frame)
             Assert.Contains("a few panes", m_site.PostBack(about, False, "__EVENTTARGET=" & pane, "__EVENTARGUMENT=theme_panetype,Panel,").Text)
         Next
     End Sub

@@ -37,7 +37,7 @@ Public Class DesignTests
 
     ''' <summary>A toolbar command of the pane with that handle title, as plp_PostCommand posts it.</summary>
     Private Function Command(ByVal page As SiteServer.Answer, ByVal title As String, ByVal cmd As String) As SiteServer.Answer
-        Dim pane As String = Regex.Match(page.Text, "plp_Select\(&#39;[^&]*&#39;,&#39;([^&]*)&#39;[^>]*><span>" & title & "</span>").Groups(1).Value
+        Dim pane As String = AdminTests.Handle(page, title)
         Return m_site.PostBack(page, False, "__EVENTTARGET=" & pane, "__EVENTARGUMENT=," & cmd & ",")
     End Function
 
