@@ -46,8 +46,12 @@ Public Class PortalChoosePaneWizardPage
     Private Sub FillGrid()
         Dim classes As ICollection = Nothing
         Dim Dest As New ArrayList
+        ClassGrid.SelectedIndex = -1
         If Not m_wizardPage.PaneItem Is Nothing Then
             classes = PortalItemHelper.ChooseRecommendedClasses(m_wizardPage.PaneItem)
+        Else
+            ClassGrid.DataSource = Dest
+            Return
         End If
 
         Dim selClass As String = m_wizardPage.PaneItem.InheritsFromName
@@ -93,7 +97,9 @@ Public Class PortalChoosePaneWizardPage
         If Not m_wizardPage.PaneItem Is Nothing Then
             m_wizardPage.PaneItem.ItemPaneClass = Nothing
             ' SelectedIndex must point at a bound row, because DataKeys(-1) throws.
-            m_wizardPage.PaneItem.InheritsFromName = CStr(ClassGrid.DataKeys(ClassGrid.SelectedIndex))
+            If ClassGrid.SelectedIndex >= 0 Then
+                m_wizardPage.PaneItem.InheritsFromName = CStr(ClassGrid.DataKeys(ClassGrid.SelectedIndex))
+            End If
             ConnectInheritance(m_wizardPage.PaneItem, Inheritance.Self)
         End If
     End Sub
