@@ -133,7 +133,7 @@ Public Class PortalGridViewLayoutWizardFieldsPage
         ' the top stays put.
         For i As Integer = 0 To (lbxSelected.Items.Count - 2)
             Dim selectedItem As ListItem = lbxSelected.Items(i + 1)
-            If selectedItem.Selected Then
+            If selectedItem.Selected AndAlso Not lbxSelected.Items(i).Selected Then
                 Dim swapItem As ListItem = lbxSelected.Items(i)
                 'SWAPS THE ITEMS
                 lbxSelected.Items.RemoveAt(i)
@@ -146,7 +146,7 @@ Public Class PortalGridViewLayoutWizardFieldsPage
         ' Mirror of btnUp, scanning from the bottom so each selected item moves down by one.
         For i As Integer = lbxSelected.Items.Count - 1 To 1 Step -1
             Dim selectedItem As ListItem = lbxSelected.Items(i - 1)
-            If selectedItem.Selected Then
+            If selectedItem.Selected AndAlso Not lbxSelected.Items(i).Selected Then
                 Dim swapItem As ListItem = lbxSelected.Items(i)
                 'SWAPS THE ITEMS
                 lbxSelected.Items.RemoveAt(i)
