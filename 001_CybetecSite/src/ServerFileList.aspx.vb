@@ -266,7 +266,7 @@ Partial Public Class ServerFileList
                 File.Delete(path)
             End If
         Catch Ex As Exception
-            SetStatus(Status.FAILURE, String.Format("Error: ({0} objects deleted.): " + Ex.Message, m_actionCount))
+            SetStatus(Status.FAILURE, String.Format("Error: ({0} objects deleted.): ", m_actionCount) + Ex.Message)
             Return False
         End Try
         Return True
@@ -314,7 +314,7 @@ Partial Public Class ServerFileList
                 File.Copy(path, dest)
             End If
         Catch ex As Exception
-            Return False
+            Throw
         End Try
         Return True
     End Function
@@ -424,7 +424,7 @@ Partial Public Class ServerFileList
 
         SetNameMessage.InnerText = ""
         SetNameMessage.EnableViewState = False
-        SetNameErrorIndicator.Visible = True
+        SetNameErrorIndicator.Visible = False
 
         SetNameRow.Visible = True
         FileListRow.Visible = False
