@@ -622,7 +622,7 @@ Public Class Calendar
                 ' out-of-month template.
                 If d = m_date And m_selectedStyle IsNot Nothing Then
                     ts = m_selectedStyle
-                ElseIf d = DateTime.Today Then
+                ElseIf d.Date = DateTime.Today Then
                     ts = m_todayStyle
                     t2 = m_todayTemplate
                 ElseIf (d.Month <> m_date.Month) Then
