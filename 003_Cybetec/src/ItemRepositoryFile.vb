@@ -258,6 +258,7 @@ Public MustInherit Class PortalItemRepositoryFile
         If ItemParent IsNot Nothing Then
             ItemParent.DetachChild(_item)
         End If
+        m_itemList.Remove(file)
         RaiseEvent ItemDeleted(Me, New PortalItemEventArgs(_item))
     End Sub
 
