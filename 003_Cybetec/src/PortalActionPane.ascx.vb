@@ -424,10 +424,10 @@ Public Class PortalActionPane
                 ' An id on the input lets the page's script find it among the whole-page postback controls.
                 lnkBtn.ID = "BTN"
                 If ActionQuestion <> "" Then
-                    ' Single quotes are escaped for the JavaScript string literal. For
-                    ' example, Don't becomes 'Don\'t'. Returning the confirm result lets
-                    ' Cancel stop the postback.
-                    lnkBtn.Attributes.Add("onclick", "javascript: return window.confirm('" & ActionQuestion.Replace("'", "\'") & "');")
+                    ' Backslashes, single quotes and line breaks are escaped for the JavaScript
+                    ' string literal. For example, Don't becomes 'Don\'t'. Returning the confirm
+                    ' result lets Cancel stop the postback.
+                    lnkBtn.Attributes.Add("onclick", "javascript: return window.confirm('" & PortalHelper.EscapeJSLiteral(ActionQuestion) & "');")
                 End If
 
                 Me.Controls.Add(lnkBtn)
