@@ -344,9 +344,9 @@ Public Class PortalAdminPopup
     ''' EnsureChildControls from building them again.
     ''' </summary>
     Public Overrides Sub DataBind()
-        MyBase.DataBind()
         CreateChildControls()
         ChildControlsCreated = True
+        MyBase.DataBind()
     End Sub
 
 #End Region
