@@ -346,6 +346,7 @@ Friend Class PortalAdminSettingsPane
 
             Next
 
+            Return hasactiveitem
         End Function
 
     End Class
@@ -595,9 +596,9 @@ Friend Class PortalAdminSettingsPane
         MyBase.OnLoad(e)
         EnsureTabPane()
 
-        ' This compares object identity. The pane is rebound on every load unless it already shows
-        ' the site's AdminItem.
-        If Not DirectCast(SettingItem, Object) Is DirectCast(PaneContext.Site.AdminItem, Object) Then
+        ' This compares object identity. The pane is bound only when no clone was restored from
+        ' view state, and then unless it already shows the site's AdminItem.
+        If SettingItemClone Is Nothing AndAlso Not DirectCast(SettingItem, Object) Is DirectCast(PaneContext.Site.AdminItem, Object) Then
             DataBind()
         Else
             EnsureChildControls()
