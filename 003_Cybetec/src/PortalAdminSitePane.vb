@@ -374,7 +374,7 @@ Public Class PortalAdminSitePane
 
     Public ReadOnly Property InternalSelectors() As Cybetec.PortalSelectorList Implements Cybetec.IPortalSessionContext.InternalSelectors
         Get
-            Return Me.InvokingSessionContext.Selectors
+            Return Me.InvokingSessionContext.InternalSelectors
         End Get
     End Property
 
