@@ -150,8 +150,8 @@ Public Class PortalAppDB
                                                         New TypeToDBTypeMapEntry(GetType(UInt32), DbType.UInt32), _
                                                         New TypeToDBTypeMapEntry(GetType(UInt64), DbType.UInt64), _
                                                         New TypeToDBTypeMapEntry(GetType(Double), DbType.VarNumeric), _
-                                                        New TypeToDBTypeMapEntry(GetType(Byte()), DbType.AnsiString), _
-                                                        New TypeToDBTypeMapEntry(GetType(Byte()), DbType.AnsiStringFixedLength), _
+                                                        New TypeToDBTypeMapEntry(GetType(String), DbType.AnsiString), _
+                                                        New TypeToDBTypeMapEntry(GetType(String), DbType.AnsiStringFixedLength), _
                                                         New TypeToDBTypeMapEntry(GetType(String), DbType.Xml)}
 
 #End Region
@@ -159,10 +159,14 @@ Public Class PortalAppDB
     Public Shared Function GetConnectionString(ByVal connectionStringSpec As String, ByVal provider As String) As String
         Dim result As String = connectionStringSpec
         If connectionStringSpec <> "" Then
+            Dim appSettingValue As String = ConfigurationManager.AppSettings(connectionStringSpec & "ConnectionString")
+            If appSettingValue IsNot Nothing Then
+                result = appSettingValue
+            End If
             Dim setting As ConnectionStringSettings
             For Each setting In ConfigurationManager.ConnectionStrings
-                ' Names are matched ignoring case, and the last matching entry wins. If
-                ' nothing matches, the spec itself is returned as the connection string.
+                ' Names are matched ignoring case, and the last matching entry wins. If nothing
+                ' matches, the "<spec>ConnectionString" app setting, else the spec, is returned.
                 If String.Compare(setting.Name, connectionStringSpec, True) = 0 Then
                     result = setting.ConnectionString
                 End If
@@ -502,10 +506,10 @@ Public Class PortalAppDB
         Dim result As DBItemInfo() = CType(context.Site.InstanceCache(cachekey), DBItemInfo())
 
         If (result Is Nothing) Then
+            Dim closeConnectionAfterFetch As Boolean = False
             Try
 
                 Dim params As New List(Of DBItemInfo)()
-                Dim closeConnectionAfterFetch As Boolean = False
                 If Not connection.State = ConnectionState.Open Then
                     closeConnectionAfterFetch = True
                     connection.Open()
@@ -608,6 +612,9 @@ Public Class PortalAppDB
 
 
             Catch ex As Exception
+                If closeConnectionAfterFetch Then
+                    connection.Close()
+                End If
                 ' Nothing is cached on failure, so the next call queries the database again.
                 ' Callers must handle a Nothing result.
                 Return Nothing
@@ -620,9 +627,8 @@ Public Class PortalAppDB
 
 
     Public Shared Function AvailableStoredProcParams(ByVal connection As SqlClient.SqlConnection, ByVal sprocName As String, ByVal context As PortalData.DataContext) As DBItemInfo()
-        ' The key holds only the database name and procedure name, not the full connection
-        ' string.
-        Dim cachekey As String = "AppDB_SProcParams_" & connection.Database & "_" & sprocName
+        ' The key holds the connection string and procedure name.
+        Dim cachekey As String = "AppDB_SProcParams_" & connection.ConnectionString & "_" & sprocName
         Dim result As DBItemInfo() = CType(context.Site.InstanceCache(cachekey), DBItemInfo())
 
         If (result Is Nothing) Then
@@ -685,13 +691,16 @@ Public Class PortalAppDB
         End If
 
         Dim cmd As New SqlClient.SqlCommand(sqlcommand, connection)
-        Dim result As Integer = cmd.ExecuteNonQuery
-
-        If suppliedConnection Is Nothing Then
-            ' No connection was passed us, so we created it..., 
-            ' therefore we also close it...
-            connection.Close()
-        End If
+        Dim result As Integer
+        Try
+            result = cmd.ExecuteNonQuery
+        Finally
+            If suppliedConnection Is Nothing Then
+                ' No connection was passed us, so we created it..., 
+                ' therefore we also close it...
+                connection.Close()
+            End If
+        End Try
 
         Return result
     End Function
