@@ -37,7 +37,7 @@ Public Class PortalCSSPage
 	Protected Overrides Sub OnLoad(ByVal e As System.EventArgs)
 		MyBase.OnLoad(e)
 
-		Response.AddHeader("Last-Modified", Now.ToString("r"))
+		Response.AddHeader("Last-Modified", DateTime.UtcNow.ToString("r"))
 		Response.ContentType = "text/css"
 	End Sub
 End Class
