@@ -189,11 +189,11 @@ Public Class PortalCalendarView
         Dim cursorDate As Date = New Date(year, month, 1)
         Dim cursorDateEnd As Date = cursorDate.AddMonths(1)
         Dim firstDOW As DayOfWeek = cursorDate.DayOfWeek
-        ' / is floating-point division here. For a 31-day month starting Saturday (6):
-        ' (31+6+6)/7 ≈ 6.14. For a 28-day month starting Sunday: 34/7 ≈ 4.86.
-        Dim weeksinmonth As Double = ((daysinmonth + CInt(firstDOW) + 6) / 7)
+        ' \ is integer division here, giving the number of rows. For a 31-day month starting
+        ' Saturday (6): (31+6+6)\7 = 6. For a 28-day month starting Sunday: 34\7 = 4.
+        Dim weeksinmonth As Double = ((daysinmonth + CInt(firstDOW) + 6) \ 7)
 
-        ' Those cases give CInt(100/6.14) = 16 and CInt(100/4.86) = 21 percent per row.
+        ' Those cases give CInt(100/6) = 17 and CInt(100/4) = 25 percent per row.
         Dim gridHeight As Int32 = CInt(100 / weeksinmonth)
 
         Dim itemdayget As IPortalItem = Me.DayItem
