@@ -273,9 +273,9 @@ Friend Class PortalChart
 
                     buf.Append("&n_0_") : buf.Append(count.ToString()) : buf.Append("=") : buf.Append(p(0))
                     If p.Length > 1 Then
-                        buf.Append("&l_0_") : buf.Append(count.ToString()) : buf.Append("=") : buf.Append(p(1))
+                        buf.Append("&l_0_") : buf.Append(count.ToString()) : buf.Append("=") : buf.Append(Web.HttpUtility.UrlEncode(p(1)))
                         If p.Length > 2 Then
-                            buf.Append("&c_0_") : buf.Append(count.ToString()) : buf.Append("=") : buf.Append(p(2))
+                            buf.Append("&c_0_") : buf.Append(count.ToString()) : buf.Append("=") : buf.Append(Web.HttpUtility.UrlEncode(p(2)))
                             If p.Length > 3 Then
                                 buf.Append("&y_0_") : buf.Append(count.ToString()) : buf.Append("=") : buf.Append(p(3))
                             End If
@@ -322,7 +322,7 @@ Friend Class PortalChart
 
                 If m_colorFieldName <> "" Then
                     buf.Append("&c_") : buf.Append(idx)
-                    buf.Append(pi.Value(m_colorFieldName, ""))
+                    buf.Append(Web.HttpUtility.UrlEncode(pi.Value(m_colorFieldName, "")))
                 End If
 
                 If m_valueYFieldName <> "" Then
@@ -349,7 +349,7 @@ Friend Class PortalChart
             m_imageurl = "PortalChart.aspx?t=" & ChartType & _
                 "&st=" & ChartSubType & "&to=" & Options & _
                 "&d3d=" & ChartDepth & _
-                "&ct=" & ChartTitle & _
+                "&ct=" & Web.HttpUtility.UrlEncode(ChartTitle) & _
                 "&w=" & ChartWidth & _
                 "&h=" & ChartHeight & _
                 "&xc=" & count & "&yc=" & series.Count & buf.ToString()
