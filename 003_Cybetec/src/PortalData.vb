@@ -405,7 +405,7 @@ Public Class PortalData
                         AddHandler namedSelector.SelectorChanging, changingHandler
                     End If
 
-                    If evaluated And fmt <> String.Empty Then result = Cybetec.PortalHelper.SafeCStr(result, "", fmt)
+                    If fmt <> String.Empty Then result = Cybetec.PortalHelper.SafeCStr(result, "", fmt)
                     evaluated = True
                 Else
                     ' Field route.
@@ -632,10 +632,6 @@ Public Class PortalData
                 ' Without a DataItem in this context, nothing is written and no error is raised,
                 ' even when the expression has "parent." prefixes.
                 If Not DataItem Is Nothing Then
-                    If Not xpath Is Nothing Then
-                        Dim currentValue As Object = DataItem.Value(expression)
-                        value = Me.SetXMLValue(CStr(currentValue), xpath, value)
-                    End If
                     Dim ctx As PortalData.DataContext = Me
                     While Not ctx Is Nothing AndAlso expression.StartsWith("parent.", StringComparison.InvariantCultureIgnoreCase)
                         expression = expression.Substring(7)
@@ -647,6 +643,10 @@ Public Class PortalData
 
                     If Not ctx Is Nothing AndAlso Not ctx.DataItem Is Nothing Then
                         targetItem = ctx.DataItem
+                        If Not xpath Is Nothing Then
+                            Dim currentValue As Object = targetItem.Value(expression)
+                            value = Me.SetXMLValue(CStr(currentValue), xpath, value)
+                        End If
                         targetItem.ItemSettings.SetSetting(expression, value)
                         ' With save set to False, the setting changes in memory only; the item is
                         ' saved later by whoever calls Save.
@@ -1673,8 +1673,9 @@ Public Class PortalData
                 ' that share each other.
                 If recursecount > 5 Then Return Nothing
                 Dim rep As New PortalSharedRepository(recursecount + 1)
-                rep.BuildFromItem(item, context, options, errorHandler)
-                Return rep
+                If rep.BuildFromItem(item, context, options, errorHandler) Then
+                    Return rep
+                End If
             ElseIf dataProvider = "#combined" Then
             ElseIf Not dataProvider Is Nothing Then
                 Try
