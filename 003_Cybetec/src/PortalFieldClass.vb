@@ -78,7 +78,7 @@ Public Class PortalFieldClass
 
     Public Overrides Sub Update()
         ' A disabled chooser never writes back.
-        If Enabled AndAlso ctrl IsNot Nothing Then
+        If Enabled AndAlso ctrl IsNot Nothing AndAlso ctrl.Value <> "sepSug" AndAlso ctrl.Value <> "sepOther" Then
             Value = ctrl.Value
         End If
     End Sub
