@@ -451,7 +451,7 @@ Public Class PortalFieldFilename
         Get
             Try
                 ' When the field is disabled or not yet built, the getter returns Nothing, not the
-                ' shown text. Any conversion error also gives Nothing.
+                ' shown text. A conversion error gives the text as entered.
                 If Not m_ctrl Is Nothing And Enabled Then
                     Dim v As String = m_edit.Text
 
@@ -502,6 +502,7 @@ Public Class PortalFieldFilename
                 End If
 
             Catch ex As Exception
+                Return m_edit.Text
             End Try
 
             Return Nothing
