@@ -17,6 +17,7 @@ Public Class PortalFieldLabel
         Me.PreferInline = True
         Me.Text = labelText
         Me.Clickable = clickable
+        If width <> 0 Then Me.Width = width
     End Sub
 
     Public Overrides Function CreateControl(ByVal p As Page, ByVal preventAsync As Boolean) As Control
