@@ -59,7 +59,7 @@ Public Class PortalFieldRadio
             End If
             Dim onclick As String = Me.Attributes("onclick")
             If (Me.AutoPostBack) Then
-                If (Not onclick Is Nothing) Then
+                If (onclick Is Nothing) Then
                     onclick = String.Empty
                 End If
                 onclick = (onclick + Me.Page.ClientScript.GetPostBackEventReference(CType(Me, Control), String.Empty))
