@@ -202,8 +202,8 @@ Public Class PortalFieldTable
 
                 trGroup = New HtmlTableCellNoViewstate
                 ' A separate heading takes rowspan 1 and colspan 3. An inline heading takes
-                ' rowspan 2 and colspan 1, sharing its row with the first field.
-                trGroup.RowSpan = CInt(IIf(separateRowForGroup, 1, 2))
+                ' rowspan 1 and colspan 1, sharing its row with the first field.
+                trGroup.RowSpan = 1
                 trGroup.ColSpan = CInt(IIf(separateRowForGroup, 3, 1))
                 trGroup.InnerHtml = cgrp
                 trGroup.Attributes.Add("class", "admin_setting_group")
@@ -298,7 +298,7 @@ Public Class PortalFieldTable
 
     End Sub
     Protected Overrides Sub OnPreRender(ByVal e As EventArgs)
-
+        MyBase.OnPreRender(e)
     End Sub
 
     ''' <summary>
