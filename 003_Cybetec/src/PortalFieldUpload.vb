@@ -57,7 +57,7 @@ Public Class PortalFieldUpload
             If MyBase.Enabled Then
                 ctrl = New HtmlInputFileWithPostback
                 ctrl.ID = ControlID
-                ctrl.EnableViewState = False
+                ctrl.EnableViewState = True
                 ctrl.ToolTip = Me.Hint
                 ctrl.Style("width") = "100%"
                 ' Browsers cannot send a file over a partial async postback, so the input must
@@ -154,7 +154,7 @@ Public Class PortalFieldUpload
         Private Sub HtmlInputFileWithPostback_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 
             'Recheck
-            If MyBase.PostedFile IsNot Nothing Then
+            If MyBase.PostedFile IsNot Nothing AndAlso Not String.IsNullOrEmpty(MyBase.PostedFile.FileName) Then
 
                 'Get the file contents
                 Dim cache As New PortalHelper.CachedTempFile("Upload",
