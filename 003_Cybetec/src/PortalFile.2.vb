@@ -148,8 +148,8 @@ Partial Public Class PortalFile
             If DirectAccess AndAlso bUrl = "" AndAlso Path.StartsWith("~/") Then
                 bUrl = Path.Substring(2)
                 If (fullurl) Then
-                    Dim fullUri As New Uri(Current.Request.Url, bUrl)
-                    bUrl = fullUri.AbsolutePath
+                    Dim fullUri As New Uri(Current.Request.Url, Current.Request.ApplicationPath.TrimEnd("/"c) & "/" & bUrl)
+                    bUrl = fullUri.AbsoluteUri
                 End If
             End If
             If (bUrl = "") OrElse (format <> IPortalSite.Format.Content AndAlso format <> IPortalSite.Format.Normal) Then
@@ -163,7 +163,7 @@ Partial Public Class PortalFile
 
         Public Function ResolvedExternalUrlBase(ByVal context As PortalData.DataContext) As String
             Dim res As String = ExternalUrlBase
-            If m_selectors <> "" Then
+            If m_selectors <> "" AndAlso res <> "" Then
                 Dim selector As String
                 For Each selector In m_selectors.Split(","c)
                     Dim value As String = Nothing
@@ -230,7 +230,9 @@ Partial Public Class PortalFile
                         somethingBeenChanged = False
                     End If
                 End While
-                If Not fullpath.StartsWith(basePath) Then Throw New Exception("Illegal relative path.")
+                fullpath = IO.Path.GetFullPath(fullpath)
+                Dim fullBase As String = IO.Path.GetFullPath(basePath).TrimEnd(IO.Path.DirectorySeparatorChar)
+                If Not (fullpath = fullBase OrElse fullpath.StartsWith(fullBase & IO.Path.DirectorySeparatorChar)) Then Throw New Exception("Illegal relative path.")
                 Return fullpath
             End Get
         End Property
@@ -273,6 +275,14 @@ Partial Public Class PortalFile
                     If (recursive And ((info.Attributes And FileAttributes.Directory) <> 0)) Then GetFileInfos(infos, info.FullName, filter, dirs, files, hidden, recursive)
                 End If
             Next
+            If recursive Then
+                For Each item In IO.Directory.GetDirectories(path)
+                    If Array.IndexOf(items, item) < 0 Then
+                        Dim dirInfo As System.IO.FileInfo = New System.IO.FileInfo(item)
+                        If hidden OrElse ((dirInfo.Attributes And FileAttributes.Hidden) = 0) Then GetFileInfos(infos, dirInfo.FullName, filter, dirs, files, hidden, recursive)
+                    End If
+                Next
+            End If
         End Sub
 
         Public Function GetFileList(ByVal relPath As String, ByVal context As PortalData.DataContext, ByVal filter As String, ByVal includeSubDirs As Boolean, ByVal includeHidden As Boolean) As System.IO.FileInfo()
@@ -318,7 +328,7 @@ Partial Public Class PortalFile
         Public Sub CopyToArea(ByVal destArea As Area, ByVal destRelPath As String, ByVal srcRelPath As String, ByVal overwrite As Boolean, ByVal replace As Boolean, ByVal context As PortalData.DataContext)
             Dim destPath As String = destArea.LocalPath(destRelPath, context)
             Dim srcPath As String = Me.LocalPath(srcRelPath, context)
-            Dim infos As IList = Me.GetFileList(srcRelPath, context, Nothing, True, False)
+            Dim infos As IList = Me.GetFileList(srcRelPath, context, "*", True, False)
             Dim dn As String = Nothing
             For Each info As IO.FileInfo In infos
                 Dim destfn As String = destPath & info.FullName.Substring(srcPath.Length)
