@@ -100,7 +100,7 @@ Public Class PortalFile
                     m_path = pathandfilename.Substring(0, idx)
                     m_filename = pathandfilename.Substring(idx + 1)
                 Else
-                    m_filename = "path"
+                    m_filename = pathandfilename
                     m_path = ""
                 End If
             End If
@@ -118,7 +118,7 @@ Public Class PortalFile
             m_filename = pathandfilename
         End Sub
         Public Function BuildResourceUrl(ByVal relpath As String) As String
-            If m_area Is Nothing Then Return m_path
+            If m_area Is Nothing Then Return relpath
             Return m_area.BuildResourceUrl(SiteInfo, relpath)
         End Function
 
@@ -174,7 +174,7 @@ Public Class PortalFile
                                                             New FileType(".avi", "FileType/FileType_AVI.gif", True, False, True, False), _
                                                             New FileType(".htm", "FileType/FileType_HTM.gif", True, True, False, False), _
                                                             New FileType(".html", "FileType/FileType_HTM.gif", True, True, False, False), _
-                                                            New FileType(".mov", "FileType/FileType_QT.gif", True, True, False, True)}
+                                                            New FileType(".mov", "FileType/FileType_QT.gif", True, False, True, False)}
     Public Shared DirFileType As FileType = New FileType("", "FileType/FileType_DIR.gif", False, False, False, False)
 
     Public Shared Function ContentType(ByVal info) As String
@@ -197,7 +197,8 @@ Public Class PortalFile
         Return "application/octet-stream"
     End Function
     Public Shared Function ContentDisposition(ByVal filename As String, ByVal dispositionType As DispositionType) As String
-        Return dispositionType.ToString & "; " & "filename=" & filename
+        If filename.IndexOfAny(" ;,""".ToCharArray) < 0 Then Return dispositionType.ToString & "; " & "filename=" & filename
+        Return dispositionType.ToString & "; " & "filename=""" & filename.Replace("""", "\""") & """"
     End Function
 
     Public Shared Function IconPath(ByVal info) As String
@@ -241,7 +242,8 @@ Public Class PortalFile
                     Dim bmp As Bitmap = tc.GetThumbNail(path)
                     Dim ms As New MemoryStream
                     bmp.Save(ms, Imaging.ImageFormat.Png)
-                    Page.Response.BinaryWrite(ms.GetBuffer)
+                    bmp.Dispose()
+                    Page.Response.BinaryWrite(ms.ToArray)
                 Case IPortalSite.Format.Icon16, IPortalSite.Format.Icon32, IPortalSite.Format.Icon48, IPortalSite.Format.Icon64
                     Page.Response.Cache.SetLastModified(IO.File.GetLastWriteTime(path))
                     Dim tc As ThumbnailCreator = New ThumbnailCreator
@@ -260,6 +262,7 @@ Public Class PortalFile
                         Case IPortalSite.Format.Icon64
                             buf = PortalImage.GetIcon(bmp, 64)
                     End Select
+                    bmp.Dispose()
                     Page.Response.BinaryWrite(buf)
                 Case IPortalSite.Format.Normal, IPortalSite.Format.Content
                     Page.Response.ContentType = ContentType(resurl.FileName)
@@ -358,7 +361,7 @@ Public Class PortalFile
         Dim OriginalErrorNumber As Integer = 0
         Dim OriginalErrorDescription As String = String.Empty
 
-        If newFolderName <> "" Then
+        If newFolderName <> "" AndAlso newFolderName.IndexOfAny(Path.GetInvalidFileNameChars()) < 0 AndAlso newFolderName <> ".." Then
             Dim localpath As String = resurl.LocalPath(context)
             Dim newFolderPath As String = Path.Combine(localpath, newFolderName)
             If Directory.Exists(newFolderPath) Then
@@ -395,6 +398,11 @@ Public Class PortalFile
         Current.Response.End()
     End Sub
 
+    ''' <summary>True for a file name whose extension the web server runs as code, such as .aspx.</summary>
+    Public Shared Function IsServerScript(ByVal filename As String) As Boolean
+        Return Array.IndexOf(New String() {".aspx", ".asp", ".ashx", ".asmx", ".asax", ".ascx", ".axd", ".svc", ".config", ".cshtml", ".vbhtml", ".shtml", ".shtm", ".stm", ".cer", ".asa", ".php"}, Path.GetExtension(filename.TrimEnd("."c, " "c)).ToLowerInvariant()) >= 0
+    End Function
+
     Public Shared Sub FCKUpload(ByVal resurl As ResourceUrl, ByVal context As PortalData.DataContext)
         Dim oFile As HttpPostedFile = Current.Request.Files("NewFile")
         Dim sErrorNumber As String = "0"
@@ -405,7 +413,10 @@ Public Class PortalFile
             Dim dups As Integer = 0
             Do
                 Dim newfullpath As String = System.IO.Path.Combine(localpath, sFileName)
-                If System.IO.File.Exists(newfullpath) Then
+                If IsServerScript(sFileName) Then
+                    sErrorNumber = "202"
+                    Exit Do
+                ElseIf System.IO.File.Exists(newfullpath) Then
                     dups += 1
                     sFileName = Path.GetFileNameWithoutExtension(oFile.FileName) & "(" & dups & ")" & Path.GetExtension(oFile.FileName)
                     sErrorNumber = "201"
