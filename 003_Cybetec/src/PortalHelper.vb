@@ -390,11 +390,11 @@ Public Class PortalHelper
         Try
             If val Is Nothing OrElse TypeOf val Is System.DBNull Then Return "null"
             If TypeOf val Is Boolean Then Return IIf(CBool(val), "1", "0")
-            If TypeOf val Is Date Or TypeOf val Is DateTime Then Return "'" & CDate(val).ToString("g") & "'"
+            If TypeOf val Is Date Or TypeOf val Is DateTime Then Return "'" & CDate(val).ToString("yyyy-MM-dd'T'HH:mm:ss.fff", CultureInfo.InvariantCulture) & "'"
             ' The enum check must stay before IsNumeric, so that enums are written as their
             ' integer value.
             If TypeOf val Is [Enum] Then Return (CInt(val)).ToString()
-            If IsNumeric(val) Then Return val.ToString()
+            If IsNumeric(val) AndAlso Not TypeOf val Is String Then Return Convert.ToString(val, CultureInfo.InvariantCulture)
             ' Single quotes are doubled. Example: it's becomes 'it''s'.
             Return "'" & val.ToString().Replace("'", "''") & "'"
         Catch ex As Exception
@@ -553,13 +553,18 @@ Public Class PortalHelper
                 If TargetType.IsEnum Then
                     Return [Enum].Parse(TargetType, CStr(Source))
                 End If
-                ' This finds a static Parse(String), such as Integer.Parse. Invoking it
-                ' through reflection wraps any parse error in TargetInvocationException.
-                Dim parsemethod As System.Reflection.MethodInfo = TargetType.GetMethod("Parse", New Type() {GetType(String)})
+                ' This finds a static Parse(String, IFormatProvider) or Parse(String), such as
+                ' Integer.Parse. Invoking it through reflection wraps any parse error in
+                ' TargetInvocationException.
+                Dim parsemethod As System.Reflection.MethodInfo = TargetType.GetMethod("Parse", New Type() {GetType(String), GetType(IFormatProvider)})
+                If Not parsemethod Is Nothing Then
+                    Return parsemethod.Invoke(Nothing, New Object() {Source, Culture})
+                End If
+                parsemethod = TargetType.GetMethod("Parse", New Type() {GetType(String)})
                 If Not parsemethod Is Nothing Then
                     Return parsemethod.Invoke(Nothing, New Object() {Source})
                 End If
-                Return Convert.ChangeType(Source, TargetType)
+                Return Convert.ChangeType(Source, TargetType, Culture)
             End If
         Else
             Return Convert.ChangeType(Source, TargetType)
@@ -717,7 +722,7 @@ Public Class PortalHelper
             Dim relurl As System.Uri = reltobaseuri.MakeRelativeUri(pathuri)
             relpath = relurl.ToString()
             If pathuri.Query <> "" Then
-                Dim vars As String() = pathuri.Query.Split("&"c)
+                Dim vars As String() = pathuri.Query.TrimStart("?"c).Split("&"c)
                 For Each varval As String In vars
                     If varval.ToLowerInvariant.StartsWith("format=") Then
                         Try
@@ -840,13 +845,14 @@ Public Class PortalHelper
     End Function
 
     ''' <summary>
-    ''' This is for text placed inside single quotes in script. Only the quote, CR and LF are
-    ''' changed.
+    ''' This is for text placed inside single quotes in script. Only the backslash, quote, CR
+    ''' and LF are changed.
     ''' </summary>
     Public Shared Function EscapeJSLiteral(ByVal text As String) As String
         Dim sb As New StringBuilder
         For Each c As Char In text
             Select Case c
+                Case "\"c : sb.Append("\\")
                 Case "'"c : sb.Append("\'")
                 Case vbCr : sb.Append("\r")
                 Case vbLf : sb.Append("\n")
@@ -1061,8 +1067,11 @@ Public Class PortalHelper
                         ' difference between the two machines does not matter. Example:
                         ' Expires 30 minutes after Date gives an absolute expiry 30 minutes
                         ' from now.
-                        Dim resexpires As Date = CDate(resstsexpires)
-                        expires = Date.Now.Add(resexpires.Subtract(CDate(client.ResponseHeaders("Date"))))
+                        Dim resexpires As Date
+                        If Date.TryParse(resstsexpires, resexpires) Then
+                            expires = Date.Now.Add(resexpires.Subtract(CDate(client.ResponseHeaders("Date"))))
+                            sliding = System.Web.Caching.Cache.NoSlidingExpiration
+                        End If
                     End If
                 End If
                 Dim dependency As System.Web.Caching.CacheDependency = Nothing
