@@ -270,10 +270,10 @@ Class PortalIFramePane
 	Public Shared HTMLWindowGeneralFrameName As New FieldDescriptor(HTMLWindowGeneral, "Frame Name (Target)", 10)
 
 	Public Shared HTMLWindowOptions As New FieldSubGroup(HTMLWindowGroup, "Options", 10)
-    Public Shared HTMLWindowOptionsBorder As New FieldDescriptor(HTMLWindowGeneral, "Border", 100)
-    Public Shared HTMLWindowOptionsWidth As New FieldDescriptor(HTMLWindowGeneral, "Width", 10)
-    Public Shared HTMLWindowOptionsHeight As New FieldDescriptor(HTMLWindowGeneral, "Height (leave blank for autosize)", 20)
-    Public Shared HTMLWindowOptionsHeightExternal As New FieldDescriptor(HTMLWindowGeneral, "Height for external (unsecure) sites.", 21)
+    Public Shared HTMLWindowOptionsBorder As New FieldDescriptor(HTMLWindowOptions, "Border", 100)
+    Public Shared HTMLWindowOptionsWidth As New FieldDescriptor(HTMLWindowOptions, "Width", 10)
+    Public Shared HTMLWindowOptionsHeight As New FieldDescriptor(HTMLWindowOptions, "Height (leave blank for autosize)", 20)
+    Public Shared HTMLWindowOptionsHeightExternal As New FieldDescriptor(HTMLWindowOptions, "Height for external (unsecure) sites.", 21)
 
 #End Region
 
@@ -300,8 +300,9 @@ Class PortalIFramePane
             Page.ClientScript.RegisterClientScriptInclude(Me.GetType, "PortalIFramePane", "Scripts/PortalIFramePane.js")
             ' Each of the four pifp_ arrays gets one entry per pane, so index i in every array
             ' describes the same frame. The ID pushed here must equal the ID written in Render.
-            Page.ClientScript.RegisterStartupScript(Me.GetType, Me.ClientID, "<script language=javascript>pifp_iframeids[pifp_iframeids.length]=""" & Me.ClientID & "_docframe"";pifp_iframeheight[pifp_iframeheight.length]=""" & Me.IFrameHeight & """;pifp_iframewidth[pifp_iframewidth.length]=""" & Me.IFrameWidth & """;pifp_iframeheightexternal[pifp_iframeheightexternal.length]=""" & Me.IFrameHeightExternal & """;</script>")
+            Page.ClientScript.RegisterStartupScript(Me.GetType, Me.ClientID, "<script language=javascript>pifp_iframeids[pifp_iframeids.length]=""" & Me.ClientID & "_docframe"";pifp_iframeheight[pifp_iframeheight.length]=""" & Web.HttpUtility.JavaScriptStringEncode(Me.IFrameHeight) & """;pifp_iframewidth[pifp_iframewidth.length]=""" & Web.HttpUtility.JavaScriptStringEncode(Me.IFrameWidth) & """;pifp_iframeheightexternal[pifp_iframeheightexternal.length]=""" & Web.HttpUtility.JavaScriptStringEncode(Me.IFrameHeightExternal) & """;</script>")
         End If
+        MyBase.OnPreRender(e)
     End Sub
 
     ''' <summary>
@@ -311,8 +312,8 @@ Class PortalIFramePane
     Protected Overrides Sub Render(ByVal writer As System.Web.UI.HtmlTextWriter)
         MyBase.Render(writer)
         Writer.WriteBeginTag("IFRAME")
-        Writer.WriteAttribute("NAME", IFrameName)
-        Writer.WriteAttribute("SRC", Me.IFrameUrl)
+        Writer.WriteAttribute("NAME", Replace(IFrameName, """", "&quot;"))
+        Writer.WriteAttribute("SRC", Replace(Me.IFrameUrl, """", "&quot;"))
         Writer.WriteAttribute("ID", Me.ClientID & "_docframe")
         Writer.WriteAttribute("FRAMEBORDER", IIf(Me.IFrameBorder, 1, 0))
         Writer.Write(System.Web.UI.HtmlTextWriter.TagRightChar)
