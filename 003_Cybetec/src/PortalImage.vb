@@ -5,6 +5,8 @@ Imports System.Drawing.Drawing2D
 
 Public Class PortalImage
 
+    Private Declare Function DestroyIcon Lib "user32.dll" (ByVal hIcon As IntPtr) As Boolean
+
     ''' <summary>
     ''' Returns ICO bytes for a dimension×dimension icon. The image is scaled to keep its aspect
     ''' ratio and centred in transparent space. Any exception yields Nothing.
@@ -38,13 +40,16 @@ Public Class PortalImage
 
             ' The icon wraps a native handle separate from the bitmap, so the bitmap can be
             ' disposed before the icon is saved.
-            icon = System.Drawing.Icon.FromHandle(finalImage.GetHicon)
+            Dim hIcon As IntPtr = finalImage.GetHicon
+            icon = System.Drawing.Icon.FromHandle(hIcon)
 
             g.Dispose()
             finalImage.Dispose()
 
             Dim ms As New MemoryStream
             icon.Save(ms)
+            icon.Dispose()
+            If Environment.OSVersion.Platform = PlatformID.Win32NT Then DestroyIcon(hIcon)
             Dim iconbytes() As Byte = ms.ToArray
             ms.Dispose()
             Return iconbytes
