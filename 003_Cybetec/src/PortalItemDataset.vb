@@ -276,7 +276,7 @@ Public Class PortalItemDataset
 			Return m_itemSettings.Row Is Nothing
 		End Get
 		Set(ByVal Value As Boolean)
-			If Not Value Then
+			If Value Then
 				m_itemSettings.Row = Nothing
 			End If
 		End Set
