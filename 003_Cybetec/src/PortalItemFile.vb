@@ -23,7 +23,7 @@ Public Class PortalItemFile
       Return m_itemSettings.Info.Name
     End Get
     Set(ByVal value As String)
-      m_itemSettings.Info.MoveTo(value)
+      m_itemSettings.Info.MoveTo(System.IO.Path.Combine(m_itemSettings.Info.DirectoryName, value))
     End Set
   End Property 
   
@@ -354,7 +354,11 @@ Public Class PortalItemFile
           m_changedContent = CType(Value, Byte())
           m_changed = True
         
+        Case Else
+          Return False
+        
       End Select
+      Return True
     End Function
     
     Public Overrides Sub RemoveSetting( _
@@ -507,6 +511,16 @@ Public Class PortalItemFile
             ) _
         )
       End If
+      m_itemSettings.m_changed = False
+      m_itemSettings.m_changedShortName = Nothing
+      m_itemSettings.m_changedExtension = Nothing
+      m_itemSettings.m_changedFullName = Nothing
+      m_itemSettings.m_changedDirectoryName = Nothing
+      m_itemSettings.m_changedName = Nothing
+      m_itemSettings.m_changedContentText = Nothing
+      m_itemSettings.m_changedContent = Nothing
+      m_itemSettings.m_changedAttrReadonly = Nothing
+      m_itemSettings.m_changedAttrDir = Nothing
     End If  
     MyBase.Save()  
   End Sub
