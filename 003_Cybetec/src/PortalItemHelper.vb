@@ -122,6 +122,7 @@ Public Class PortalItemHelper
             ' NoConnect keeps each copy unlinked while the tree is built; the caller connects the
             ' finished tree.
             PortalItemHelper.Clone(newItem, srcItem, Inheritance.NoConnect)
+            If save Then newItem.Save()
             list.Add(newItem)
             ' All states are copied, so RemovedInherited markers travel with the copy.
             children = srcItem.Children(PortalItemState.All)
@@ -144,7 +145,7 @@ Public Class PortalItemHelper
 
     Public Shared Function ImportCopyWithChildren(ByVal destRep As IPortalItemRepository, ByVal srcItem As IPortalItem, ByVal save As Boolean, ByVal connect As Inheritance) As IPortalItem
         Dim destItem = destRep.CreateItem(srcItem.ItemName)
-        PortalItemHelper.Clone(destItem, srcItem, Inheritance.ConnectAll)
+        PortalItemHelper.Clone(destItem, srcItem, Inheritance.NoConnect)
         If save Then destItem.Save()
         Dim children = srcItem.Children(PortalItemState.All)
         If children.Count > 0 Then
