@@ -232,6 +232,7 @@ Public MustInherit Class PortalItemRepositoryBase
 
         Dim item As IPortalItem = PortalItemHelper.GetSubItem(paneItem, "Collection", True, Nothing, Nothing)
         Me.m_collection = item
+        Me.m_itemList.Clear()
         If Not item Is Nothing Then
 
             '- reset criteria
@@ -301,7 +302,7 @@ Public MustInherit Class PortalItemRepositoryBase
 
     Public ReadOnly Property IsSynchronized() As Boolean Implements ICollection.IsSynchronized
         Get
-            Return True
+            Return False
         End Get
     End Property
 
