@@ -395,10 +395,16 @@ Public MustInherit Class PortalItemRepositoryDataset
 
         criteriaText = m_criteria.SQLCriteria
         If criteriaText.Length > 0 Then
-            ' The two parts are joined as written. For example, "Status='A'" and "ParentID=5" give
-            ' "Status='A' AND ParentID=5".
-            If filterText.Length > 0 Then filterText.Append(" AND ")
-            filterText.Append(criteriaText)
+            ' Each part is wrapped in parentheses before joining. For example, "Status='A'" and "ParentID=5" give
+            ' "(Status='A') AND (ParentID=5)".
+            If filterText.Length > 0 Then
+                filterText.Insert(0, "(")
+                filterText.Append(") AND (")
+                filterText.Append(criteriaText)
+                filterText.Append(")")
+            Else
+                filterText.Append(criteriaText)
+            End If
         End If
 
         Return filterText.ToString
@@ -499,6 +505,8 @@ Public MustInherit Class PortalItemRepositoryDataset
             'save the detached item
             Me.SaveItem(_item)
         End If
+
+        Me.m_itemList.Remove(_item)
 
         'Remove the item from the containment hierarchy
         parentitem = _item.ItemParent
