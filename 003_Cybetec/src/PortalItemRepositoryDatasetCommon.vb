@@ -47,11 +47,11 @@ Partial Public MustInherit Class PortalItemRepositoryDatasetCommon
     End Property
 
     Public Overridable Function QuoteIdentifier(ByVal identifier As String) As String
-        Return "[" & identifier.Replace("]", "/]") & "]"
+        Return "[" & identifier.Replace("]", "]]") & "]"
     End Function
     Public Overridable Function UnQuoteIdentifier(ByVal identifier As String) As String
         If identifier(0) = "["c AndAlso identifier(identifier.Length - 1) = "]"c Then
-            Return identifier.Substring(1, identifier.Length - 2).Replace("/]", "]")
+            Return identifier.Substring(1, identifier.Length - 2).Replace("]]", "]")
         Else
             Return identifier
         End If
@@ -145,6 +145,8 @@ Partial Public MustInherit Class PortalItemRepositoryDatasetCommon
             Finally
             End Try
         Catch ex3 As Exception
+            PortalHelper.WriteToLog("Field list error: " & item.ItemName & ": " & ex3.Message, Diagnostics.EventLogEntryType.Error)
+            fieldlist.Add(New PortalFieldLabel(item, "", "Unavailable: " & ex3.Message, PortalData.DataSourceConnectionMsg, False, 0))
         End Try
         Return fieldlist
     End Function
@@ -313,10 +315,18 @@ Partial Public MustInherit Class PortalItemRepositoryDatasetCommon
 
         loweredQuery = sql.ToLower
         If sql <> "" AndAlso Not (loweredQuery.Contains("group by")) AndAlso queryFilter <> "" Then
-            If (loweredQuery.IndexOf("where")) > 0 Then
-                sql = sql & " AND " & queryFilter
+            Dim queryText As String = sql
+            Dim queryTail As String = ""
+            Dim orderPos As Integer = loweredQuery.LastIndexOf("order by")
+            If orderPos > 0 Then
+                queryTail = " " & queryText.Substring(orderPos)
+                queryText = queryText.Substring(0, orderPos)
+            End If
+            Dim wherePos As Integer = queryText.ToLower.IndexOf("where")
+            If wherePos > 0 Then
+                sql = queryText.Substring(0, wherePos + 5) & " (" & queryText.Substring(wherePos + 5) & ") AND (" & queryFilter & ")" & queryTail
             Else
-                sql = sql & " WHERE " & queryFilter
+                sql = queryText & " WHERE (" & queryFilter & ")" & queryTail
             End If
             queryFilter = ""
         End If
