@@ -197,21 +197,24 @@ Public Class PortalItemRepositoryDatasetXML
           Dim loaded As Boolean = False
           If docache Then
             ' The type lock makes sure only one thread creates and registers the DataSet for a
-            ' file. The DataSet is cached while still empty and filled afterwards under a lock on
-            ' itself. BuildDataCollection and SaveDataCollection take that same lock.
+            ' file. The DataSet is filled before it is cached, so no other thread sees it empty.
+            ' BuildDataCollection and SaveDataCollection take a lock on it.
             SyncLock GetType(PortalItemRepositoryDatasetXML)
               If Not cache.CheckFilenameCache(xmlfilename, GetType(DataSet), ds) Then
                 ds = New DataSet()
                 If Not File.Exists(xmlfilename) Then
                   ' A missing file without create-if-missing returns before anything is cached, so
-                  ' the next call checks the file again.
+                  ' the next call checks the file again. If it may be created, the empty DataSet is
+                  ' cached.
                   If Not CreateColsIfMissing Then
                     Return Nothing
                   End If
                 Else
-                  ' When the file is missing but may be created, the empty DataSet is cached and
-                  ' loaded stays False.
-                  loaded = True
+                  Dim fs As New FileStream(xmlfilename, FileMode.Open, FileAccess.Read)
+                  Dim rtmp As New XmlTextReader(fs)
+                  LoadFromReader(ds, rtmp, paneItem, context)
+                  rtmp.Close()
+                  fs.Close()
                 End If
                 cache.CacheFilename(xmlfilename, ds.GetType(), ds)
               End If
@@ -325,8 +328,8 @@ Public Class PortalItemRepositoryDatasetXML
                 Dim xml As String = ds.GetXml()
                 ' ContentLength has to be the byte count of the encoded text, not its character
                 ' count.
-                Dim data As Byte() = Encoding.GetEncoding("iso-8859-1").GetBytes(xml)
-                req.ContentType = "text/xml"
+                Dim data As Byte() = Encoding.UTF8.GetBytes(xml)
+                req.ContentType = "text/xml; charset=utf-8"
                 req.ContentLength = data.Length
                 Dim strm As Stream = req.GetRequestStream()
                 Try
@@ -355,7 +358,8 @@ Public Class PortalItemRepositoryDatasetXML
         End Try
       End If
 
-    Catch
+    Catch ex As Exception
+      OnError(New PortalItemErrorEventArgs("Notice_WriteError", paneItem, ex))
     End Try
 
     Return False
