@@ -265,12 +265,15 @@ Public Class PortalItemRepositoryReflection
         End Get
     End Property
 
+    Private m_methodsError As Exception = Nothing
+
     ''' <summary>
-    ''' Returns an empty array on any failure, because every exception is swallowed. A failure part
-    ''' way through the proxy types returns the methods collected so far.
+    ''' Returns an empty array on any failure, because every exception is caught and kept for
+    ''' Invoke. A failure part way through the proxy types returns the methods collected so far.
     ''' </summary>
     Public Function GetMethods(ByVal context As PortalData.DataContext, ByVal settingprefix As String) As Reflection.MethodInfo()
         Dim methodlist As List(Of Reflection.MethodInfo) = New List(Of Reflection.MethodInfo)()
+        m_methodsError = Nothing
 
         Try
             Dim connString As String = ConnectionString(ProviderName, context.Item, context, settingprefix)
@@ -345,7 +348,7 @@ Public Class PortalItemRepositoryReflection
 
 
         Catch ex As Exception
-
+            m_methodsError = ex
         End Try
 
         Return methodlist.ToArray
@@ -353,7 +356,8 @@ Public Class PortalItemRepositoryReflection
     End Function
 
     ''' <summary>
-    ''' Returns Nothing when no method is stored or no method matches the id. GetMethods runs on
+    ''' Returns Nothing when no method is stored or no method matches the id; if loading the
+    ''' methods failed, that error is raised instead. GetMethods runs on
     ''' every call, so a web service WSDL is fetched again each time. Exceptions from the invoked
     ''' method propagate to the caller.
     ''' </summary>
@@ -369,6 +373,9 @@ Public Class PortalItemRepositoryReflection
                     Exit For
                 End If
             Next
+            If method Is Nothing AndAlso m_methodsError IsNot Nothing Then
+                Throw New Exception(String.Format("Could not load methods to call '{0}'", methodName), m_methodsError)
+            End If
         End If
 
         If Not method Is Nothing Then
@@ -708,7 +715,8 @@ Public Class PortalItemRepositoryReflection
     ''' The delete method runs before the base detach; an exception from it skips the detach.
     ''' </summary>
     Public Overrides Sub DetachItem(ByVal _item As IPortalItem)
-        Me.Invoke(Context, "DataDelete")
+        Dim handle As PortalData.DataContext = New DataContext(Me.Context, Me.Context.Item, _item, Me.Context.Pane)
+        Me.Invoke(handle, "DataDelete")
         MyBase.DetachItem(_item)
     End Sub
 
