@@ -174,9 +174,9 @@ Public Class PortalItemSettingsSimple
             Return list
         End Get
         Set(ByVal list As ArrayList)
-            Dim item As System.Web.UI.WebControls.ListItem
+            Dim item As SerializableSetting
             For Each item In list
-                Me.SetSetting(item.Text, item.Value)
+                Me.Settings(item.Name) = item.Value
             Next
         End Set
     End Property
