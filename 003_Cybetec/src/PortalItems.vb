@@ -349,11 +349,16 @@ RaiseDeleted:
                     DB_sql = "INSERT INTO PortalItem (ItemName) VALUES ('" & Replace(_item_.ItemName, "'", "''") & "') SELECT SCOPE_IDENTITY() AS NEWID"
 
                     Dim dbReader As New PortalDB.PortalDBReader(DB_sql, Nothing)
-                    If dbReader.reader.Read Then _item_.m_dbID = CInt(dbReader.reader.Item(0))
-                    _item_.ItemID = NextID
-                    dbReader.Close()
+                    Try
+                        If dbReader.reader.Read Then _item_.m_dbID = CInt(dbReader.reader.Item(0))
+                        _item_.ItemID = NextID
+                    Finally
+                        dbReader.Close()
+                    End Try
                 Catch ex As SqlException
+                    Throw
                 Catch ex As Exception
+                    Throw
                 End Try
             End If
         ElseIf _item_.m_dbID <> -1 Then
@@ -426,11 +431,14 @@ RaiseDeleted:
             parm.Value = CType(_item_.ItemSettings, PortalXMLItemSettings).GetXML
             cmd.Parameters.Add(parm)
             _Connection.Open()
-            cmd.ExecuteNonQuery()
-            _Connection.Close()
+            Try
+                cmd.ExecuteNonQuery()
+            Finally
+                _Connection.Close()
+            End Try
         End If
-        ' Success is returned on every path that reaches here, including after a swallowed insert
-        ' or delete error.
+        ' Success is returned on every path that reaches here, including after a swallowed delete
+        ' error.
         Return IPortalItemRepository.SaveResults.Success
     End Function
 
@@ -453,6 +461,7 @@ RaiseDeleted:
             ' linking below runs on whatever rows were loaded.
             m_siteName = siteName
 
+            Try
             Do While dbReader.reader.Read
                 _item = New PortalXMLItem(Me)
                 LoadItemFromReader(dbReader.reader, _item)
@@ -468,7 +477,9 @@ RaiseDeleted:
 
             Loop
 
-            dbReader.Close()
+            Finally
+                dbReader.Close()
+            End Try
 
         Catch ex As SqlException
         Catch ex As Exception
