@@ -117,7 +117,9 @@ Public Class PortalLayeredImageImageLayer
                                     StartOffset = 78
                                 End If
                                 ImageDataStream = New IO.MemoryStream(ImageData, StartOffset, ImageData.length - StartOffset)
-                                m_image = New Bitmap(ImageDataStream)
+                                Using Loaded As New Bitmap(ImageDataStream)
+                                    m_image = New Bitmap(Loaded)
+                                End Using
                             Catch ex As Exception
                                 ' Just ignore it
                             Finally
@@ -151,7 +153,9 @@ Public Class PortalLayeredImageImageLayer
                             ' The image is fetched synchronously while rendering.
                             Dim ImageStream As IO.Stream = client.OpenRead(Url)
                             Try
-                                m_image = System.Drawing.Image.FromStream(ImageStream)
+                                Using Loaded As Image = System.Drawing.Image.FromStream(ImageStream)
+                                    m_image = New Bitmap(Loaded)
+                                End Using
                             Finally
                                 ImageStream.Close()
                             End Try
@@ -173,7 +177,9 @@ Public Class PortalLayeredImageImageLayer
                         If IO.File.Exists(FileUrl) Then
                             Dim ImageStream As IO.Stream = New IO.FileStream(FileUrl, IO.FileMode.Open, IO.FileAccess.Read)
                             Try
-                                m_image = System.Drawing.Image.FromStream(ImageStream)
+                                Using Loaded As Image = System.Drawing.Image.FromStream(ImageStream)
+                                    m_image = New Bitmap(Loaded)
+                                End Using
                             Finally
                                 ImageStream.Close()
                             End Try
