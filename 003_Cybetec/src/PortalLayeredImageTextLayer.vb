@@ -133,6 +133,8 @@ Public Class PortalLayeredImageTextLayer
     ' Order matters: background first, then text, then the border on top.
     RenderBackground(rc)
     rc.Graphics.DrawString(textValue, textFont, layerBrush, textRect, textFormat)
+    layerBrush.Dispose()
+    textFormat.Dispose()
     RenderBorder(rc)
   End Sub
   ''' <summary>
