@@ -139,6 +139,7 @@ Public Class PortalLayoutTemplatePane
         ' Building the children at Load means the sub pane exists and its handlers are
         ' attached before postback events are raised.
         Me.EnsureChildControls()
+        MyBase.OnLoad(e)
     End Sub
 
     Protected Overrides Sub CreateChildControls()
