@@ -260,8 +260,10 @@ Public Class PortalMenu
           Next
 
           If Not existingMenuItem Is Nothing Then
-            existingMenuItem.Item = newMenuItem.Item
-            existingMenuItem.Url = newMenuItem.Url
+            If Not newMenuItem.Item Is Nothing Then
+              existingMenuItem.Item = newMenuItem.Item
+              existingMenuItem.Url = newMenuItem.Url
+            End If
             If Not newMenuItem.SubItems Is Nothing Then
               If existingMenuItem.SubItems Is Nothing Then
                 existingMenuItem.SubItems = New ArrayList
