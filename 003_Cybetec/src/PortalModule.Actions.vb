@@ -455,7 +455,7 @@ Public Class PortalAction
                     mfilename = resourceurl.LocalPath(context)
                 End If
                 attachment = New System.Net.Mail.Attachment(mfilename, mtype)
-                If (Not attachment.Name Is Nothing) Then
+                If (Not mname = "") Then
                     attachment.Name = mname
                 End If
             ElseIf (mcontent Is Nothing) Then
@@ -473,7 +473,7 @@ Public Class PortalAction
             End If
 
             ' The disposition is always "attachment", whatever the MIME type.
-            attachment.ContentDisposition.dispositiontype = "attachment"
+            If (Not attachment Is Nothing) Then attachment.ContentDisposition.dispositiontype = "attachment"
         End If
         Return attachment
     End Function
@@ -742,16 +742,18 @@ Public Class PortalAction
 
                             ' SmtpClient created with no arguments takes its host and
                             ' credentials from the system.net mailSettings configuration.
-                            Dim smtp As New System.Net.Mail.SmtpClient()
-                            Dim mailmessage As New System.Net.Mail.MailMessage(mailfrom, mailto, mailsubject, mailbody)
-                            Dim attachment As System.Net.Mail.Attachment = Me.CreateAttachment(context, m_actionName + "ActionMailAttachment1")
+                            Using smtp As New System.Net.Mail.SmtpClient()
+                                Using mailmessage As New System.Net.Mail.MailMessage(mailfrom, mailto, mailsubject, mailbody)
+                                    Dim attachment As System.Net.Mail.Attachment = Me.CreateAttachment(context, m_actionName + "ActionMailAttachment1")
 
-                            If Not attachment Is Nothing Then
-                                mailmessage.Attachments.Add(attachment)
-                            End If
-                            smtp.Send(mailmessage)
-                            success = True
-                            refreshdata = True
+                                    If Not attachment Is Nothing Then
+                                        mailmessage.Attachments.Add(attachment)
+                                    End If
+                                    smtp.Send(mailmessage)
+                                    success = True
+                                    refreshdata = True
+                                End Using
+                            End Using
                         Catch ex As Exception
                             context.Site.ReportFailure(String.Format("An error occured while sending an email to '{0}'.", mailto), ex)
                             failure = True
@@ -826,21 +828,23 @@ Public Class PortalAction
                         ' The buffered response is cleared so that only the exported bytes are
                         ' sent. String content is written as UTF-8 and a byte array is written
                         ' unchanged.
-                        HttpContext.Current.Response.Clear()
-                        HttpContext.Current.Response.ContentType = exportcontenttype
-                        HttpContext.Current.Response.AddHeader("Content-Disposition", PortalFile.ContentDisposition(exportfilename, PortalFile.DispositionType.attachment))
-                        If (TypeOf exportcontent Is String) Then
-                            Dim buffer As Byte() = System.Text.Encoding.UTF8.GetBytes(exportcontent)
+                        If (Not exportcontent Is Nothing) Then
+                            HttpContext.Current.Response.Clear()
+                            HttpContext.Current.Response.ContentType = exportcontenttype
+                            HttpContext.Current.Response.AddHeader("Content-Disposition", PortalFile.ContentDisposition(exportfilename, PortalFile.DispositionType.attachment))
+                            If (TypeOf exportcontent Is String) Then
+                                Dim buffer As Byte() = System.Text.Encoding.UTF8.GetBytes(exportcontent)
 
-                            HttpContext.Current.Response.OutputStream.Write(buffer, 0, buffer.Length)
-                            HttpContext.Current.Response.Flush()
-                            HttpContext.Current.Response.End()
-                        ElseIf (exportcontent.GetType() Is GetType(Byte())) Then
-                            Dim bytes As Byte() = DirectCast(exportcontent, Byte())
+                                HttpContext.Current.Response.OutputStream.Write(buffer, 0, buffer.Length)
+                                HttpContext.Current.Response.Flush()
+                                HttpContext.Current.Response.End()
+                            ElseIf (exportcontent.GetType() Is GetType(Byte())) Then
+                                Dim bytes As Byte() = DirectCast(exportcontent, Byte())
 
-                            HttpContext.Current.Response.OutputStream.Write(bytes, 0, bytes.Length)
-                            HttpContext.Current.Response.Flush()
-                            HttpContext.Current.Response.End()
+                                HttpContext.Current.Response.OutputStream.Write(bytes, 0, bytes.Length)
+                                HttpContext.Current.Response.Flush()
+                                HttpContext.Current.Response.End()
+                            End If
                         End If
                     End If
 
