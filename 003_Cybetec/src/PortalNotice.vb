@@ -17,7 +17,7 @@ Public Class PortalNotice
     If Name = r.Name Then
       If Params Is Nothing AndAlso r.Params Is Nothing Then
         ' They're equal
-      ElseIf Params Is Nothing OrElse r.Params Is Nothing OrElse Params.GetHashCode() <> r.Params.GetHashCode() Then
+      ElseIf Params Is Nothing OrElse r.Params Is Nothing OrElse Not SameParams(Params, r.Params) Then
         Return False
       End If
       If Evidence Is Nothing AndAlso r.Evidence Is Nothing Then
@@ -28,6 +28,15 @@ Public Class PortalNotice
       End If
     End If
     Return False
+  End Function
+
+
+  Private Shared Function SameParams(ByVal a As NameValue(), ByVal b As NameValue()) As Boolean
+    If a.Length <> b.Length Then Return False
+    For i As Integer = 0 To a.Length - 1
+      If a(i).Name <> b(i).Name OrElse Not Object.Equals(a(i).Value, b(i).Value) Then Return False
+    Next
+    Return True
   End Function
 
 
@@ -125,7 +134,11 @@ Public Class PortalNotice
       writer.RenderBeginTag(HtmlTextWriterTag.Img)
       writer.RenderEndTag()
     End If
-    writer.Write(msg)
+    If Name <> "" Then
+      writer.Write(msg)
+    Else
+      writer.WriteEncodedText(msg)
+    End If
     writer.RenderEndTag()
     If content <> "" OrElse (Not Evidence Is Nothing AndAlso Evidence.Length > 0) Then
       writer.RenderBeginTag(HtmlTextWriterTag.Dd)
