@@ -34,7 +34,7 @@ Public Class PortalPagesDump
 			writer.AddAttribute("href", "javascript:" + Page.ClientScript.GetPostBackEventReference(Me, "Select" + "," + item.ItemID.ToString()))
 			writer.RenderBeginTag("a")
 			' Name
-			writer.Write(item.ItemName)
+			writer.WriteEncodedText(item.ItemName)
 			' End of link
 			writer.RenderEndTag()
 			writer.RenderEndTag()
@@ -43,7 +43,7 @@ Public Class PortalPagesDump
 			writer.RenderBeginTag("td")
 			writer.AddAttribute("href", "javascript:" + Page.ClientScript.GetPostBackEventReference(Me, "Select" + "," + item.ItemID.ToString()))
 			writer.RenderBeginTag("a")
-			writer.Write(item.Title)
+			writer.WriteEncodedText(item.Title)
 			writer.RenderEndTag()
 			writer.RenderEndTag()
 			' Configure command
