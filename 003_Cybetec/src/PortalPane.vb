@@ -1605,6 +1605,7 @@ Public Class PortalPane
 
     Public Overrides Sub Dispose()
         _paneItem = Nothing
+        MyBase.Dispose()
     End Sub
 
     '    Nb: Sub Pane Type Logic for pane is not done here anymore
@@ -1691,17 +1692,13 @@ Public Class PortalPane
         mode = _paneItem.Value("WidthMode")
         Select Case mode
             Case "custom", "fixed", "ellipsis"
-                ' Only a width the caller passed in is replaced; an empty width stays empty.
-                If width.IsEmpty = False Then
-                    width = SafeCWebUnit(_paneItem.Value("PaneWidth", ""), Unit.Empty)
-                End If
+                ' The pane's own width replaces the width passed in.
+                width = SafeCWebUnit(_paneItem.Value("PaneWidth", ""), Unit.Empty)
         End Select
         exact = _paneItem.Value("HeightMode")
         Select Case exact
             Case "custom", "fixed"
-                If height.IsEmpty = False Then
-                    height = SafeCWebUnit(_paneItem.Value("PaneHeight", ""), Unit.Empty)
-                End If
+                height = SafeCWebUnit(_paneItem.Value("PaneHeight", ""), Unit.Empty)
         End Select
         ' Edges are added only to pixel sizes. Percentages and other units come back
         ' unchanged.
@@ -1798,6 +1795,7 @@ Public Class PortalPane
 
         ' Old children are disposed first, so a rebuild never leaves two sub panes.
         PortalHelper.DisposeOfControls(Me)
+        m_updatePanel = Nothing
 
         CreateSubPane()
 
@@ -2092,7 +2090,7 @@ Public Class PortalPane
                     writer.RenderBeginTag(HtmlTextWriterTag.Td)
                     writer.AddAttribute(HtmlTextWriterAttribute.Cellpadding, "0")
                     writer.AddAttribute(HtmlTextWriterAttribute.Cellspacing, "0")
-                    AddStyleAttribute(writer, HtmlTextWriterStyle.Width, "width:100%")
+                    AddStyleAttribute(writer, HtmlTextWriterStyle.Width, "100%")
                     writer.AddAttribute(HtmlTextWriterAttribute.Class, paneBorderClass & classSuffix)
                     writer.RenderBeginTag(HtmlTextWriterTag.Table)
                 End If
@@ -2421,14 +2419,16 @@ Public Class PortalPane
                 ctrl = CType(_subPane.Parent, Control)
             End If
             If ctrl Is Nothing Then ctrl = Me
-            _subPane = New Cybetec.PortalErrorCtrl("Error Loading Pane<pre>" & ex.ToString & "</pre>")
+            _subPane = New Cybetec.PortalErrorCtrl("Error Loading Pane<pre>" & HttpUtility.HtmlEncode(ex.Message) & "</pre>")
             ctrl.Controls.Add(_subPane)
         End Try
     End Sub
 
     Protected Overrides Sub OnPreRender(ByVal e As System.EventArgs)
+        MyBase.OnPreRender(e)
 
         If PaneContext Is Nothing Then Return
+        If _paneItem Is Nothing Then Return
         Dim isVisible As Boolean = _paneItem.IsVisible(PaneContext, Nothing, Nothing)
 
         ' Built again here because postback events may have changed item state after OnLoad.
@@ -2474,7 +2474,10 @@ Public Class PortalPane
     Private Sub BuildActionButtons()
         If _paneItem Is Nothing Then Exit Sub
 
-        ' Cleared so that buttons created in OnLoad are not listed twice.
+        ' Removed and cleared so that buttons created in OnLoad are not listed twice.
+        For Each oldButton As Control In m_actionButtons
+            Controls.Remove(oldButton)
+        Next
         m_actionButtons.Clear()
 
         Dim buttonContext As New PortalData.DataContext(PaneContext, _paneItem, DataItem, _subPane)
