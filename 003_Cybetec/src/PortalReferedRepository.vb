@@ -325,7 +325,7 @@ Public Class PortalSharedRepository
 
     ''' <summary>
     ''' An empty DataProviderRef or one that does not resolve gives False. Once the reference
-    ''' resolves, the result is True.
+    ''' resolves and its repository builds, the result is True.
     ''' </summary>
     Public Overloads Overrides Function BuildFromItem(ByVal paneItem As IPortalItem, ByVal context As PortalData.DataContext, Optional ByVal options As IPortalItemRepository.BuildOptions = Nothing, Optional ByVal errorHandler As IPortalItemRepository.ReportErrorEventHandler = Nothing) As Boolean
         Dim ref As String = paneItem.value("DataProviderRef")
@@ -335,15 +335,16 @@ Public Class PortalSharedRepository
                 ' The build context points at the provider item but keeps the caller's DataItem
                 ' and Pane.
                 Dim ctx As New PortalData.DataContext(context, itm, context.DataItem, context.Pane)
-                ReferedRep = PortalData.DataCollection.BuildRepositoryFromItem(itm, ctx, options, errorHandler, RecurseCount)
+                Dim r As IPortalItemRepository = PortalData.DataCollection.BuildRepositoryFromItem(itm, ctx, options, errorHandler, RecurseCount)
 
-                If ReferedRep IsNot Nothing Then
+                If r IsNot Nothing Then
+                    ReferedRep = r
                     ' The link test is built from the caller's context, not the provider one.
                     ' Assigning it rewires SelectorChanged to this instance.
                     m_criteria = New PortalData.DataCollection.DataLinkTest(context)
                     Filter(m_criteria)
+                    Return True
                 End If
-                Return True
             End If
             Return False
         End If
