@@ -118,8 +118,13 @@ Public Class PortalScript
     m_compresult = Compiler.CompileAssemblyFromSource(Params, Begin + m_code + [End])
 
     ' errors?
-    If m_compresult Is Nothing Or m_compresult.Errors.Count > 0 Then
-      m_comperror = m_compresult.Errors(0).ErrorText
+    If m_compresult Is Nothing Or m_compresult.Errors.HasErrors Then
+      For Each ce As System.CodeDom.Compiler.CompilerError In m_compresult.Errors
+        If Not ce.IsWarning Then
+          m_comperror = ce.ErrorText
+          Exit For
+        End If
+      Next
       m_compresult = Nothing
       Return False
     End If
@@ -206,6 +211,7 @@ Public Class PortalScript
           commonAssemblies(commonAssemblies.Length - 1) = codebase.Substring(8)
           m_jscriptGlobalScope = Vsa.VsaEngine.CreateEngineAndGetGlobalScope(False, commonAssemblies)
         Catch
+          Throw
         End Try
 
         ' This allows to refer, for example, the Math class as simply Math 
@@ -292,10 +298,10 @@ Public Class PortalScript
       End If
 
       ' look into cache
-      ' if nothing, create
+      ' if nothing or different code, create
       ' eval
       Dim sc As PortalScript = System.Web.HttpContext.Current.Cache.Item(Signature)
-      If (sc Is Nothing) Then
+      If (sc Is Nothing) OrElse sc.m_code <> Code Then
         sc = New PortalScript(Code, False)
 
         If sc.Compile() Then
@@ -491,6 +497,7 @@ Public Class PortalScript
         ' final concat
         Dim rest As String = ClearString.Substring(start)
         If rest.Length > 0 Then
+          If result Is Nothing Then result = ""
           result = result.ToString() + rest
         End If
 
@@ -554,7 +561,7 @@ Public Class PortalScript
             Else
               value = CStr(value)
             End If
-          Case Data.DbType.Boolean, Data.DbType.Binary
+          Case Data.DbType.Boolean
             ' convert to boolean
             value = PortalHelper.SafeCBool(value, NULL)
             If useSafeConversions = False AndAlso value Is NULL Then
@@ -785,7 +792,11 @@ Public Class PortalScript
     ' register
     Public Sub Register(ByVal page As Page)
       For Each csc As ClientScript In m_orderedList
-        page.ClientScript.RegisterClientScriptInclude(csc.Key, CStr(PortalHelper.PathMap(page.MapPath(csc.Filename), page)))
+        If csc.IsFile Then
+          page.ClientScript.RegisterClientScriptInclude(csc.Key, CStr(PortalHelper.PathMap(page.MapPath(csc.Filename), page)))
+        Else
+          page.ClientScript.RegisterClientScriptBlock(GetType(ClientScript), csc.Key, csc.ScriptText, True)
+        End If
       Next
     End Sub
 
