@@ -968,9 +968,8 @@ Public Class PortalSite
                             If (pathinfo.Length > 1 AndAlso pathinfo(1) <> "") Then
                                 If Not (SetSite(pathinfo(1))) Then Return
                                 PortalUser.Authenticate(PaneContext)
-                                If (pathinfo.Length > 2 AndAlso pathinfo(2) <> "") Then
-
-                                    Dim area As PortalFile.Area = m_siteinfo.AvailableAreas(pathinfo(2))
+                                    Dim area As PortalFile.Area = Nothing
+                                    If (pathinfo.Length > 2 AndAlso pathinfo(2) <> "") Then area = m_siteinfo.AvailableAreas(pathinfo(2))
                                     If Not (area Is Nothing) Then
 
                                         ' selects the site (pathinfo(1)), bypassing the initialization of the default page and items
@@ -1011,7 +1010,7 @@ Public Class PortalSite
                                         LoadSelectors(SelectorSource.UrlParams, redirSite, redirPage)
 
                                         ' the page is requested in the path
-                                        If (pathinfo(2) <> "") Then redirPage = pathinfo(2)
+                                        If (pathinfo.Length > 2 AndAlso pathinfo(2) <> "") Then redirPage = pathinfo(2)
 
                                         ' the pagename could be qualified (with sitename) - if this is the case we get it out before assuming a new site request
                                         ResolveQualifiedPageName(redirPage, redirSite)
@@ -1028,7 +1027,6 @@ Public Class PortalSite
                                         PortalTrace.Current.Trace(PortalTrace.TraceTypeInfo, "Entry", PAGE_SELECTOR_NAME, redirSite & "." & redirPage, Nothing)
 
                                     End If
-                                End If
                             Else
                                 ' standard page format requested
 
@@ -1452,7 +1450,7 @@ Public Class PortalSite
             y = PortalHelper.SafeCDouble(System.Web.HttpContext.Current.Request.Params("yc"), 0.0)
             scale = PortalHelper.SafeCDouble(System.Web.HttpContext.Current.Request.Params("s"), 100.0)
 
-            Dim b As New Bitmap(640, 400, System.Drawing.Imaging.PixelFormat.Format32bppArgb)
+            Using b As New Bitmap(640, 400, System.Drawing.Imaging.PixelFormat.Format32bppArgb)
             Dim u As Integer, v As Integer
             For u = 0 To 639
                 For v = 0 To 399
@@ -1497,10 +1495,12 @@ Public Class PortalSite
 
             System.Web.HttpContext.Current.Response.Clear()
 
-            Dim result As New MemoryStream()
-            b.Save(result, Imaging.ImageFormat.Png)
-            System.Web.HttpContext.Current.Response.ContentType = "image/png"
-            System.Web.HttpContext.Current.Response.BinaryWrite(result.GetBuffer)
+            Using result As New MemoryStream()
+                b.Save(result, Imaging.ImageFormat.Png)
+                System.Web.HttpContext.Current.Response.ContentType = "image/png"
+                System.Web.HttpContext.Current.Response.BinaryWrite(result.ToArray)
+            End Using
+            End Using
             System.Web.HttpContext.Current.Response.End()
 
         Finally
