@@ -32,12 +32,12 @@ Public Class PortalSiteItemsDataRepository
 				) _
 			)
 			If (site Is Nothing) = False Then
-				' The CreateSiteIfNeeded flag is read from the settings of context.Item, not from
-				' paneItem.
+				' The CreateSiteIfNeeded flag is read from the settings of paneItem, whose admin
+				' field list defines it.
 				Dim repository As IPortalItemRepository = _
 					site( _
 						Nothing, _
-						context.Item.ItemSettings.GetBooleanSetting("CreateSiteIfNeeded") _
+						paneItem.ItemSettings.GetBooleanSetting("CreateSiteIfNeeded") _
 					)
 				If (repository Is Nothing) = False Then
 					ReferedRep = repository
