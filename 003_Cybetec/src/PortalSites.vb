@@ -989,8 +989,11 @@ Public Class PortalSites
                     DomainFileName = Me.Filename
                 End If
                 Dim r As New System.IO.StreamWriter(DomainFileName)
-                xs.Serialize(r, Me)
-                r.Close()
+                Try
+                    xs.Serialize(r, Me)
+                Finally
+                    r.Close()
+                End Try
             Catch ex As Exception
                 Return False
             End Try
@@ -1042,8 +1045,8 @@ Public Class PortalSites
     Private Shared sm_modulesItems As IPortalItemRepository.RepositoryCollection
     Public Shared ReadOnly Property ModulesItems() As IPortalItemRepository.RepositoryCollection
         Get
-            ' The collection is assigned before loading. If loading throws, an empty collection
-            ' stays cached for the life of the process and the load is not retried.
+            ' The collection is assigned before loading. If loading throws, it is cleared and an
+            ' empty collection is returned, so a later call retries the load.
             SyncLock (GetType(PortalSites))
                 If (sm_modulesItems Is Nothing) Then
                     sm_modulesItems = New IPortalItemRepository.RepositoryCollection()
@@ -1057,7 +1060,9 @@ Public Class PortalSites
                         sm_modulesItems.Add("Modules", moduleRepository)
                         PortalHelper.WriteToLog("Modules.pi Loaded Successfully", EventLogEntryType.Information)
                     Catch ex As Exception
-                        PortalHelper.WriteToLog("Could not load Modules.pi", EventLogEntryType.Error)
+                        PortalHelper.WriteToLog("Could not load Modules.pi" & ControlChars.NewLine & ex.ToString(), EventLogEntryType.Error)
+                        sm_modulesItems = Nothing
+                        Return New IPortalItemRepository.RepositoryCollection()
                     End Try
                 End If
             End SyncLock
@@ -1078,7 +1083,9 @@ Public Class PortalSites
                         sm_standardItems.Add("Standard", standardRepository)
                         PortalHelper.WriteToLog("Standard.pi Loaded Successfully", EventLogEntryType.Information)
                     Catch ex As Exception
-                        PortalHelper.WriteToLog("Could not load Standard.pi", EventLogEntryType.Error)
+                        PortalHelper.WriteToLog("Could not load Standard.pi" & ControlChars.NewLine & ex.ToString(), EventLogEntryType.Error)
+                        sm_standardItems = Nothing
+                        Return New IPortalItemRepository.RepositoryCollection()
                     End Try
                 End If
             End SyncLock
@@ -1190,7 +1197,7 @@ Public Class PortalSites
                     System.Web.HttpContext.Current.Cache.Add("Sites", cachedSites, New System.Web.Caching.CacheDependency(New String() {defaultDomainFile, adminDomainFile}), Date.MaxValue, New TimeSpan(1, 0, 0), System.Web.Caching.CacheItemPriority.NotRemovable, Nothing)
                 End If
             Catch ex As Exception
-                ' Do nothing
+                PortalHelper.WriteToLog("Could not load the portal domains" & ControlChars.NewLine & ex.ToString(), EventLogEntryType.Error)
             End Try
             ' After an exception, the instance built so far (or Nothing) is returned uncached, so
             ' the next call tries again.
