@@ -66,13 +66,14 @@ Public Class PortalStyleTheme
       End Get
       Set(ByVal Value As StyleMapEntry)
         List.Item(index) = Value
+        m_sortedlist = Nothing
       End Set
     End Property
 
     ''' <summary>
     ''' Builds this theme's entries sorted by the Comparer, then merges in the sorted entries of
     ''' each included theme, which in turn merge their own includes. The result is cached, and
-    ''' only Add clears the cache.
+    ''' Add and the integer indexer clear the cache.
     ''' </summary>
     Protected Friend ReadOnly Property SortedItems(ByVal theme As PortalStyleTheme) As StyleMapEntry()
       Get
