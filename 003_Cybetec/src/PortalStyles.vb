@@ -105,9 +105,10 @@ Public Class PortalStyles
 		Dim parser As XmlSerializer = New XmlSerializer(GetType(PortalStyles))
 
 		Try
-			Dim file As StreamReader = New StreamReader(filename)
-            Dim result As PortalStyles = CType(parser.Deserialize(file), PortalStyles)
-			file.Close()
+            Dim result As PortalStyles
+			Using file As StreamReader = New StreamReader(filename)
+                result = CType(parser.Deserialize(file), PortalStyles)
+			End Using
 
 			Dim rootPath As String = System.IO.Path.GetDirectoryName(filename) & System.IO.Path.DirectorySeparatorChar
 			For Each aStyle As PortalStyle In result.Styles
@@ -125,8 +126,11 @@ Public Class PortalStyles
 	Public Sub Save(ByVal filename As String)
 		Dim parser As XmlSerializer = New XmlSerializer(GetType(PortalStyles))
 		Dim file As StreamWriter = New StreamWriter(filename)
-		parser.Serialize(file, Me)
-		file.Close()
+		Try
+			parser.Serialize(file, Me)
+		Finally
+			file.Close()
+		End Try
 	End Sub
 
 	''' <summary>
@@ -577,9 +581,12 @@ Public Class PortalStyles
         Dim styleID As String = System.Web.HttpContext.Current.Cache.Get(cache_key)
         If styleID Is Nothing Then
             SyncLock GetType(PortalStyle)
-                styleID = stylecounter.ToString
-                stylecounter += 1
-                System.Web.HttpContext.Current.Cache.Add(cache_key, styleID, Nothing, DateTime.MaxValue, New TimeSpan(12, 0, 0), CacheItemPriority.NotRemovable, Nothing)
+                styleID = System.Web.HttpContext.Current.Cache.Get(cache_key)
+                If styleID Is Nothing Then
+                    styleID = stylecounter.ToString
+                    stylecounter += 1
+                    System.Web.HttpContext.Current.Cache.Add(cache_key, styleID, Nothing, DateTime.MaxValue, New TimeSpan(12, 0, 0), CacheItemPriority.NotRemovable, Nothing)
+                End If
             End SyncLock
         End If
 
