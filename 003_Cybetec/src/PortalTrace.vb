@@ -145,6 +145,7 @@ Public Class PortalTrace
         SyncLock m_list.SyncRoot
             ' Entries opened after item and never closed are popped as well, so Level returns to
             ' its value before item began.
+            If Not m_stack.Contains(item) Then Return
             While m_stack.Peek() IsNot item
                 m_stack.Pop()
                 m_currentLevel -= 1
@@ -252,6 +253,7 @@ Public Class PortalTrace
     Sub Clear()
         m_list.Clear()
         m_stack.Clear()
+        m_currentLevel = 0
     End Sub
 
     Sub Render(ByVal writer As System.Web.UI.HtmlTextWriter)
@@ -295,7 +297,7 @@ Public Class PortalTrace
                         ' Other details show a public Name and Value property if present. Without
                         ' Value, the whole object is dumped into the value column.
                         m = detail.GetType.GetProperty("Name", Reflection.BindingFlags.GetField Or Reflection.BindingFlags.GetProperty Or Reflection.BindingFlags.IgnoreCase Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance)
-                        If (Not m Is Nothing) Then writer.Write(HttpUtility.HtmlEncode(m.GetValue(detail, Nothing).ToString()))
+                        If (Not m Is Nothing) Then writer.Write(HttpUtility.HtmlEncode(SafeCStr(m.GetValue(detail, Nothing))))
                         writer.Write("</span></td><td style=""color: #808080""><span>&nbsp;&nbsp;")
                         m = detail.GetType.GetProperty("Value", Reflection.BindingFlags.GetField Or Reflection.BindingFlags.GetProperty Or Reflection.BindingFlags.IgnoreCase Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance)
                         If (Not m Is Nothing) Then
@@ -393,13 +395,13 @@ Public Class PortalTraceDetailsRepository
                     item.ItemSettings.SetSetting("ItemID", traceItem.ItemID)
                     item.ItemSettings.SetSetting("Type", detail.GetType.Name)
 
-                    If Not (TypeOf (detail) Is String) Then
+                    If (TypeOf (detail) Is String) Then
                         item.ItemSettings.SetSetting("Value", detail)
                     Else
                         Dim m As PropertyInfo
-                        m = detail.GetType.GetProperty("Name", Reflection.BindingFlags.GetField Or Reflection.BindingFlags.GetProperty)
+                        m = detail.GetType.GetProperty("Name", Reflection.BindingFlags.GetField Or Reflection.BindingFlags.GetProperty Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance)
                         If (Not m Is Nothing) Then item.ItemSettings.SetSetting("Name", m.GetValue(detail, Nothing))
-                        m = detail.GetType.GetProperty("Value", Reflection.BindingFlags.GetField Or Reflection.BindingFlags.GetProperty)
+                        m = detail.GetType.GetProperty("Value", Reflection.BindingFlags.GetField Or Reflection.BindingFlags.GetProperty Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance)
                         If (Not m Is Nothing) Then
                             item.ItemSettings.SetSetting("Value", m.GetValue(detail, Nothing))
                         Else
