@@ -64,7 +64,7 @@ Public Class PortalUser
 
     Public Shared Sub SetAuthCookie(ByVal context As PortalData.DataContext, ByVal identityName As String, ByVal persist As Boolean)
         Dim authCookie As New HttpCookie(CybetecCookieName & context.SessionContext.SecurityDomain.Name)
-        Dim authTicket As New FormsAuthenticationTicket(identityName, persist, 10000)
+        Dim authTicket As New FormsAuthenticationTicket(identityName, persist, If(persist, 525600, 10000))
         Dim strEncryptedTicket As String = FormsAuthentication.Encrypt(authTicket)
 
         authCookie.Path = "/"
@@ -119,7 +119,7 @@ Public Class PortalUser
 
                 If entryAuthItem IsNot Nothing Then
                     ' check for a windows identity
-                    If HttpContext.Current.User.Identity IsNot Nothing AndAlso HttpContext.Current.User.Identity.Name <> "" _
+                    If HttpContext.Current.User IsNot Nothing AndAlso HttpContext.Current.User.Identity IsNot Nothing AndAlso HttpContext.Current.User.Identity.Name <> "" _
                             AndAlso entryAuthItem.ItemSettings.GetBooleanSetting("IdentityUseWindows", False) Then
                         Return HttpContext.Current.User.Identity.Name
                     End If
@@ -166,10 +166,11 @@ Public Class PortalUser
             Try
                 ' get the identity from the cookie
                 authTicket = FormsAuthentication.Decrypt(authCookie.Value)
+                If authTicket.Expired Then Throw New HttpException("Ticket expired")
 
                 authValue = authTicket.Name
             Catch
-                ' if the ticket doesn't decrypt, then set directly to a guest account
+                ' if the ticket doesn't decrypt or has expired, then set directly to a guest account
                 authTicket = Nothing
 
                 authValue = GetEntryIdentity(context)
@@ -200,7 +201,7 @@ Public Class PortalUser
             Try
                 authTicket = FormsAuthentication.Decrypt(rolesCookie.Value)
 
-                resetRoles = (Not identity Is Nothing AndAlso identity.Name <> "") AndAlso authTicket.Name <> identity.Name
+                resetRoles = authTicket.Expired OrElse ((Not identity Is Nothing AndAlso identity.Name <> "") AndAlso authTicket.Name <> identity.Name)
             Catch
                 resetRoles = True
             End Try
@@ -306,10 +307,13 @@ Public Class PortalUser
 
             Dim result As New ArrayList
 
-            While reader.reader.Read
-                result.Add(reader.reader.Item(0))
-            End While
-            reader.Close()
+            Try
+                While reader.reader.Read
+                    result.Add(reader.reader.Item(0))
+                End While
+            Finally
+                reader.Close()
+            End Try
 
             If result.Count = 0 Then result.Add("guest")
             Return CType(result.ToArray(GetType(String)), String())
@@ -525,13 +529,15 @@ Public Class PortalUser
 
                     Dim reader As PortalDB.PortalDBReader = New PortalDB.PortalDBReader(query, connString)
 
-                    If reader.reader.Read Then
-                        result = reader.reader.Item(0).ToString
+                    Try
+                        If reader.reader.Read Then
+                            result = reader.reader.Item(0).ToString
+                        Else
+                            Return False
+                        End If
+                    Finally
                         reader.Close()
-                    Else
-                        reader.Close()
-                        Return False
-                    End If
+                    End Try
                 End If
 
             Catch SQLx As SqlException
