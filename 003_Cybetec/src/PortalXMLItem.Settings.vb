@@ -41,7 +41,7 @@ Public Class PortalXMLItemSettings
 
 		If x.Count > 0 Then
 			For Each s As XmlNode In x(0).ChildNodes()
-				Dim xattribs As XmlAttribute = s.Attributes("culture")
+				Dim xattribs As XmlAttribute = If(s.Attributes Is Nothing, Nothing, s.Attributes("culture"))
 				Dim _setting_name As String = s.Name
 				Dim _setting_value As String = s.InnerText
 				If CheckSetting(_setting_name, _setting_value) Then
