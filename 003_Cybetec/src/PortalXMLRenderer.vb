@@ -33,11 +33,12 @@ Public Class PortalXMLRenderer
         HttpContext.Current.Response.ContentType = "text/xml"
         ' With no encoding given, XmlTextWriter writes UTF-8.
         Writer = New System.Xml.XmlTextWriter(HttpContext.Current.Response.OutputStream, Nothing)
-        ' Exceptions from rendering are dropped, and the document is still closed below.
+        ' Exceptions from rendering are passed on to the caller, after the document is closed below.
         Try
             Writer.WriteStartDocument()
             RenderCtrlToXML(basectrl)
         Catch ex As Exception
+            Throw
         Finally
             'make sure the document is at least valid
             If Writer.WriteState = WriteState.Prolog OrElse Writer.WriteState = WriteState.Start Then
