@@ -406,7 +406,7 @@ Public Class SliderCtrl : Inherits Control : Implements IPostBackEventHandler
                         If (i + gs) = bls And i < maxval Then
                             Me.RenderSeparator(writer)
                         End If
-                        i = i + 1
+                        i = i + gs
                     End If
 
                 End While
