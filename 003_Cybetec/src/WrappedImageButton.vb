@@ -22,16 +22,14 @@ Public Class WrappedImageButton
             writer.AddAttribute(HtmlTextWriterAttribute.Href, "javascript:void(0);")
             ' Nothing and "" both compare equal to "" here, so either means no confirmation.
             If Me.ConfirmText <> "" Then
-                ' Single quotes are escaped so the text stays inside the quoted script string.
+                ' Backslashes, single quotes and line breaks are escaped so the text stays inside the
+                ' quoted script string.
                 ' "return false" keeps the href from being followed, and the postback runs only if
                 ' the user confirms.
-                writer.AddAttribute(HtmlTextWriterAttribute.Onclick, "if( window.confirm('" + Me.ConfirmText.Replace("'", "\'") + "')) " + Me.Page.ClientScript.GetPostBackEventReference(Me, Nothing, True) + "; return false;")
+                writer.AddAttribute(HtmlTextWriterAttribute.Onclick, "if( window.confirm('" + PortalHelper.EscapeJSLiteral(Me.ConfirmText) + "')) " + Me.Page.ClientScript.GetPostBackEventReference(Me, Nothing, True) + "; return false;")
             Else
                 writer.AddAttribute(HtmlTextWriterAttribute.Onclick, Me.Page.ClientScript.GetPostBackEventReference(Me, Nothing, True) + "; return false;")
             End If
-        End If
-        If Me.ToolTip <> "" Then
-            writer.AddAttribute(HtmlTextWriterAttribute.Title, Me.ToolTip)
         End If
     End Sub
 
@@ -95,9 +93,10 @@ Public Class WrappedImageButton
 
     Public Event Click(ByVal sender As Object, ByVal e As System.EventArgs)
     ''' <summary>
-    ''' Every postback aimed at this control raises Click. The event argument is ignored.
+    ''' Every validated postback aimed at this control raises Click. The event argument is otherwise ignored.
     ''' </summary>
     Public Sub RaisePostBackEvent(ByVal eventArgument As String) Implements System.Web.UI.IPostBackEventHandler.RaisePostBackEvent
+        Me.Page.ClientScript.ValidateEvent(Me.UniqueID, eventArgument)
         RaiseEvent Click(Me, EventArgs.Empty)
     End Sub
 End Class
