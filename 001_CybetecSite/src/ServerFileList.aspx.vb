@@ -69,7 +69,7 @@ Partial Public Class ServerFileList
                 Try
                     oldPath = CurrentLocalPath + "/" + oldName
                     newPath = CurrentLocalPath + "/" + newName
-                    If Not IsInsideFolder(CurrentLocalPath, oldPath) OrElse Not IsInsideFolder(CurrentLocalPath, newPath) Then
+                    If Not IsInsideFolder(CurrentLocalPath, oldPath) OrElse Not IsInsideFolder(CurrentLocalPath, newPath) OrElse PortalFile.IsServerScript(newName) Then
                         Throw New UnauthorizedAccessException()
                     End If
                     File.Move(oldPath, newPath)
@@ -381,6 +381,7 @@ Partial Public Class ServerFileList
             ' get current local path
             Dim localpath As String = Me.CurrentLocalPath
             CurrentArea.EnsurePathValid(CurrentPath, Params.Context)
+            If PortalFile.IsServerScript(filename) Then Throw New UnauthorizedAccessException()
             UploadFile.PostedFile.SaveAs(localpath + "/" + filename)
             CurrentFileName = filename
 
