@@ -16,7 +16,7 @@ Public Class PortalLayeredImagePaneData
     If PortalHelper.Cache.CheckObjectCache(cacheId, layeredImage) Then
       Response.Clear()
       Response.ContentType = layeredImage.ContentType
-      Response.AddHeader("Last-Modified", layeredImage.BuildTime.ToString("r"))
+      Response.AddHeader("Last-Modified", layeredImage.BuildTime.ToUniversalTime().ToString("r"))
       ' "e=1" selects the extension image. Any other value, or none, serves the main image. A
       ' Nothing byte array sends the headers with an empty body.
       If Request.Params("e") <> "1" Then

@@ -16,7 +16,7 @@ Public Class PortalLayeredImagePaneMap
     ' Only a cache hit writes a response. A miss writes nothing here.
     If PortalHelper.Cache.CheckObjectCache(cacheId, layeredImage) Then
       Response.Clear()
-      Response.AddHeader("Last-Modified", layeredImage.BuildTime.ToString("r"))
+      Response.AddHeader("Last-Modified", layeredImage.BuildTime.ToUniversalTime().ToString("r"))
       Response.ContentType = "text/html"
       ' The map is sent as ISO-8859-1 bytes. Characters outside Latin-1 become replacement
       ' characters.
