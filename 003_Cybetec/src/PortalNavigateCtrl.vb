@@ -148,6 +148,7 @@ Public Class PortalNavigateCtrl
               "</" & "script>")
 
         End If
+        MyBase.OnPreRender(e)
     End Sub
 
     Protected Overrides Sub Render(ByVal writer As System.Web.UI.HtmlTextWriter)

@@ -103,6 +103,7 @@ Public Class PortalNewPane
 
   Protected Overrides Sub OnLoad(ByVal e As System.EventArgs)
     EnsureChildControls()
+    MyBase.OnLoad(e)
   End Sub
 
   Protected Overrides Sub CreateChildControls()

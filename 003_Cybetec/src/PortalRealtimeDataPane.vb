@@ -285,6 +285,7 @@ Public Class PortalRealtimeDataPane
 
   Protected Overrides Sub OnLoad(ByVal args As System.EventArgs)
     Me.EnsureChildControls()
+    MyBase.OnLoad(args)
   End Sub
 
   ''' <summary>
@@ -324,6 +325,7 @@ Public Class PortalRealtimeDataPane
         PaneContext.Site.Scripts.Register(m_script)
       Case Else
     End Select
+    MyBase.OnPreRender(args)
   End Sub
   ''' <summary>
   ''' In normal mode the div is written before the script block, so the element already exists in
