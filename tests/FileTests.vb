@@ -79,7 +79,8 @@ Public Class FileAreaTests
     End Sub
 
     ' The connector's error answers: an existing folder (102), a second upload of a name (201, stored as
-    ' name(1)), a post without a file (202); a folder outside the area is refused (403).
+    ' name(1)), a post without a file or of a page the server would run (202); a folder outside the area,
+    ' also by steps up after a "." step, is refused (403).
     <Fact>
     Public Sub FckConnectorReportsClashesAndRefusesFoldersOutsideTheArea()
         Dim create As String = Connector & "Command=CreateFolder&CurrentFolder=/&NewFolderName=docs"
@@ -89,8 +90,12 @@ Public Class FileAreaTests
         Assert.Contains("OnUploadCompleted(201,'notes(1).txt')", twice)
         Assert.Equal("again", File.ReadAllText(Path.Combine(m_site.Root, "Files", "docs", "notes(1).txt")))
         Assert.Contains("OnUploadCompleted(202,'')", m_site.Fetch(upload, New Dictionary(Of String, String) From {{"x", "1"}}).Text)
+        Dim page As String = m_site.Fetch(upload, New Dictionary(Of String, String), False, New Tuple(Of String, String, String)("NewFile", "page.aspx", "<%@ Page %>")).Text
+        Assert.Contains("OnUploadCompleted(202,'page.aspx')", page)
+        Assert.False(File.Exists(Path.Combine(m_site.Root, "Files", "docs", "page.aspx")))
 
         Assert.Equal(403, m_site.Fetch(Connector & "Command=GetFoldersAndFiles&CurrentFolder=/../").Status)
+        Assert.Equal(403, m_site.Fetch(Connector & "Command=GetFoldersAndFiles&CurrentFolder=/docs/./../../").Status)
     End Sub
 End Class
 
@@ -135,7 +140,7 @@ Public Class ServerFileListTests
     End Function
 
     ' J26 (the list alone): choose an area, open a folder and go up, create a folder, rename, copy and
-    ' paste, delete, upload.
+    ' paste (again onto the copy: an error), delete, upload.
     <Fact>
     Public Sub J26_ServerFileListManagesTheAreaFiles()
         Dim files As String = Path.Combine(m_site.Root, "Files")
@@ -162,6 +167,8 @@ Public Class ServerFileListTests
         page = Press(Post(page, "__EVENTTARGET=" & Row(page, "made") & "$Action"), "PasteButton")
         Assert.Equal("1 objects pasted.", Status(page))
         Assert.True(File.Exists(Path.Combine(files, "made", "renamed.txt")))
+        page = Press(page, "PasteButton")
+        Assert.StartsWith("Error (0 objects pasted): ", Status(page))
         page = Press(page, "DeleteButton", Row(page, "renamed.txt") & "$Select=on")
         Assert.Equal("1 objects deleted.", Status(page))
         Assert.False(File.Exists(Path.Combine(files, "made", "renamed.txt")))
@@ -173,10 +180,12 @@ Public Class ServerFileListTests
         Assert.Equal("uploaded", File.ReadAllText(Path.Combine(files, "made", "up.txt")))
     End Sub
 
-    ' A new name that would leave the folder is refused; the file stays.
+    ' A new name that would leave the folder, or that the server would run, is refused; the file stays.
     <Fact>
     Public Sub RenameOutOfTheFolderIsRefused()
         Dim page As SiteServer.Answer = Rename(m_site.Fetch(List), "picture.png", "../picture.png")
+        Assert.Equal("<b>Error:</b> Permission to rename the file 'picture.png' was denied.", Status(page))
+        page = Rename(m_site.Fetch(List), "picture.png", "picture.aspx")
         Assert.Equal("<b>Error:</b> Permission to rename the file 'picture.png' was denied.", Status(page))
         Assert.True(File.Exists(Path.Combine(m_site.Root, "Files", "picture.png")))
         Assert.False(File.Exists(Path.Combine(m_site.Root, "picture.png")))

@@ -196,7 +196,8 @@ Public Class SiteTests
         Return New String() {"__EVENTTARGET=NavigateCtrl$ASYNC", "NavigateCtrl=Navigate", "NavigateCtrl_Site=" & link.Groups(1).Value, "NavigateCtrl_Path=" & link.Groups(2).Value}
     End Function
 
-    ' J1: by query, by path info (nginx passes PATH_INFO), and the default site of the Default domain.
+    ' J1: by query, by path info (nginx passes PATH_INFO), and the default site of the Default domain, also
+    ' by a path that names the site alone.
     <Fact>
     Public Sub J1_SitePageRendersFrameMenuAndPanes()
         For Each path As String In New String() {"PortalSite.aspx?Site=Default.Demo&Page=About", "PortalSite.aspx/Default.Demo/About"}
@@ -206,9 +207,11 @@ Public Class SiteTests
             Assert.Contains(">Home</span>", page.Text)
             Assert.Contains("Styles/Standard/Standard.css", page.Text)
         Next
-        Dim start As SiteServer.Answer = m_site.Fetch("PortalSite.aspx")
-        Assert.Contains("Cybetec Demo", start.Text)
-        Assert.Contains("This is the demo site of the Cybetec portal.", start.Text)
+        For Each path As String In New String() {"PortalSite.aspx", "PortalSite.aspx/Default.Demo"}
+            Dim start As SiteServer.Answer = m_site.Fetch(path)
+            Assert.Contains("Cybetec Demo", start.Text)
+            Assert.Contains("This is the demo site of the Cybetec portal.", start.Text)
+        Next
     End Sub
 
     ' J2: the page alone, without the site's frame; one pane's content alone.
