@@ -2,7 +2,7 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-' Issue 11: admin mode on Default.Demo for AdminUser "designer": the pages and selectors popups, add a
+' Admin mode on Default.Demo for AdminUser "designer": the pages and selectors popups, add a
 ' page, the settings dialog (save, cancel, roles, a refused number), delete, pane theme, moving panes.
 
 Public Class AdminSite
@@ -226,7 +226,7 @@ Public Class AdminTests
         Next
     End Sub
 
-    ' J26 (issue 13): the Image URL field of an action pane opens the Filename wizard on the demo site's
+    ' J26: the Image URL field of an action pane opens the Filename wizard on the demo site's
     ' files, as the browser posts the click (async: the popups' panel refreshes; the upload goes as a
     ' whole page); a double click on a file row puts its pres:// URL into the field, Save writes it, the
     ' pane shows the picture.

@@ -4,7 +4,7 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-' Issue 14: action panes and every action type, list panes with grid, calendar and group views, the data
+' Action panes and every action type, list panes with grid, calendar and group views, the data
 ' sources and the XML export of a grid, on the demo site's Actions, People, Calendar, Teams, Sources and
 ' Parts pages.
 

@@ -2,7 +2,7 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-' Issue 12: admin mode on Default.Demo for AdminUser "designer": a new pane's class, adding a pane to a
+' Admin mode on Default.Demo for AdminUser "designer": a new pane's class, adding a pane to a
 ' layout, copy and paste of menu items, adding a menu item, the Grid Layout Wizard (mostly on the Tools page).
 
 Public Class DesignSite

@@ -2,7 +2,7 @@ Imports Cybetec
 Imports Cybetec.ExpressionEvaluator
 Imports Xunit
 
-' Issue 5: {=...} expressions through Cybetec.ExpressionEvaluator and {@...} through the JScript stand-in,
+' {=...} expressions through Cybetec.ExpressionEvaluator and {@...} through the JScript stand-in,
 ' both as PortalScript.PortalScriptedValue evaluates them.
 Public Class ExpressionTests
 

@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-' Issue 13: the demo site's file area "Files" (~/Files/: readme.txt, picture.png, docs/notes.txt) and the
+' The demo site's file area "Files" (~/Files/: readme.txt, picture.png, docs/notes.txt) and the
 ' Default domain's area "Shared" (~/Shared/shared.txt), served by PortalSite.aspx, its FCKeditor connector
 ' and ServerFileList.aspx.
 

@@ -7,7 +7,7 @@ Imports System.Web.Hosting
 Imports Cybetec
 Imports Xunit
 
-' Issue 3: the item model the jobs rest on (settings, cultures, children, roles, .pi repositories).
+' The item model the jobs rest on (settings, cultures, children, roles, .pi repositories).
 Public Class ItemModelTests
 
     ''' <summary>A request whose virtual paths map under root (Mono's SimpleWorkerRequest maps none by itself).</summary>

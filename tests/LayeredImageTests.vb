@@ -9,7 +9,7 @@ Imports System.Xml
 Imports Cybetec
 Imports Xunit
 
-' Issue 6: the layered image pane (J37), thumbnails (J5), the Google sitemap (J4) and the chart page (J32).
+' The layered image pane (J37), thumbnails (J5), the Google sitemap (J4) and the chart page (J32).
 Public Class LayeredImageTests
 
     ''' <summary>A request to the site's application at a copy of the web root, with a session and an anonymous user.</summary>

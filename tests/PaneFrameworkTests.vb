@@ -6,7 +6,7 @@ Imports System.Web.UI.HtmlControls
 Imports Cybetec
 Imports Xunit
 
-' Issue 4: the pane framework (J1, J22, J39): a PortalPane loads the pane its item names and renders
+' The pane framework (J1, J22, J39): a PortalPane loads the pane its item names and renders
 ' it; the layout pane places its item's panes by Row and Column.
 Public Class PaneFrameworkTests
 

@@ -5,7 +5,7 @@ Imports System.Text.RegularExpressions
 Imports Cybetec
 Imports Xunit
 
-' Issue 15: the panes and endpoints of the Default.Panes site (chart, frame, realtime, remote desktop,
+' The panes and endpoints of the Default.Panes site (chart, frame, realtime, remote desktop,
 ' layered image, trace, atlas/template/locator panes, option lists as script, generated styles, help).
 
 Public Class PanesSite

@@ -6,7 +6,7 @@ Imports System.Xml
 Imports Cybetec
 Imports Xunit
 
-' Issue 16: the Portal.asmx web service (J45-J60) over SOAP 1.1, through the library's own client
+' The Portal.asmx web service (J45-J60) over SOAP 1.1, through the library's own client
 ' (RemotePortal.Portal), and over HTTP POST; the integrity check (J27); the sites administration
 ' sources (J28).
 

@@ -4,7 +4,7 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-' Issue 7: the portal as the README starts it (scripts/site: fastcgi-mono-server4 behind nginx), served
+' The portal as the README starts it (scripts/site: fastcgi-mono-server4 behind nginx), served
 ' from a copy of the shipped web root, since the site writes into its data files.
 
 ''' <summary>The site started by scripts/site on a copy of the web root, stopped at the end.</summary>

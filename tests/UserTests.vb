@@ -6,7 +6,7 @@ Imports System.Web
 Imports Cybetec
 Imports Xunit
 
-' Issue 10: sign-in, sign-out, identity and roles, on a copy of the web root whose passwords the
+' Sign-in, sign-out, identity and roles, on a copy of the web root whose passwords the
 ' installer has set (superadmin "super", AdminUser "designer", DemoUser "demo").
 
 Public Class InstalledSite
