@@ -306,16 +306,12 @@ Partial Public Class ServerFileList
     End Function
 
     Private Function ClipboardCopyFile(ByVal path As String, ByVal isDir As Boolean) As Boolean
-        Try
-            Dim dest As String = GetDestFileName(path)
-            If isDir Then
-                Directory.CreateDirectory(dest)
-            Else
-                File.Copy(path, dest)
-            End If
-        Catch ex As Exception
-            Throw
-        End Try
+        Dim dest As String = GetDestFileName(path)
+        If isDir Then
+            Directory.CreateDirectory(dest)
+        Else
+            File.Copy(path, dest)
+        End If
         Return True
     End Function
 

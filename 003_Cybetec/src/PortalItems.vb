@@ -345,20 +345,14 @@ RaiseDeleted:
         If PortalItemHelper.IsItemWorthSaving(_item_) = True Then
             'If the item is worth saving, but it does not already exist in db, we ensure that it is inserted, if not already.
             If _item_.m_dbID = -1 Then
-                Try
-                    DB_sql = "INSERT INTO PortalItem (ItemName) VALUES ('" & Replace(_item_.ItemName, "'", "''") & "') SELECT SCOPE_IDENTITY() AS NEWID"
+                DB_sql = "INSERT INTO PortalItem (ItemName) VALUES ('" & Replace(_item_.ItemName, "'", "''") & "') SELECT SCOPE_IDENTITY() AS NEWID"
 
-                    Dim dbReader As New PortalDB.PortalDBReader(DB_sql, Nothing)
-                    Try
-                        If dbReader.reader.Read Then _item_.m_dbID = CInt(dbReader.reader.Item(0))
-                        _item_.ItemID = NextID
-                    Finally
-                        dbReader.Close()
-                    End Try
-                Catch ex As SqlException
-                    Throw
-                Catch ex As Exception
-                    Throw
+                Dim dbReader As New PortalDB.PortalDBReader(DB_sql, Nothing)
+                Try
+                    If dbReader.reader.Read Then _item_.m_dbID = CInt(dbReader.reader.Item(0))
+                    _item_.ItemID = NextID
+                Finally
+                    dbReader.Close()
                 End Try
             End If
         ElseIf _item_.m_dbID <> -1 Then

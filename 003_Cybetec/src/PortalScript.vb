@@ -207,12 +207,8 @@ Public Class PortalScript
       ' imports the common namespaces.
       If (m_jscriptGlobalScope Is Nothing) Then
         Dim codebase As String = System.Reflection.Assembly.GetAssembly(GetType(PortalScript)).CodeBase
-        Try
-          commonAssemblies(commonAssemblies.Length - 1) = codebase.Substring(8)
-          m_jscriptGlobalScope = Vsa.VsaEngine.CreateEngineAndGetGlobalScope(False, commonAssemblies)
-        Catch
-          Throw
-        End Try
+        commonAssemblies(commonAssemblies.Length - 1) = codebase.Substring(8)
+        m_jscriptGlobalScope = Vsa.VsaEngine.CreateEngineAndGetGlobalScope(False, commonAssemblies)
 
         ' This allows to refer, for example, the Math class as simply Math 
         ' instead of fully qualifying it as "System.Math".

@@ -37,8 +37,6 @@ Public Class PortalXMLRenderer
         Try
             Writer.WriteStartDocument()
             RenderCtrlToXML(basectrl)
-        Catch ex As Exception
-            Throw
         Finally
             'make sure the document is at least valid
             If Writer.WriteState = WriteState.Prolog OrElse Writer.WriteState = WriteState.Start Then
