@@ -51,6 +51,7 @@ Public Class PortalChartPage
                 centered.Alignment = StringAlignment.Center
                 g.DrawString(title, titleFont, Brushes.Black, New RectangleF(0, 4, width, 18), centered)
                 titleFont.Dispose()
+                centered.Dispose()
                 plot = New RectangleF(plot.X, plot.Y + 20, plot.Width, plot.Height - 20)
             End If
 
@@ -76,7 +77,9 @@ Public Class PortalChartPage
                 legendWidth += 16
                 For i As Integer = 0 To legend.Count - 1
                     Dim y As Single = plot.Top + i * 14
-                    g.FillRectangle(New SolidBrush(legendColors(i)), plot.Right - legendWidth, y + 2, 10, 10)
+                    Using brush As New SolidBrush(legendColors(i))
+                        g.FillRectangle(brush, plot.Right - legendWidth, y + 2, 10, 10)
+                    End Using
                     g.DrawString(legend(i), font, Brushes.Black, plot.Right - legendWidth + 14, y)
                 Next
                 plot.Width -= legendWidth + 8
@@ -132,7 +135,9 @@ Public Class PortalChartPage
         For i As Integer = 0 To count - 1
             Dim sweep As Single = CSng(Math.Max(0, Value(params, "n_0_" & i)) / total * 360)
             If sweep > 0 Then
-                g.FillPie(New SolidBrush(EntryColor(params, 0, i, i)), circle.X, circle.Y, circle.Width, circle.Height, angle, sweep)
+                Using brush As New SolidBrush(EntryColor(params, 0, i, i))
+                    g.FillPie(brush, circle.X, circle.Y, circle.Width, circle.Height, angle, sweep)
+                End Using
                 g.DrawPie(Pens.White, circle.X, circle.Y, circle.Width, circle.Height, angle, sweep)
             End If
             angle += sweep
@@ -192,11 +197,15 @@ Public Class PortalChartPage
                     Else
                         bar = New RectangleF(plot.Left + barStart, plot.Bottom - low - length, barWidth, length)
                     End If
-                    g.FillRectangle(New SolidBrush(EntryColor(params, s, i, If(seriesCount > 1, s, i))), bar)
+                    Using brush As New SolidBrush(EntryColor(params, s, i, If(seriesCount > 1, s, i)))
+                        g.FillRectangle(brush, bar)
+                    End Using
                 End If
             Next
             If points.Count > 1 Then
-                g.DrawLines(New Pen(Palette(s Mod Palette.Length), 2), points.ToArray())
+                Using pen As New Pen(Palette(s Mod Palette.Length), 2)
+                    g.DrawLines(pen, points.ToArray())
+                End Using
             End If
         Next
     End Sub
@@ -223,7 +232,9 @@ Public Class PortalChartPage
             For i As Integer = 0 To EntryCount(params, s, itemCount) - 1
                 Dim x As Single = CSng(plot.Left + (Value(params, "n_" & s & "_" & i) - minX) / (maxX - minX) * plot.Width)
                 Dim y As Single = CSng(plot.Bottom - (Value(params, "y_" & s & "_" & i) - minY) / (maxY - minY) * plot.Height)
-                g.FillEllipse(New SolidBrush(EntryColor(params, s, i, s)), x - 3, y - 3, 6, 6)
+                Using brush As New SolidBrush(EntryColor(params, s, i, s))
+                    g.FillEllipse(brush, x - 3, y - 3, 6, 6)
+                End Using
             Next
         Next
     End Sub
