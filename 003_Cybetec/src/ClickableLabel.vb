@@ -87,7 +87,7 @@ Public Class ClickableLabel
             writer.WriteBeginTag("span")
             writer.WriteAttribute("style", String.Format("width:{0}ex;overflow:hidden;", (Me.Width + 1)))
             If ToolTip <> "" Then
-                writer.WriteAttribute("title", ToolTip)
+                writer.WriteAttribute("title", Replace(ToolTip, """", "&quot;"))
             End If
             writer.Write(HtmlTextWriter.TagRightChar)
         End If

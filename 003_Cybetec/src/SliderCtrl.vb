@@ -425,7 +425,7 @@ Public Class SliderCtrl : Inherits Control : Implements IPostBackEventHandler
     Protected Overrides Sub Render(ByVal writer As System.Web.UI.HtmlTextWriter)
         writer.WriteBeginTag("div")
         If Hint <> "" Then
-            writer.WriteAttribute("title", Hint)
+            writer.WriteAttribute("title", Replace(Hint, """", "&quot;"))
         End If
         writer.WriteAttribute("class", CssClass)
         writer.WriteAttribute("id", ClientID)
