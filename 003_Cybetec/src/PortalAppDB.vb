@@ -727,7 +727,13 @@ Public Class PortalAppDB
             connection.Open()
 
             cmd = New SqlClient.SqlCommand(sqlcommand, connection)
-            reader = cmd.ExecuteReader()
+            Try
+                reader = cmd.ExecuteReader()
+            Catch
+                ' The connection opened above is closed again before the error goes on.
+                connection.Close()
+                Throw
+            End Try
         End Sub
 
         ''' <summary>
