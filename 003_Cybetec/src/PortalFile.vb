@@ -197,8 +197,8 @@ Public Class PortalFile
         Return "application/octet-stream"
     End Function
     Public Shared Function ContentDisposition(ByVal filename As String, ByVal dispositionType As DispositionType) As String
-        If filename.IndexOfAny(" ;,""".ToCharArray) < 0 Then Return dispositionType.ToString & "; " & "filename=" & filename
-        Return dispositionType.ToString & "; " & "filename=""" & filename.Replace("""", "\""") & """"
+        If filename.IndexOfAny(" ;,""".ToCharArray) >= 0 Then filename = """" & filename.Replace("""", "\""") & """"
+        Return dispositionType.ToString & "; " & "filename=" & filename
     End Function
 
     Public Shared Function IconPath(ByVal info) As String
