@@ -251,6 +251,14 @@ Public Class DataTests
         Dim names As String() = doc.SelectNodes("/People/Person/Name").Cast(Of System.Xml.XmlNode)().Select(Function(n) n.InnerText).ToArray()
         Assert.Equal(New String() {"Ann", "Bob", "Cid"}, names)
         Assert.Equal("34", doc.SelectSingleNode("/People/Person[Name='Ann']/Age").InnerText)
+        ' a value holding the end of a CDATA section is written whole
+        Dim text As New StringWriter()
+        Dim renderer As New Cybetec.PortalXMLRenderer() With {.Writer = New System.Xml.XmlTextWriter(text)}
+        renderer.Writer.WriteStartElement("Name")
+        renderer.WriteString("a]]>b")
+        renderer.Writer.WriteEndElement()
+        doc.LoadXml(text.ToString())
+        Assert.Equal("a]]>b", doc.DocumentElement.InnerText)
     End Sub
 
     ' J33: the XML file and URL, web service, built-in invokable and file area sources list their items.

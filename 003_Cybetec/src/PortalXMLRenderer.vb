@@ -73,11 +73,11 @@ Public Class PortalXMLRenderer
     End Sub
 
     ''' <summary>
-    ''' Text goes out as CDATA, so markup characters are not escaped. XmlTextWriter rejects text
-    ''' that contains "]]&gt;".
+    ''' Text goes out as CDATA, so markup characters are not escaped. A "]]&gt;" in the text is
+    ''' split over two CDATA sections, which WriteCData would reject.
     ''' </summary>
     Sub WriteString(ByVal str As String)
-        Writer.WriteCData(str)
+        Writer.WriteRaw("<![CDATA[" & str.Replace("]]>", "]]]]><![CDATA[>") & "]]>")
     End Sub
 
 End Class
