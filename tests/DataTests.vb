@@ -298,3 +298,55 @@ Public Class DataTests
         Assert.Contains("value=""Restock""", page.Text)
     End Sub
 End Class
+
+''' <summary>An installed copy whose People grid always has a row selected, repeats its header over every
+''' row ("1,": the later groups as big as the first) and hides the mandatory name while a row is added.</summary>
+Public Class GridOptionsSite
+    Inherits InstalledSite
+    Public Sub New()
+        MyBase.New(8207, Sub(root As String)
+                             Dim demo As String = Path.Combine(root, "Sites", "Default.Demo.pi")
+                             File.WriteAllText(demo, File.ReadAllText(demo) _
+                                 .Replace("<setting name=""PageSize"">3</setting>", "<setting name=""PageSize"">3</setting><setting name=""AlwaysSelect"">True</setting><setting name=""HeaderRepeatCount"">1,</setting>") _
+                                 .Replace("<setting name=""Mandatory"">True</setting>", "<setting name=""Mandatory"">True</setting><setting name=""Hide"">Add</setting>"))
+                         End Sub)
+    End Sub
+End Class
+
+' J31 with the People grid's options set.
+Public Class GridOptionsTests
+    Implements IClassFixture(Of GridOptionsSite)
+
+    Private ReadOnly m_site As GridOptionsSite
+
+    Public Sub New(ByVal site As GridOptionsSite)
+        m_site = site
+        m_site.NewVisitor()
+    End Sub
+
+    Private Function Click(ByVal page As SiteServer.Answer, ByVal caption As String, Optional ByVal n As Integer = 0, Optional ByVal fields As String() = Nothing) As SiteServer.Answer
+        Dim button As String = Regex.Matches(page.Text, "name=""([^""]+)"" value=""" & caption & """")(n).Groups(1).Value
+        Return m_site.PostBack(page, False, New String() {button & "=" & caption}.Concat(If(fields, New String() {})).ToArray())
+    End Function
+
+    ' Each row has its header; sorted by age, the next page shows the older rows and stays there while
+    ' its first row is selected.
+    <Fact>
+    Public Sub SortedNextPageStaysWhileARowIsAlwaysSelected()
+        Dim page As SiteServer.Answer = m_site.Fetch("PortalSite.aspx?Site=Default.Demo&Page=People")
+        Assert.Equal(3, Regex.Matches(page.Text, "value=""Age""").Count)
+        page = Click(Click(page, "Age"), "Next")
+        Assert.Contains("Cid 45 Red", DataTests.Plain(page))
+        Assert.DoesNotContain("Dora 19", DataTests.Plain(page))
+    End Sub
+
+    ' A mandatory field hidden while a row is added takes no part in the save.
+    <Fact>
+    Public Sub FieldHiddenWhileAddingLeavesTheSaveToTheOthers()
+        m_site.LogIn("designer", "designer")
+        Dim page As SiteServer.Answer = Click(m_site.Fetch("PortalSite.aspx?Site=Default.Demo&Page=People"), "Add")
+        Dim boxes As String() = DataTests.Inputs(page)
+        Click(page, "Save", DataTests.InRow(page, "Save", boxes(0)), {boxes(0) & "=30", boxes(1) & "=Red"})
+        Assert.Contains("<setting name=""Age"" type=""Double"">30</setting>", File.ReadAllText(Path.Combine(m_site.Root, "Sites", "Default.Demo.pi")))
+    End Sub
+End Class

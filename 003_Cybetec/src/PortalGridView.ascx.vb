@@ -1143,6 +1143,9 @@ Public Class PortalGridView
                 If hcrPerPage <= 0 Then
                     hcrPerPage = items.Count
                     hcrPerOther = 1
+                ElseIf hcrPerOther <= 0 Then
+                    ' "5," or "5,x": the later groups take the first group's size, as for "5".
+                    hcrPerOther = hcrPerPage
                 End If
 
                 ' recordShowLimit is the offset, counted from PageStartIndex, of the last record
@@ -1545,7 +1548,7 @@ Public Class PortalGridView
                 ' With AlwaysSelect every page move selects the first row of the new page;
                 ' otherwise the selection is cleared.
                 If AlwaysSelect Then
-                    SelectItem(CType(Me.Collection(PageStartIndex), IPortalItem))
+                    SelectItem(PageStartItem())
                 Else
                     SelectItem(Nothing)
                 End If
@@ -1557,7 +1560,7 @@ Public Class PortalGridView
                     ' / 10) = 20.
                     PageStartIndex = CInt(PageSize * System.Math.Floor(CDbl(cnt - 1) / PageSize))
                     If AlwaysSelect Then
-                        SelectItem(CType(Me.Collection(PageStartIndex), IPortalItem))
+                        SelectItem(PageStartItem())
                     Else
                         SelectItem(Nothing)
                     End If
@@ -1571,7 +1574,7 @@ Public Class PortalGridView
                     ' on the first page therefore stay where they are.
                     EnsurePageIndexValid()
                     If AlwaysSelect Then
-                        SelectItem(CType(Me.Collection(PageStartIndex), IPortalItem))
+                        SelectItem(PageStartItem())
                     Else
                         SelectItem(Nothing)
                     End If
@@ -1582,7 +1585,7 @@ Public Class PortalGridView
                     PageStartIndex -= PageSize
                     EnsurePageIndexValid()
                     If AlwaysSelect Then
-                        SelectItem(CType(Me.Collection(PageStartIndex), IPortalItem))
+                        SelectItem(PageStartItem())
                     Else
                         SelectItem(Nothing)
                     End If
@@ -1638,7 +1641,7 @@ Public Class PortalGridView
                     PageStartIndex = PageSize * (pageNum - 1)
                     EnsurePageIndexValid()
                     If AlwaysSelect Then
-                        SelectItem(CType(Me.Collection(PageStartIndex), IPortalItem))
+                        SelectItem(PageStartItem())
                     Else
                         SelectItem(Nothing)
                     End If
@@ -1671,6 +1674,15 @@ Public Class PortalGridView
             End Try
         End If
     End Sub
+
+    ''' <summary>
+    ''' The first row of the current page, in the sort order the pages show.
+    ''' </summary>
+    Private Function PageStartItem() As IPortalItem
+        Dim items As New ArrayList(Collection)
+        If Not (SortByField = "") And Not (SortByFieldPolarity = 0) Then items.Sort(New PortalItemSorter(SortByField, SortByFieldPolarity))
+        Return CType(items(PageStartIndex), IPortalItem)
+    End Function
 
     Protected Overridable Sub EnsureItemIsOnPage(ByVal itemID As Integer)
         Dim itemIndex As Integer = 0
@@ -1876,9 +1888,9 @@ Public Class PortalGridView
                             If lastPane Then
                                 visibleControl = (Not (iteminEditModeList And Not EditingAll))
                                 sctrl.MinValue = 1
-                                ' The page count rounds up: 25 items with page size 10 give
-                                ' CInt(34 / 10) = 3.
-                                sctrl.MaxValue = CInt((collectionCount + PageSize - 1) / PageSize)
+                                ' The page count rounds up: 25 or 26 items with page size 10
+                                ' give 34 \ 10 = 3 and 35 \ 10 = 3.
+                                sctrl.MaxValue = (collectionCount + PageSize - 1) \ PageSize
                                 ' The current page is 1-based: start 20 with page size 10 shows 3.
                                 sctrl.Value = CInt(PageStartIndex / PageSize) + 1
                             End If
@@ -1897,8 +1909,11 @@ Public Class PortalGridView
 
                             Dim indent As String = ""
                             Dim nextValue As Integer = 0
-                            While nextValue >= 0
+                            ' As for "indent", one step per separator after position 0 that is not
+                            ' the last character, with the same "&nbsp;" step.
+                            While nextValue >= 0 AndAlso nextValue < value.Length - 1
                                 nextValue = value.IndexOfAny(equal_separators, nextValue + 1)
+                                If nextValue > 0 AndAlso nextValue < (value.Length - 1) Then indent &= "&nbsp;"
                             End While
 
                             Dim newItem As PortalItemSimple = New PortalItemSimple(New PortalItemRepositoryMemory())
@@ -2044,8 +2059,9 @@ Public Class PortalGridView
                         lastPane = False
                     End If
 
-                    ' Only visible controls on edited rows join the two-pass save in Item_Command.
-                    If isEditableItem AndAlso e.Ctrl.Visible Then
+                    ' Only controls on edited rows that stay visible (lastPane narrows Visible
+                    ' below) join the two-pass save in Item_Command.
+                    If isEditableItem AndAlso e.Ctrl.Visible AndAlso lastPane Then
                         ' We want to know when something is saved so that we can save the repeater box.
                         AddItemSaveRequestHandler(AddressOf sctrl.OnSaveRequest)
                     End If
