@@ -124,6 +124,12 @@ Public Class PortalServiceTests
                                                           "CopySiteRemoteUsername=designer", "CopySiteRemotePassword=designer"}).ToArray()).InnerText)
         Assert.NotNull(Xml(SiteFile("Default.Fetched.pi")).SelectSingleNode("portalitem[@name='Fetched']/portalitem[@name='About']"))
         Assert.Contains("About this site", Page("Default.Fetched", "About"))
+        ' with an item named, that item alone is fetched and becomes the new site's root
+        Assert.Equal("true", Post("AddSite", copy.Take(3).Concat({"CopySiteItemName=About", "SiteName=Part", "CopySiteUrl=" & m_site.Url.TrimEnd("/"c),
+                                                                  "CopySiteRemoteUsername=designer", "CopySiteRemotePassword=designer"}).ToArray()).InnerText)
+        Dim part As XmlElement = Xml(SiteFile("Default.Part.pi"))
+        Assert.Equal("Standard.PortalNewPage", part.SelectSingleNode("portalitem[@name='Part']/@inherits").Value)
+        Assert.NotNull(part.SelectSingleNode("portalitem[@name='Part']/portalitem[@name='AboutText']"))
         Dim fault As SoapException = Assert.Throws(Of SoapException)(Function() portal.AddSite("Nosuch", "X", "", "", "", ""))
         Assert.Contains("Domain 'Nosuch' does not exist.", fault.Message)
 

@@ -112,7 +112,7 @@ Public Class Portal
                         Portal.Login(CopySiteRemoteUsername, CopySiteRemotePassword)
                     End If
                     Try
-                        SourceItemData = Portal.GetPortalItemData(CopySiteDomain, CopySiteName, CopySiteName, True, False)
+                        SourceItemData = Portal.GetPortalItemData(CopySiteDomain, CopySiteName, CopySiteItemName, True, False)
                     Finally
                         Try
                             If CopySiteRemoteUsername <> "" Then
