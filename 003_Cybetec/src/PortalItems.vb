@@ -451,8 +451,8 @@ RaiseDeleted:
             Dim dbReader As PortalDB.PortalDBReader
             dbReader = New PortalDB.PortalDBReader("SELECT * FROM PortalItem WHERE ItemSite='" & Replace(siteName, "'", "''") & "'", Nothing)
 
-            ' The site name is recorded only if the reader was created. If the query fails,
-            ' linking below runs on whatever rows were loaded.
+            ' The site name is recorded only if the reader was created. A failing query or row
+            ' goes on to the caller, which then caches no repository.
             m_siteName = siteName
 
             Try
@@ -475,8 +475,8 @@ RaiseDeleted:
                 dbReader.Close()
             End Try
 
-        Catch ex As SqlException
         Catch ex As Exception
+            Throw New Exception(String.Format("Items of site '{0}' could not be read.", siteName), ex)
         End Try
 
         Dim rootitems As New ArrayList
