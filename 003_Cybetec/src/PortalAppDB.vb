@@ -679,7 +679,7 @@ Public Class PortalAppDB
     Public Shared Function ExecuteDBCommand(ByVal sqlcommand As String, Optional ByVal suppliedConnection As SqlClient.SqlConnection = Nothing) As Integer
         Dim connection As SqlClient.SqlConnection
         If suppliedConnection Is Nothing Then
-            connection = PortalAppDB.GetSQLConnection("", "")
+            connection = PortalAppDB.GetSQLConnection("Portal", "")
         Else
             connection = suppliedConnection
         End If
@@ -718,7 +718,7 @@ Public Class PortalAppDB
         Public Sub New(ByVal sqlcommand As String, Optional ByVal suppliedConnection As SqlClient.SqlConnection = Nothing)
 
             If suppliedConnection Is Nothing Then
-                connection = PortalAppDB.GetSQLConnection("", "")
+                connection = PortalAppDB.GetSQLConnection("Portal", "")
                 closeOnFinalize = True
             Else
                 connection = suppliedConnection
