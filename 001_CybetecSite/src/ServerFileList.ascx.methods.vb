@@ -87,7 +87,7 @@ Partial Public Class ServerFileList
 
     Protected Overloads ReadOnly Property CheckBoxesNeeded() As Boolean
         Get
-            Return CBool(CInt(Params.Options) And -1)
+            Return CBool(CInt(Params.Options) And FileListOptions.AllowSelectFile)
         End Get
     End Property
 
