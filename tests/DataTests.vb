@@ -346,7 +346,7 @@ Public Class GridOptionsTests
         m_site.LogIn("designer", "designer")
         Dim page As SiteServer.Answer = Click(m_site.Fetch("PortalSite.aspx?Site=Default.Demo&Page=People"), "Add")
         Dim boxes As String() = DataTests.Inputs(page)
-        Click(page, "Save", DataTests.InRow(page, "Save", boxes(0)), {boxes(0) & "=30", boxes(1) & "=Red"})
-        Assert.Contains("<setting name=""Age"" type=""Double"">30</setting>", File.ReadAllText(Path.Combine(m_site.Root, "Sites", "Default.Demo.pi")))
+        Click(page, "Save", DataTests.InRow(page, "Save", boxes(0)), {boxes(0) & "=60", boxes(1) & "=Red"})
+        Assert.Contains("<setting name=""Age"" type=""Double"">60</setting>", File.ReadAllText(Path.Combine(m_site.Root, "Sites", "Default.Demo.pi")))
     End Sub
 End Class
