@@ -1548,7 +1548,7 @@ Public Class PortalGridView
                 ' With AlwaysSelect every page move selects the first row of the new page;
                 ' otherwise the selection is cleared.
                 If AlwaysSelect Then
-                    SelectItem(PageStartItem())
+                    SelectItem(CType(SortedCollection()(PageStartIndex), IPortalItem))
                 Else
                     SelectItem(Nothing)
                 End If
@@ -1560,7 +1560,7 @@ Public Class PortalGridView
                     ' / 10) = 20.
                     PageStartIndex = CInt(PageSize * System.Math.Floor(CDbl(cnt - 1) / PageSize))
                     If AlwaysSelect Then
-                        SelectItem(PageStartItem())
+                        SelectItem(CType(SortedCollection()(PageStartIndex), IPortalItem))
                     Else
                         SelectItem(Nothing)
                     End If
@@ -1574,7 +1574,7 @@ Public Class PortalGridView
                     ' on the first page therefore stay where they are.
                     EnsurePageIndexValid()
                     If AlwaysSelect Then
-                        SelectItem(PageStartItem())
+                        SelectItem(CType(SortedCollection()(PageStartIndex), IPortalItem))
                     Else
                         SelectItem(Nothing)
                     End If
@@ -1585,7 +1585,7 @@ Public Class PortalGridView
                     PageStartIndex -= PageSize
                     EnsurePageIndexValid()
                     If AlwaysSelect Then
-                        SelectItem(PageStartItem())
+                        SelectItem(CType(SortedCollection()(PageStartIndex), IPortalItem))
                     Else
                         SelectItem(Nothing)
                     End If
@@ -1641,7 +1641,7 @@ Public Class PortalGridView
                     PageStartIndex = PageSize * (pageNum - 1)
                     EnsurePageIndexValid()
                     If AlwaysSelect Then
-                        SelectItem(PageStartItem())
+                        SelectItem(CType(SortedCollection()(PageStartIndex), IPortalItem))
                     Else
                         SelectItem(Nothing)
                     End If
@@ -1676,12 +1676,12 @@ Public Class PortalGridView
     End Sub
 
     ''' <summary>
-    ''' The first row of the current page, in the sort order the pages show.
+    ''' A copy of Collection in the sort order the pages show.
     ''' </summary>
-    Private Function PageStartItem() As IPortalItem
+    Private Function SortedCollection() As ArrayList
         Dim items As New ArrayList(Collection)
         If Not (SortByField = "") And Not (SortByFieldPolarity = 0) Then items.Sort(New PortalItemSorter(SortByField, SortByFieldPolarity))
-        Return CType(items(PageStartIndex), IPortalItem)
+        Return items
     End Function
 
     Protected Overridable Sub EnsureItemIsOnPage(ByVal itemID As Integer)
@@ -1690,9 +1690,7 @@ Public Class PortalGridView
         ' Nothing moves for ID -1 or when paging is off.
         If (Not itemID = -1) And (PageSize > 0) Then
             ' The pages show the items in sort order, so the item is looked for in that order.
-            Dim items As New ArrayList(Collection)
-            If Not (SortByField = "") And Not (SortByFieldPolarity = 0) Then items.Sort(New PortalItemSorter(SortByField, SortByFieldPolarity))
-            For Each item As IPortalItem In items
+            For Each item As IPortalItem In SortedCollection()
                 If item.ItemID = itemID Then
                     Exit For
                 End If
